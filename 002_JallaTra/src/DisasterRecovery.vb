@@ -1,0 +1,5 @@
+Imports System.Security.Cryptography
+
+
+Friend Partial Class DisasterRecovery
+End Class

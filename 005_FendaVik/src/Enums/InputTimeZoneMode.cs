@@ -1,0 +1,8 @@
+namespace FendaVik.Enums
+{
+    public enum InputTimeZoneMode : byte
+    {
+        TimeZoneToInput,
+        InputToTimeZone
+    }
+}
