@@ -222,7 +222,7 @@ namespace EVVETIA.GEN.Tools
 					strSqlServerName = val.Replace(strTemp, SystemInformation.ComputerName.ToUpper());
 				}
 				strTemp = ".";
-				if (val.Contains(strTemp))
+				if ((val == strTemp) || val.StartsWith(strTemp + "\\"))
 				{
 					strSqlServerName = val.Replace(strTemp, SystemInformation.ComputerName.ToUpper());
 				}

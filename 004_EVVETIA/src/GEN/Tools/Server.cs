@@ -64,4 +64,14 @@ namespace EVVETIA.GEN.Tools
 		public DateTime EndDateTime;
 		public object UserObj;
 	}
+
+	//Server accepting the connections (ClientConnect callback)
+	public class Server
+	{
+	}
+
+	//Connection of one client (callbacks above)
+	public class ClientInfo
+	{
+	}
 }
