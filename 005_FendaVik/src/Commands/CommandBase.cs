@@ -323,7 +323,7 @@ namespace FendaVik.Commands
 
             if (answer != null && answer.DataType == DataTypes.Response)
             {
-                if (!ValidateChecksum(answer))
+                if (!ValidateChecksum(answer, data))
                 {
                     throw new ValidationException("Invalid checksum");
                 }
@@ -439,7 +439,7 @@ namespace FendaVik.Commands
             return checksum;
         }
 
-        internal static bool ValidateChecksum(CommandBase cmd)
+        internal static bool ValidateChecksum(CommandBase cmd, byte[] bytes)
         {
             try
             {
@@ -451,7 +451,6 @@ namespace FendaVik.Commands
                 {
                     return true;
                 }
-                byte[] bytes = cmd.Serialize();
 
                 if (bytes.Count() < 4)
                 {

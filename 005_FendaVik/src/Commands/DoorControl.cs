@@ -11,7 +11,7 @@ namespace FendaVik.Commands
     /// </summary>
     public class DoorControl : CommandBase
     {
-        public DoorControl() : base(CommandTypes.DoorControl)
+        public DoorControl() : base(CommandTypes.DoorOpenClose)
         {
             DataType = DataTypes.Request;
         }

@@ -8,7 +8,7 @@ namespace FendaVik.Commands
 {
     public class FileTransferProtocol : CommandBase
     {
-        public FileTransferProtocol() : base(CommandTypes.FileTransfer)
+        public FileTransferProtocol() : base(CommandTypes.FTP)
         {
             DataType = DataTypes.Request;
         }

@@ -11,7 +11,7 @@ namespace FendaVik.Commands
     /// </summary>
     public class FormatTxn : CommandBase
     {
-        public FormatTxn() : base(CommandTypes.FormatTransaction)
+        public FormatTxn() : base(CommandTypes.FormatTxn)
         {
             DataType = DataTypes.Request;
         }

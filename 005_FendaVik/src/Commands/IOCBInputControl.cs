@@ -14,7 +14,7 @@ namespace FendaVik.Commands
         /// Creates command in request mode
         /// </summary>
         public IOCBInputControl()
-            : base(CommandTypes.CIC)
+            : base(CommandTypes.IOCBInputPortAction)
         {
             DataType = DataTypes.Request;
         }

@@ -8,7 +8,7 @@ namespace FendaVik.Commands
     using FendaVik.Commands.Base;
     public class IOCBOutputControl : CommandBase
     {
-        public IOCBOutputControl() : base(CommandTypes.IOCBOutputControl)
+        public IOCBOutputControl() : base(CommandTypes.IOCBOutputPortAction)
         {
             DataType = DataTypes.Request;
         }

@@ -15,7 +15,7 @@ namespace FendaVik.Commands
         /// Creates command in request mode
         /// </summary>
         public IOCBStatus()
-            : base(CommandTypes.CIO)
+            : base(CommandTypes.IOCBStatus)
         {
             DataType = DataTypes.Request;
             for (byte index = 1; index <= 16; index++)

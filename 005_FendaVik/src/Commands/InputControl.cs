@@ -8,7 +8,7 @@ namespace FendaVik.Commands
     using FendaVik.Commands.Base;
     public class InputControl : CommandBase
     {
-        public InputControl() : base(CommandTypes.InputControl)
+        public InputControl() : base(CommandTypes.InputPortAction)
         {
             DataType = DataTypes.Request;
         }

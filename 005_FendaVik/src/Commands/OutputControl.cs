@@ -9,7 +9,7 @@ namespace FendaVik.Commands
     using FendaVik.Commands.Base;
     public class OutputControl : CommandBase
     {
-        public OutputControl() : base(CommandTypes.OutputControl)
+        public OutputControl() : base(CommandTypes.OutputPortAction)
         {
             DataType = DataTypes.Request;
         }

@@ -12,7 +12,7 @@ namespace FendaVik.Commands
         #region Inits
 
         public ResetAntiPassback()
-            : base(CommandTypes.CAR)
+            : base(CommandTypes.ResetAntiPassback)
         {
             DataType = DataTypes.Request;
         }

@@ -27,7 +27,7 @@ namespace FendaVik.Commands
         public Int16 ErrorCode { get; set; }
         #endregion
 
-        public SetCredentials() : base(CommandTypes.SetCredentials) { DataType = DataTypes.Request; }
+        public SetCredentials() : base(CommandTypes.SetCredential) { DataType = DataTypes.Request; }
         public SetCredentials(byte[] data) : base(data) { XDeserialize(data.Skip(HeaderSize).ToArray()); }
 
         protected override byte[] MapToStruct()

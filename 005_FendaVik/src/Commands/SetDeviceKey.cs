@@ -42,7 +42,7 @@ namespace FendaVik.Commands
         {
             try
             {
-                DevicekeyStruct keyStruct = new DevicekeyStruct();
+                object keyStruct = DataType == DataTypes.Response ? (object)new DevicekeyStructReply() : new DevicekeyStruct();
                 int recieveLen = Marshal.SizeOf(keyStruct);
 
                 if (data.Length < recieveLen)
@@ -56,11 +56,12 @@ namespace FendaVik.Commands
                     recieveData[i] = data[i];
                 }
 
-                object obj = keyStruct;
-                Deserialize(ref recieveData, recieveData.Length, keyStruct.GetType(), ref obj);
-                keyStruct = (DevicekeyStruct)obj;
+                Deserialize(ref recieveData, recieveData.Length, keyStruct.GetType(), ref keyStruct);
 
-                MapToAttributs(keyStruct);
+                if (keyStruct is DevicekeyStructReply reply)
+                    MapToAttributs(reply);
+                else
+                    MapToAttributs((DevicekeyStruct)keyStruct);
             }
             catch (Exception ex)
             {

@@ -15,7 +15,7 @@ namespace FendaVik.Commands
         /// Initializes a new instance of the <see cref="SetIOCBInputConfig"/> class.
         /// </summary>
         public SetIOCBInputConfig()
-           : base(CommandTypes.SetIOCBInputProperties)
+           : base(CommandTypes.SetIOCBInputConfig)
         {
             this.DataType = DataTypes.Request;
         }

@@ -15,7 +15,7 @@ namespace FendaVik.Commands
         /// Initializes a new instance of the <see cref="SetInputConfig"/> class.
         /// </summary>
         public SetInputConfig()
-           : base(CommandTypes.SetInputProperties)
+           : base(CommandTypes.SetInputConfig)
         {
             this.DataType = DataTypes.Request;
         }

@@ -68,8 +68,28 @@ namespace FendaVik.Commands
 
         protected override byte[] MapToStruct()
         {
+            if (this.DataType == DataTypes.Request)
+            {
+                var request = new NetworkConfigStruct
+                {
+                    MAC = this.MAC.GetAddressBytes(),
+                    IPAddress = ToPanelOrder(this.IPAddress),
+                    SubnetMask = ToPanelOrder(this.SubnetMask),
+                    DefaultGateway = ToPanelOrder(this.DefaultGateway),
+                    PrimaryDNS = ToPanelOrder(this.PrimaryDNS),
+                    SecondaryDNS = ToPanelOrder(this.SecondaryDNS),
+                    IsDHCP = this.IsDHCP
+                };
+
+                return this.Serialize(request, Marshal.SizeOf(request));
+            }
 
             return new byte[0];
+        }
+
+        private static byte[] ToPanelOrder(IPAddress address)
+        {
+            return BitConverter.IsLittleEndian ? address.GetAddressBytes().Reverse().ToArray() : address.GetAddressBytes();
         }
        
 
@@ -79,7 +99,7 @@ namespace FendaVik.Commands
             try
             {
 
-                NetworkConfigStruct networkStruct = new NetworkConfigStruct();
+                object networkStruct = this.DataType == DataTypes.Response ? (object)new NetworkConfigStructReply() : new NetworkConfigStruct();
                 int structLength = Marshal.SizeOf(networkStruct);
                 if (data.Length < structLength)
                     return false;
@@ -88,10 +108,11 @@ namespace FendaVik.Commands
                 for (int item = 0; item < structLength; item++)
                     packet[item] = data[item];
                
-                object boxedStruct = networkStruct;
-                CommandBase.Deserialize(ref packet, packet.Length, networkStruct.GetType(), ref boxedStruct);
-                networkStruct = (NetworkConfigStruct)boxedStruct;
-                MapToAttributs(networkStruct);
+                CommandBase.Deserialize(ref packet, packet.Length, networkStruct.GetType(), ref networkStruct);
+                if (networkStruct is NetworkConfigStructReply reply)
+                    MapToAttributs(reply);
+                else
+                    MapToAttributs((NetworkConfigStruct)networkStruct);
             }
             catch (Exception ex)
             {

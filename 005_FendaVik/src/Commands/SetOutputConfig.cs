@@ -16,7 +16,7 @@ namespace FendaVik.Commands
         /// Initializes a new instance of the <see cref="SetOutputConfig"/> class.
         /// </summary>
         public SetOutputConfig()
-           : base(CommandTypes.SetOutputProperties)
+           : base(CommandTypes.SetOutputConfig)
         {
             this.DataType = DataTypes.Request;
         }

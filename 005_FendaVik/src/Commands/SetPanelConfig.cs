@@ -17,7 +17,7 @@ namespace FendaVik.Commands
         /// Initializes a new instance of the <see cref="SetPanelConfig"/> class.
         /// </summary>
         public SetPanelConfig()
-           : base(CommandTypes.SetPanelProperties)
+           : base(CommandTypes.SetPanelConfig)
         {
             this.DataType = DataTypes.Request;
         }

@@ -136,6 +136,7 @@ namespace FendaVik.Commands
         private void MapToAttributs(TransactionStructResponse transStruct)
         {
             this.NumberOfTransactions = transStruct.NumberOfTransactions;
+            this.SerialNumber = BitConverter.ToUInt32(transStruct.SerialNumber, 0);
         }
 
         public override String ToString()

@@ -9,7 +9,7 @@ namespace FendaVik.Enums
         Standard26Bit=0x01,
         HIDH10304=0x02,
         HIDH10302=0x04,
-        Keyscan36Bit=0x08,
+        Valvivio36Bit=0x08,
         MIFARECSN32Bit=0x10,
         MIFAREReverseCSN32Bit=0x20,
         MIFARECSN40Bit=0x40,

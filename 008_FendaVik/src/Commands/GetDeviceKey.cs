@@ -21,7 +21,7 @@ namespace FendaVik.Commands
             public byte TimeDuration;
         }
 
-        public GetDeviceKey() : base(CommandTypes.DeviceKey)
+        public GetDeviceKey() : base(CommandTypes.GetDeviceKey)
         {
             DataType = DataTypes.Request;
         }

@@ -35,7 +35,7 @@ namespace FendaVik.Commands
             public bool IsDHCP;
         }
 
-        public GetNetworkConfig() : base(CommandTypes.NetworkConfig)
+        public GetNetworkConfig() : base(CommandTypes.GetNetworkConfig)
         {
             DataType = DataTypes.Request;
         }

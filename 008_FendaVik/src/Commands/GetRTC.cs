@@ -26,7 +26,7 @@ namespace FendaVik.Commands
             public Int32 TimeStamp;
         }
 
-        public GetRTC() : base(FendaVik.Enums.CommandTypes.RTC)
+        public GetRTC() : base(FendaVik.Enums.CommandTypes.GetRTC)
         {
             DataType = FendaVik.Enums.DataTypes.Response;
         }
@@ -100,7 +100,17 @@ namespace FendaVik.Commands
 
         private void MapToAttributs(RTCStruct rtcStruct)
         {
+            IsForceUpdate = Convert.ToBoolean(rtcStruct.IsForceUpdate);
+            OffSetPlusMinus = rtcStruct.OffSetPlusMinus;
+            OffsetHr = rtcStruct.OffsetHr;
+            OffsetMin = rtcStruct.OffsetMin;
 
+            Int64 unixTimeStamp = rtcStruct.TimeStamp;
+            if (OffSetPlusMinus == 0)
+                unixTimeStamp -= (int)new TimeSpan(OffsetHr, OffsetMin, 0).TotalSeconds;
+            else
+                unixTimeStamp += (int)new TimeSpan(OffsetHr, OffsetMin, 0).TotalSeconds;
+            TimeStamp = DateTimeOffset.FromUnixTimeSeconds(unixTimeStamp).UtcDateTime;
         }
 
         public override string ToString()

@@ -17,7 +17,7 @@ namespace FendaVik.Commands
             public uint SequenseNumber;
         }
 
-        public GetTransaction() : base(CommandTypes.Transaction)
+        public GetTransaction() : base(CommandTypes.GetTransaction)
         {
             DataType = DataTypes.Request;
         }
@@ -35,6 +35,17 @@ namespace FendaVik.Commands
 
         protected override byte[] MapToStruct()
         {
+            if (DataType == DataTypes.Request)
+            {
+                var temp = new TransactionStructRequest()
+                {
+                    NumberToSend = NumberToSend,
+                    SequenseNumber = SequenseNumber
+                };
+
+                return Serialize(temp, Marshal.SizeOf(temp));
+            }
+
             return new byte[0];
         }
 

@@ -19,7 +19,7 @@ namespace FendaVik.Commands
         /// | ----- | ---   | ---- | -------------- |
         /// |  Command Code | uint32  | 4 | Command Code  (0xD5DC)    |
         /// </summary>
-        public SetDeviceConfig() : base(CommandTypes.SetSystemConfig)
+        public SetDeviceConfig() : base(CommandTypes.SetDeviceConfig)
         {
             DataType = DataTypes.Request;
             doorConfigs = new System.Collections.Generic.List<DoorConfig>();

@@ -14,7 +14,7 @@ namespace FendaVik.Commands
         /// <summary>
         /// The request command code
         /// </summary>
-        const CommandTypes CommandCode = CommandTypes.SET_READER;
+        const CommandTypes CommandCode = CommandTypes.SetReaderConfig;
 
         #region De Structs
 
