@@ -295,7 +295,7 @@ Public Class Commands
 
         ' The DGA check wins over the panel type: an SDAC panel under a DGA parent still gets
         ' UNLOCK_DGA_UNIT.
-        Packagedata = GsAssembleDataPackage(If(p.Parent.IsDGA, Enums.OptCodes.UNLOCK_DGA_UNIT, If(p.Type = Enums.PanelType.SDAC, Enums.OptCodes.UNLOCK_SDAC_UNIT, Enums.OptCodes.UNLOCK_UNIT)), p.Serial, Password)
+        Packagedata = GsAssembleDataPackage(If(p.Parent.IsDGA, Enums.OptCodes.DGA_GO_ONLINE, If(p.Type = Enums.PanelType.SDAC, Enums.OptCodes.Go_ONLINE_LOW, Enums.OptCodes.GO_ONLINE)), p.Serial, Password)
         ' Pending package state is cleared after assembly and before the send.
         CancelPackage()
 
@@ -377,7 +377,7 @@ Public Class Commands
 
             Dim spad As String = PadN(sTrim, 7)
 
-            [sByte] = spad & chrETX
+            [sByte] = spad & Chr(Enums.PackageCodes.ETX)
             CreatePackage(34, 1288, 0, 8, sParBuff, [sByte], Panel_ID, Site_ID)
 
             ' Types 3, 10 and 12 take only the password.
@@ -2014,7 +2014,7 @@ Public Class Commands
                 ' For example, values 5, 16, 0 become 5, 16, 16, 0, with length 4 and checksum 37.
                 Select Case Nbval
                     Case 0
-                        SendPkg = SendPkg & chrNUL
+                        SendPkg = SendPkg & vbNullChar
                         PkgChkSum = PkgChkSum + 0
                         PKgLen = PKgLen + 1
                     Case 1 To 254
@@ -2063,7 +2063,7 @@ Public Class Commands
                 ' counted twice in both length and checksum.
                 Select Case Nbval
                     Case 0
-                        SPkg = SPkg & chrNUL
+                        SPkg = SPkg & vbNullChar
                         PkgChkSum = PkgChkSum + 0
                         PKgLen = PKgLen + 1
                     Case 1 To 254

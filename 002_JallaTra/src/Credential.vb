@@ -96,7 +96,7 @@ Friend Class Credential
                     End If
                 Catch ex As Exception
                     If SharedValues.Debug Then ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString(), ex.StackTrace))
-                    Commands.WriteSystemLog(panel.Site_ID.ToString(), LogEvents.EventTypes.Puck, "Error gathering Credential Info " & Environment.NewLine & ex.ToString() & Environment.NewLine & ex.Message)
+                    Commands.WriteSystemLog(panel.Site_ID.ToString(), 7, "Error gathering Credential Info " & Environment.NewLine & ex.ToString() & Environment.NewLine & ex.Message)
                 End Try
             Next
         Catch ex As Exception
@@ -869,7 +869,7 @@ Friend Class Credential
     Public Shared Sub SetCardUploadStatus(ByVal thisstatus As String, ByVal thiscardid As String, ByVal Site_ID As Guid, ByVal Panel_ID As Guid)
         ' The ByRef arguments are only passed through. Their values after the call are not used
         ' here.
-        Dim tmpPkgtype As Integer = PackageTypes.UploadCardStatus
+        Dim tmpPkgtype As Integer = Enums.PackageType.SETPANEL_UPLOADCHANGEDCARDS
         Dim tmpevent_log_id As Long = 0
         Dim tmppanel_event_id As Long = 0
         Dim tmppanelcode As String = Nothing
@@ -916,7 +916,7 @@ Friend Class Credential
         Dim thispacket As String = String.Empty
         Select Case ACUType
             ' These controller types are read with one poll, with no version check.
-            Case ControllerTypes.Type2000R, ControllerTypes.Type8000R, 12 To 14
+            Case Enums.PanelType.Type2000R, Enums.PanelType.Type8000R, 12 To 14
                 If Status.PollPanelTypeStatus(SerialNumber, tmpstr, 32848, 1, 0, thispacket) Then
                     Dim thisbytestatus As String = Utils.LongToBinary(Utils.AscB(thispacket), True, False)
                     If Len(thisbytestatus) > 7 Then

@@ -12,11 +12,11 @@ Partial Class DisasterRecovery
         Dim strReply As String = Nothing
         Dim strCmd As String = Nothing
 
-        WriteSystemLog(Site_ID.ToString, AuroraCommsLibLogEvents.SiteSecurity_DRHolidaysBegin, "Disaster Recovery: Retrieve Holidays")
+        WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Holidays")
 
         ' On failure the fail event is logged and nothing in the database is touched.
         If Not PollEpromStatus(SerialNumber, strCmd, &H1F00, &H100, 2, strReply) Then
-            WriteSystemLog(Site_ID.ToString, AuroraCommsLibLogEvents.SiteSecurity_DRHolidaysFail, "Disaster Recovery: Retrieve Holidays")
+            WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Holidays")
             Exit Sub
         End If
 
@@ -119,7 +119,7 @@ Partial Class DisasterRecovery
             intCount += 1
         Next
 
-        WriteSystemLog(Site_ID.ToString, AuroraCommsLibLogEvents.SiteSecurity_DRHolidaysPass, "Disaster Recovery: Retrieve Holidays")
+        WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Holidays")
 
     End Sub
 
@@ -136,10 +136,10 @@ Partial Class DisasterRecovery
 
         ' Uses the same Begin, Fail and Pass events as DRHolidays. Only the message text tells the
         ' two apart in the log.
-        WriteSystemLog(Site_ID.ToString, AuroraCommsLibLogEvents.SiteSecurity_DRHolidaysBegin, "Disaster Recovery: Retrieve Block Holidays")
+        WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Block Holidays")
 
         If Not PollEpromStatus(SerialNumber, strCmd, &H1E00, &H100, 2, strReply) Then
-            WriteSystemLog(Site_ID.ToString, AuroraCommsLibLogEvents.SiteSecurity_DRHolidaysFail, "Disaster Recovery: Retrieve Block Holidays")
+            WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Block Holidays")
             Exit Sub
         End If
 
@@ -220,7 +220,7 @@ Partial Class DisasterRecovery
             NumberOfHolidays += 1
         Next
 
-        WriteSystemLog(Site_ID.ToString, AuroraCommsLibLogEvents.SiteSecurity_DRHolidaysPass, "Disaster Recovery: Retrieve Block Holidays")
+        WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Block Holidays")
 
     End Sub
 

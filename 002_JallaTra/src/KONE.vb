@@ -92,12 +92,12 @@ Friend Class KONE
             If Not IsConnected(koneConnection) Then Exit Sub
 
             Dim header() As Byte = KoneHeader(Enums.ApplicationID.APP_ACCESS_CONTROL, Enums.MessageType.MSG_ACCESS_CONTROL)
-            Dim subheader() As Byte = KoneSubHeader1(Enums.ACMSMessageType.ACMSMSGTYPE_DISCONNECT_REQUEST)
+            Dim subheader() As Byte = KoneSubHeader1(Enums.ApplicationMessageType.DISCONNECT)
             ReDim Preserve header(header.Length + subheader.Length - 1)
             subheader.CopyTo(header, header.Length - subheader.Length)
 
             ' The two-byte payload repeats the disconnect request type.
-            Dim nT As Integer = Enums.ACMSMessageType.ACMSMSGTYPE_DISCONNECT_REQUEST
+            Dim nT As Integer = Enums.ApplicationMessageType.DISCONNECT
             Dim appmessage(1) As Byte
             Dim i As Integer = 0
             For Each bitem As Byte In BitConverter.GetBytes(CType(nT, UInt16))
@@ -425,7 +425,7 @@ Friend Class KONE
     Friend Shared Function Open_DOPCOP(ByVal Cred_ID As Guid, ByVal p As Panel) As Byte()
         Dim idx As Integer = 0
         Dim header() As Byte = KoneHeader(Enums.ApplicationID.APP_ACCESS_CONTROL, Enums.MessageType.MSG_ACCESS_CONTROL)
-        Dim subheader() As Byte = KoneSubHeader1(If(p.SubType = 1, Enums.ACMSMessageType.ACMSMSGTYPE_OPEN_DOP_REQUEST, Enums.ACMSMessageType.ACMSMSGTYPE_OPEN_COP_REQUEST))
+        Dim subheader() As Byte = KoneSubHeader1(If(p.SubType = 1, Enums.ApplicationMessageType.OPEN_DOP, Enums.ApplicationMessageType.OPEN_COP))
         ReDim Preserve header(header.Length + subheader.Length - 1)
         subheader.CopyTo(header, header.Length - subheader.Length)
 
@@ -563,7 +563,7 @@ Friend Class KONE
 
         Dim idx As Integer = 0
         Dim header() As Byte = KoneHeader(Enums.ApplicationID.APP_ACCESS_CONTROL, Enums.MessageType.MSG_ACCESS_CONTROL)
-        Dim subheader() As Byte = KoneSubHeader1(Enums.ACMSMessageType.ACMSMSGTYPE_OPEN_DOP_REQUEST)
+        Dim subheader() As Byte = KoneSubHeader1(Enums.ApplicationMessageType.OPEN_DOP)
         ReDim Preserve header(header.Length + subheader.Length - 1)
         subheader.CopyTo(header, header.Length - subheader.Length)
 
@@ -648,7 +648,7 @@ Friend Class KONE
     Friend Shared Function Dop_Message(ByVal p As Panel) As Byte()
         Dim idx As Integer = 0
         Dim header() As Byte = KoneHeader(Enums.ApplicationID.APP_ACCESS_CONTROL, Enums.MessageType.MSG_ACCESS_CONTROL)
-        Dim subheader() As Byte = KoneSubHeader1(Enums.ACMSMessageType.ACMSMSGTYPE_DROP_MSG)
+        Dim subheader() As Byte = KoneSubHeader1(Enums.ApplicationMessageType.DOP_MESSAGE)
         ReDim Preserve header(header.Length + subheader.Length - 1)
         subheader.CopyTo(header, header.Length - subheader.Length)
 
@@ -699,7 +699,7 @@ Friend Class KONE
     Friend Shared Function Open_DOP_CallType(ByVal Cred_ID As Guid, ByVal p As Panel) As Byte()
         Dim idx As Integer = 0
         Dim header() As Byte = KoneHeader(Enums.ApplicationID.APP_ACCESS_CONTROL, Enums.MessageType.MSG_ACCESS_CONTROL)
-        Dim subheader() As Byte = KoneSubHeader1(Enums.ACMSMessageType.ACMSMSGTYPE_OPEN_DOP_CALL_REQUEST)
+        Dim subheader() As Byte = KoneSubHeader1(Enums.ApplicationMessageType.OPEN_DOP_WITH_CALL_TYPES)
         ReDim Preserve header(header.Length + subheader.Length - 1)
         subheader.CopyTo(header, header.Length - subheader.Length)
 
@@ -783,7 +783,7 @@ Friend Class KONE
     ''' </summary>
     Friend Shared Function Global_Mask(ByVal Site_ID As Guid, ByVal MaskType As Enums.MaskType, ByVal state As Enums.State) As Byte()
         Dim header() As Byte = KoneHeader(Enums.ApplicationID.APP_ACCESS_CONTROL, Enums.MessageType.MSG_ACCESS_CONTROL)
-        Dim subheader() As Byte = KoneSubHeader1(If(MaskType = Enums.MaskType.Source, Enums.ACMSMessageType.ACMSMSGTYPE_SET_DEFAULT_SOURCE_MASK, Enums.ACMSMessageType.ACMSMSGTYPE_SET_DEFAULT_DESTINATION_MASK))
+        Dim subheader() As Byte = KoneSubHeader1(If(MaskType = Enums.MaskType.DOP, Enums.ApplicationMessageType.DOP_GLOBAL_DEFAULT_MASK, Enums.ApplicationMessageType.COP_GLOBAL_DEFAULT_MASK))
         ReDim Preserve header(header.Length + subheader.Length - 1)
         subheader.CopyTo(header, header.Length - subheader.Length)
 
@@ -851,7 +851,7 @@ Friend Class KONE
             End If
             m_strFloor &= String.Format("  Destination Rear: {0} ", If(row("Destination_Rear"), "True", "False"))
 
-            If MaskType = Enums.MaskType.Source Then
+            If MaskType = Enums.MaskType.DOP Then
                 If row("Source_Front") Then
                     m = m Or &H8
                 End If
@@ -1022,7 +1022,7 @@ Friend Class KONE
 
         ' Uses the destination call application and message type rather than access control.
         Dim header() As Byte = KoneHeader(Enums.ApplicationID.APP_DESTINATION_CALL, Enums.MessageType.MSG_DESTINATION_CALL)
-        Dim subheader() As Byte = KoneSubHeader1(Enums.ACMSMessageType.ACMSMSGTYPE_DESTINATION_CALL_REQUEST)
+        Dim subheader() As Byte = KoneSubHeader1(Enums.ApplicationMessageTypeRCGIF.DESTINATION_CALL)
         ReDim Preserve header(header.Length + subheader.Length - 1)
         subheader.CopyTo(header, header.Length - subheader.Length)
 
@@ -1089,7 +1089,7 @@ Friend Class KONE
 
     Friend Shared Function Tansportation_Message(ByVal passenger_id As Guid, ByVal p As Panel) As Byte()
         Dim header() As Byte = KoneHeader(Enums.ApplicationID.APP_DESTINATION_CALL, Enums.MessageType.MSG_DESTINATION_CALL)
-        Dim subheader() As Byte = KoneSubHeader1(Enums.ACMSMessageType.ACMSMSGTYPE_ARRIVAL_AT_DESTINATION_REQUEST)
+        Dim subheader() As Byte = KoneSubHeader1(Enums.ApplicationMessageTypeRCGIF.YOUR_TRANSPORTATION)
 
         ReDim Preserve header(header.Length + subheader.Length - 1)
         subheader.CopyTo(header, header.Length - subheader.Length)
@@ -1503,13 +1503,13 @@ Friend Class KONE
                                             p.PortSpeed = 0
                                         Case 1
 
-                                            p.PortSpeed = Enums.enumSpeed.baud19200
+                                            p.PortSpeed = 1
                                     End Select
                                 Else
                                     p.PortSpeed = 0
                                 End If
 
-                                p.ConnectionType = Enums.CommsType.CommOnNetwork
+                                p.ConnectionType = Enums.ConnectionType.NIC
                                 p.Port = CType(result("CommsPort"), Integer)
                                 If Not IsDBNull(result("CommsIPAddress")) Then
                                     p.IP = CType(result("CommsIPAddress"), String)

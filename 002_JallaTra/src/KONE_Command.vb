@@ -852,7 +852,7 @@ Inherits TKECommandBase
         ' The procedure must return Number, DF and DR columns. DF and DR are read as Booleans, so
         ' each must convert to True or False.
         Using cmd As DbCommand = DAL.Common.GetNewCommand("sp_GetKONEAccess")
-            cmd.CommandType = CommandType.StoredProcedure
+            cmd.CommandType = Data.CommandType.StoredProcedure
             cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, p.Site_ID))
             cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Cred_ID", DAL.DbDataType.UniqueIdentifier, 16, Cred_ID))
             cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, p.ID))

@@ -138,9 +138,9 @@ Public Class MainLoop
     Public Shared Sub StopComms()
         Try
 
-            If CommsObj.Type = CommsType.Reverse Then
+            If CommsObj?.Type = CommsType.Reverse Then
                 ErrorManagement.LogInfo("Valvivio Aurora Reverse Communications Stopped")
-            ElseIf CommsObj.Type = CommsType.VirtualElevator Then
+            ElseIf CommsObj?.Type = CommsType.VirtualElevator Then
                 ErrorManagement.LogInfo("Valvivio Aurora Virtual Elevator Communications Stopped")
             Else
                 ErrorManagement.LogInfo("Valvivio BrivoNo Stopped")

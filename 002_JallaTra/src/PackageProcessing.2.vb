@@ -13,9 +13,9 @@ Partial Friend Class PackageProcessing
     ''' </summary>
     Private Shared Function GetPackageType(ByVal RequestedAction As Long, ByVal MemoryLocation As String) As Object
         Select Case RequestedAction
-            Case MessageTypes.DOOR_LOCK
+            Case Enums.PackageType.DOOR_LOCK
                 Return "Door Lock"
-            Case MessageTypes.DOOR_UNLOCK
+            Case Enums.PackageType.DOOR_UNLOCK
                 Select Case MemoryLocation
                     ' This is a text range, not a numeric one. Strings are compared character by
                     ' character, so "154" also sorts between "1536" and "1616" and is labelled
@@ -24,15 +24,15 @@ Partial Friend Class PackageProcessing
                         Return "Floor Timed Unlock"
                     Case Else : Return "Door Unlock"
                 End Select
-            Case MessageTypes.DOOR_PULSE
+            Case Enums.PackageType.DOOR_PULSE
                 Return "Door Pulse"
-            Case MessageTypes.DOOR_LOCK_ALL
+            Case Enums.PackageType.DOOR_LOCK_ALL
                 Return "Door Lock All"
-            Case MessageTypes.DOOR_UNLOCK_ALL
+            Case Enums.PackageType.DOOR_UNLOCK_ALL
                 Return "Door Unlock All"
-            Case MessageTypes.DOOR_STATUS
+            Case Enums.PackageType.DOOR_STATUS
                 Return "Door Status"
-            Case MessageTypes.FLOOR_OUTPUT_STATUS
+            Case Enums.PackageType.AUXOUTPUT_STATUS
                 ' This inner Select and several below have no Case Else. An unlisted address drops
                 ' out of the outer Select and is returned as the command code by the final Return.
                 Select Case MemoryLocation
@@ -41,7 +41,7 @@ Partial Friend Class PackageProcessing
                     Case "1712"
                         Return "Aux Output Status"
                 End Select
-            Case MessageTypes.TOGGLE_DEVICE
+            Case Enums.PackageType.AUXOUTPUT_UPDATESTATUS
                 Select Case MemoryLocation
                     Case "512"
                         Return "Time Zone Toggle"
@@ -54,39 +54,39 @@ Partial Friend Class PackageProcessing
                     Case "9632"
                         Return "IOCB Output Toggle"
                 End Select
-            Case MessageTypes.PANEL_CLOCK_SYNC
+            Case Enums.PackageType.SETPANEL_TIME
                 Return "Panel Clock Sync"
-            Case MessageTypes.PANEL_NAME
+            Case Enums.PackageType.SETPANEL_ACUNAME
                 Return "Panel Name"
-            Case MessageTypes.FLOOR_NAME
+            Case Enums.PackageType.SETPANEL_DOORNAMES
                 Select Case MemoryLocation
                     Case "785"
                         Return "Floor Hold Timer"
                     Case Else
                         Return "Door Name"
                 End Select
-            Case MessageTypes.INPUT_NAMES
+            Case Enums.PackageType.SETPANEL_AUXINPUTNAMES
                 Return "Input Names"
-            Case MessageTypes.REQUEST_TO_EXIT
+            Case Enums.PackageType.SETPANEL_READERNAMES
                 Select Case MemoryLocation
                     ' "2545" is also labelled RTE under ANTIPASSBACK_DUALCUSTODY, so both command
                     ' codes give the same label for this address.
                     Case "2545"
                         Return "RTE"
                 End Select
-            Case MessageTypes.LOAD_DOOR_TIMER_UNLOCK
+            Case Enums.PackageType.SETPANEL_DOORTIMER1
                 Return "Door Timer Unlock"
-            Case MessageTypes.EXPANSION_OUTPUT_NAMES
+            Case Enums.PackageType.SETPANEL_AUXOUTPUTNAMES
                 Return "Aux Output Name "
-            Case MessageTypes.DOORHELDOPEN_TIMER
+            Case Enums.PackageType.SETPANEL_DOORTIMER2
                 Return "DoorHeldOpen"
-            Case MessageTypes.DOOR_MODES
+            Case Enums.PackageType.SETPANEL_DOORTIMER3
                 Return "Door Mode"
-            Case MessageTypes.HOLIDAY
+            Case Enums.PackageType.SETPANEL_HOLIDAYS
                 Return "Holiday"
-            Case MessageTypes.INPUTS_ASSIGNED_OUTPUTS
+            Case Enums.PackageType.SETPANEL_AUXOUTPUTAUXINPUT
                 Return "Inputs Assigned Outputs"
-            Case MessageTypes.IO_RULE
+            Case Enums.PackageType.SETPANEL_AUXOUTPUTSUPINPUT
                 Select Case MemoryLocation
                     Case "2496", "11008"
                         Return "IO Rule"
@@ -99,9 +99,9 @@ Partial Friend Class PackageProcessing
                     Case "9728"
                         Return "Assign Time Zone to IOCB Output"
                 End Select
-            Case MessageTypes.DOOR_ALARMS
+            Case Enums.PackageType.SETPANEL_AUXOUTPUTDOORALARMS
                 Return "DoorAlarms"
-            Case MessageTypes.ANTIPASSBACK_DUALCUSTODY
+            Case Enums.PackageType.SETPANEL_READERINFO
                 Select Case MemoryLocation
                     Case "366", "400", "2315"
                         Return "Anti-Passback"
@@ -115,7 +115,7 @@ Partial Friend Class PackageProcessing
                         Return "Dual Custody"
                 End Select
 
-            Case MessageTypes.STANDARD_OUTPUTS
+            Case Enums.PackageType.SETPANEL_AUXOUTPUTPOWERFAILURE
                 Select Case MemoryLocation
                     Case "1168"
                         Return "power fail output"
@@ -126,82 +126,82 @@ Partial Friend Class PackageProcessing
                     Case "1171"
                         Return "power fail time"
                 End Select
-            Case MessageTypes.CHANGE_READER_MODE
+            Case Enums.PackageType.SETPANEL_SETREADERACCESSMODES
                 Return "Change Reader Mode"
-            Case MessageTypes.SYSTEM
+            Case Enums.PackageType.SETPANEL_NEWPASSWORD
                 Select Case MemoryLocation
                     Case "1288"
                         Return "Password"
                     Case "246"
                         Return "Update All Users"
                 End Select
-            Case MessageTypes.INPUT_STATUS
+            Case Enums.PackageType.AI_STATUS
                 Return "Input Status "
-            Case MessageTypes.SCHEDULE_STATUS
+            Case Enums.PackageType.TZ_STATUS
                 Return "Schedule Status "
-            Case MessageTypes.LOAD_GROUP_ACCESS_LEVELS
+            Case Enums.PackageType.SETPANEL_GROUPUPDATE
                 Return "Group Access Levels "
-            Case MessageTypes.LOAD_SCHEDULE
+            Case Enums.PackageType.SETPANEL_TZ
                 Return "Schedule "
-            Case MessageTypes.ASSIGN_SCHEDULE_TO_INPUT
+            Case Enums.PackageType.SETPANEL_TZAI
                 Return "Assign Schedule To Input"
-            Case MessageTypes.ASSIGN_SCHEDULE_TO_AUX_OUTPUT
+            Case Enums.PackageType.SETPANEL_TZAO
                 Return "Assign Schedule To Aux Output "
-            Case MessageTypes.ASSIGN_SCHEDULE_TO_DOOR
+            Case Enums.PackageType.SETPANEL_TZDOORS
                 Return "Assign Schedule To Door "
-            Case MessageTypes.ASSIGN_SCHEDULE_TO_READER
+            Case Enums.PackageType.SETPANEL_TZREADERS
                 Return "Assign Schedule To Reader "
-            Case MessageTypes.SCHEDULE_TASK
+            Case Enums.PackageType.SETPANEL_ELVTZ
                 Return "Schedule"
-            Case MessageTypes.ASSIGN_SCHEDULE_TO_FLOOR
+            Case Enums.PackageType.SETPANEL_ELVTZFLOORS
                 Return "Assign Schedule To Floor "
-            Case MessageTypes.ALL_CREDENTIALS
+            Case Enums.PackageType.SETPANEL_UPLOADALLCARDS
                 Return "All Credentials"
-            Case MessageTypes.APBCREDENTIAL
+            Case Enums.PackageType.SETPANEL_UPLOADCHANGEDCARDS
                 Return "Credential"
-            Case MessageTypes.RESTANTIPASSBACK
+            Case Enums.PackageType.RESETAP_STATUS
                 Return "Rest Anti Passback"
-            Case MessageTypes.ASSIGN_SCHEDULE_TO_DOOR_TIMED_UNLOCK
+            Case Enums.PackageType.SETPANEL_TZALL
                 Return "Schedule"
-            Case MessageTypes.ASSIGN_SCHEDULE_TO_DOOR_HELD_OPEN
+            Case Enums.PackageType.SETPANEL_ELVTZALL
                 Return "Schedule"
-            Case MessageTypes.HANDICAP_DOOR_TIME_UNLOCK
+            Case Enums.PackageType.SETPANEL_DOORTIMER4
                 Return "Handicap Door Time Unlock"
-            Case MessageTypes.HANDICAP_DOOR_HELD_OPEN_TIMER
+            Case Enums.PackageType.SETPANEL_DOORTIMER5
                 Return "Handicap Door Held Open Timer "
-            Case MessageTypes.READER_MODE_STATUS
+            Case Enums.PackageType.READERACCESS_STATUS
                 Return "Reader Mode Status "
-            Case MessageTypes.DISASTER_RECOVERY
+            Case Enums.PackageType.DMA_DATA_REQUEST
                 Return "Disaster Recovery"
-            Case MessageTypes.READERDIAG
+            Case Enums.PackageType.READERDIAG_ENTRY
                 Return "Reader Diag "
-            Case MessageTypes.IOCBOUTPUT_STATUS
+            Case Enums.PackageType.IOCBOUTPUT_STATUS
                 Return "IOCBOutput Status "
-            Case MessageTypes.IOCBINPUT_STATUS
+            Case Enums.PackageType.IOCBINPUT_STATUS
                 Return "IOCBInput tatus "
-            Case MessageTypes.LOCKDOWN_STATUS
+            Case Enums.PackageType.VIEWMEMORY
                 Return "Lockdown Status "
-            Case MessageTypes.IOCBPULSE
+            Case Enums.PackageType.PULSE_IOCBOUTPUT
                 Return "IOCB Pulse "
-            Case MessageTypes.SECUREFLOOR
+            Case Enums.PackageType.ELV_FLOOR_SECURE
                 Return "Secure Floor "
-            Case MessageTypes.UNSECUREFLOOR
+            Case Enums.PackageType.ELV_FLOOR_UNSECURE
                 Return "Unsecure Floor "
-            Case MessageTypes.CARDCOUNT
+            Case Enums.PackageType.GETCARD_COUNT
                 Return "Card Count "
-            Case MessageTypes.WATCHDOG
+            Case Enums.PackageType.WatchDog
                 Return "Watch Dog"
-            Case MessageTypes.RETRIEVE_JUMPERS
+            Case Enums.PackageType.JumperSettings
                 Return "Retrieve Jumpers"
-            Case MessageTypes.MEMORY_VIEWER
+            Case Enums.PackageType.MemoryViewer
                 Return "Memory Viewer"
-            Case MessageTypes.LOCKDOWN_ON
+            Case Enums.PackageType.TOGGLE_LDON
                 Return "Lockdown On"
-            Case MessageTypes.LOCKDOWN_OFF
+            Case Enums.PackageType.TOGGLE_LDOFF
                 Return "Lockdown Off"
-            Case MessageTypes.FIRMWARE
+            Case Enums.PackageType.SETPANEL_Version
                 Return "Firmware Verson"
-            Case MessageTypes.KONESPECIFICMASK
+            Case Enums.PackageType.KONE_Specific_Connected_Mask
                 Return "KONE Specific Mask"
             Case Else
                 Return RequestedAction.ToString()

@@ -157,11 +157,11 @@ Partial Friend Class PackageProcessing
                     Dim PackageBank As Integer
 
                     ' LockUnit at DonePackage runs whether or not Unlock succeeded. Only the retry
-                    ' path in UpdateOrDeleteCard locks the unit on its own.
+                    ' path in SETPANEL_UPLOADCHANGEDCARDS locks the unit on its own.
                     If ToPanel.Unlock() Then
                         Select Case Action
 
-                            Case Enums.ServerPackageTypes.RetrieveCardCount
+                            Case Enums.PackageType.GETCARD_COUNT
                                 cmd_success = Commands.TriggerCardCount(ToPanel.Serial, ToPanel.Password)
                                 If (cmd_success) Then
                                     Dim proc_answer As String = String.Empty
@@ -187,7 +187,7 @@ Partial Friend Class PackageProcessing
                                     Status.UpdatePanelCardCount(ToPanel_ID, proc_answer)
 
                                 End If
-                            Case Enums.ServerPackageTypes.UpdateOrDeleteCard
+                            Case Enums.PackageType.SETPANEL_UPLOADCHANGEDCARDS
 
                                 ' Only "D", "U" and "N" are handled, and "D" alone means delete.
                                 ' Any other text skips this case.
@@ -342,7 +342,7 @@ Partial Friend Class PackageProcessing
                                         End If
                                     Next
                                 End If
-                            Case Enums.ServerPackageTypes.DownloadGroups
+                            Case Enums.PackageType.SETPANEL_GROUPUPDATE
                                 Dim new_panel As Boolean = False
                                 UpdateServerPackageStatus(PackageID, 30)
 
@@ -350,7 +350,7 @@ Partial Friend Class PackageProcessing
                                     ' These four panel types take the variable-length group layout
                                     ' built by CreateElevGroupPackage in 40-byte steps. Every
                                     ' other type gets eight fixed 512-byte blocks.
-                                    Case Enums.PanelType.ICWS, Enums.PanelType.CA150WLN, Enums.PanelType.CA150EVKX, Enums.PanelType.CA150EVTX
+                                    Case Enums.PanelType.CA8WLS, Enums.PanelType.CA150WLN, Enums.PanelType.CA150EVKX, Enums.PanelType.CA150EVTX
                                         new_panel = True
                                     Case Else
                                         new_panel = False
@@ -418,7 +418,7 @@ Partial Friend Class PackageProcessing
                                         Loop
                                     End If
                                 End If
-                            Case Enums.ServerPackageTypes.DownloadGroupsKX, Enums.ServerPackageTypes.DownloadTimeZones, Enums.ServerPackageTypes.DownloadTimeZones2, Enums.ServerPackageTypes.DownloadDefaultTimeZones, Enums.ServerPackageTypes.DownloadNewOnlineDefaultPackage, Enums.ServerPackageTypes.DownloadOnlinePackage
+                            Case Enums.PackageType.SETPANEL_TZ, Enums.PackageType.SETPANEL_ELVTZ, Enums.PackageType.SETPANEL_TZALL, Enums.PackageType.SETPANEL_ELVTZALL, Enums.PackageType.SETPANEL_TZALLDELETE, Enums.PackageType.SETPANEL_ELVTZALLDELETE
 
                                 ' Status 30 is written before the long upload starts. The fetch
                                 ' query selects status 30 as well as 1, so a package left at 30 by
@@ -428,7 +428,7 @@ Partial Friend Class PackageProcessing
                                 Dim DoorMode As Integer
                                 Dim FirmwareVersion As String = String.Empty
                                 ' The firmware version comes from the same 4 bytes at &HFFE9 that
-                                ' GetFirmwareVersion stores. It is read here only to choose the
+                                ' SETPANEL_Version stores. It is read here only to choose the
                                 ' holiday query.
                                 Status.PollEpromStatus(ToPanel.Serial, Package_string, &HFFE9, 4, 0, FirmwareVersion)
                                 ' Firmware 9.47 or later, or a CommsObj with IsDGA set, gets the
@@ -1350,7 +1350,7 @@ Partial Friend Class PackageProcessing
                                     If Not cmd_success Then PackagesComm.CancelPackage()
                                 End If
 
-                            Case Enums.ServerPackageTypes.ArmSystem, Enums.ServerPackageTypes.DisarmSystem, Enums.ServerPackageTypes.ArmTimeout, Enums.ServerPackageTypes.DisarmSystemForced, Enums.ServerPackageTypes.ForceArmSystem, Enums.ServerPackageTypes.ForceArmTimeout
+                            Case Enums.PackageType.Arm_Partition, Enums.PackageType.Disarm_Partition, Enums.PackageType.Arm_Area, Enums.PackageType.Disarm_Area
                                 ' A CA150EVTX panel also queues a TKE configuration command on its
                                 ' parent before the arm or disarm package is written to the panel.
                                 If (ToPanel.Type = Enums.PanelType.CA150EVTX) Then
@@ -1385,7 +1385,7 @@ Partial Friend Class PackageProcessing
                                                         cmd_success = PackagesComm.SendPackage(Package_string)
                                                         If (cmd_success) Then
                                                             Dim status_package As String = Nothing
-                                                            PackagesComm.CreatePackage(Enums.PanelCommands.ReturnPanelStatus, &H301, 0, 2, status_package, "b`", ToPanel_ID, ToPanel.Site_ID)
+                                                            PackagesComm.CreatePackage(Enums.PackageType.AUXOUTPUT_UPDATESTATUS, &H301, 0, 2, status_package, "b`", ToPanel_ID, ToPanel.Site_ID)
                                                             ' For action 1 at &H600 to &H64E, the address maps
                                                             ' to a floor number: (MemoryLocation - &H600) / 2 +
                                                             ' 1. So &H600 is floor 1, &H602 is floor 2 and &H64E
@@ -1493,13 +1493,13 @@ Partial Friend Class PackageProcessing
                                     PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, &H500, MemoryBank)
                                     cmd_success = PackagesComm.SendPackage(Package_string)
                                 End If
-                            Case Enums.ServerPackageTypes.RetrieveDoorStatus
+                            Case Enums.PackageType.DOOR_STATUS
                                 'Door Status
                                 cmd_success = Status.PollDoorStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer)
                                 If (cmd_success) Then
                                     Status.UpdateDoorStatus(ToPanel_ID, Answer)
                                 End If
-                            Case Enums.ServerPackageTypes.RetrieveDoorAccessModeStatus
+                            Case Enums.PackageType.READERACCESS_STATUS
                                 'Door Access Mode Status
                                 Answer = Nothing
                                 cmd_success = Status.PollreaderaccessStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer)
@@ -1508,7 +1508,7 @@ Partial Friend Class PackageProcessing
                                 ' below.
                                 Status.UpdateReaderMode(ToPanel_ID, Answer)
 
-                            Case Enums.ServerPackageTypes.RetrieveAuxOutputStatus
+                            Case Enums.PackageType.AUXOUTPUT_STATUS
                                 'AUX Status
                                 If (MemoryLocation = &H396) Then
                                     cmd_success = Status.PollAuxOutputStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer, ToPanel.Type)
@@ -1521,12 +1521,12 @@ Partial Friend Class PackageProcessing
                                     Answer = Answer & StatusAnswer2
                                     Status.UpdateAuxOutputStatus(ToPanel_ID, Answer)
                                 End If
-                            Case Enums.ServerPackageTypes.RetrieveIOCBStatus
+                            Case Enums.PackageType.IOCBOUTPUT_STATUS
                                 'IOCB output status
                                 cmd_success = Status.PollIOCBOutputStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer)
                                 Status.UpdateIOCBStatus(ToPanel_ID, Answer, 0, Nothing)
-                            Case Enums.ServerPackageTypes.RetrieveInputStatus, Enums.ServerPackageTypes.RetrieveLatchedInputStatus
-                                If (Action = Enums.ServerPackageTypes.RetrieveLatchedInputStatus) Then
+                            Case Enums.PackageType.AUXINPUT_STATUS, Enums.PackageType.SUPERINPUT_STATUS
+                                If (Action = Enums.PackageType.SUPERINPUT_STATUS) Then
                                     Select Case ToPanel.Type
                                         Case Enums.PanelType.CA200
 
@@ -1541,11 +1541,11 @@ Partial Friend Class PackageProcessing
 
                                     End Select
                                 End If
-                            Case Enums.ServerPackageTypes.RetrieveInputsStatus
+                            Case Enums.PackageType.AI_STATUS
                                 'Input status
-                                cmd_success = Status.PollAIStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer, ToPanel.Type)
+                                cmd_success = Status.PollSIStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer, False)
                                 Status.UpdateInputStatus(ToPanel_ID, Answer)
-                            Case Enums.ServerPackageTypes.RetrieveIOCBInputStatus
+                            Case Enums.PackageType.IOCBINPUT_STATUS
                                 Dim MalfunctionAns As String = Nothing
                                 Dim EFMAns As String = Nothing
                                 ' The system input block (&H40 bytes at &H2550) is read first. Its
@@ -1554,18 +1554,18 @@ Partial Friend Class PackageProcessing
                                 cmd_success = Status.PollSIStatus(ToPanel.Serial, MalfunctionAns, &H2550, &H40, 0, EFMAns, False)
                                 cmd_success = Status.PollIOCBInputStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer)
                                 Status.UpdateIOCBStatus(ToPanel_ID, Answer, 1, EFMAns)
-                            Case Enums.ServerPackageTypes.RetrieveSystemInputStatus
+                            Case Enums.PackageType.SI_STATUS
                                 'System Input status
                                 cmd_success = Status.PollSIStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer, False)
 
-                            Case Enums.ServerPackageTypes.RetrieveTimeZomeStatus
+                            Case Enums.PackageType.TZ_STATUS
                                 'TimeZone Status
                                 cmd_success = Status.PollTZStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer)
                                 Status.UpdateTZStatus(ToPanel_ID, Answer)
 
-                            Case Enums.ServerPackageTypes.ResetAntiPass
+                            Case Enums.PackageType.RESETAP_STATUS
                                 cmd_success = Commands.ResetAnitPass(ToPanel.Serial, Package_string)
-                            Case Enums.ServerPackageTypes.PulseOutput
+                            Case Enums.PackageType.PULSE_IOCBOUTPUT
 
                                 ' Pulse and elevator floor commands go out only if created less
                                 ' than a minute ago, with no upper limit. Older packages end as
@@ -1576,23 +1576,23 @@ Partial Friend Class PackageProcessing
                                     cmd_success = False
                                 End If
 
-                            Case Enums.ServerPackageTypes.ElevatorPowerOn
+                            Case Enums.PackageType.ELV_FLOOR_SECURE
                                 If (datecreated > Now.AddMinutes(-1)) Then
                                     cmd_success = Commands.ElevatorFloorControl(ToPanel.Serial, Package_string, MemoryAmount, True)
                                 Else
                                     cmd_success = False
                                 End If
-                            Case Enums.ServerPackageTypes.ElevatorPowerOff
+                            Case Enums.PackageType.ELV_FLOOR_UNSECURE
                                 If (datecreated > Now.AddMinutes(-1)) Then
                                     cmd_success = Commands.ElevatorFloorControl(ToPanel.Serial, Package_string, MemoryAmount, False)
                                 Else
                                     cmd_success = False
                                 End If
-                            Case Enums.ServerPackageTypes.TimeZoneOn
+                            Case Enums.PackageType.TOGGLE_TZON
                                 cmd_success = Commands.ToggleTZ(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer, CInt(ToPanel.Type), True)
-                            Case Enums.ServerPackageTypes.TimeZoneOff
+                            Case Enums.PackageType.TOGGLE_TZOFF
                                 cmd_success = Commands.ToggleTZ(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer, CInt(ToPanel.Type), False)
-                            Case Enums.ServerPackageTypes.ArmLocalDoors
+                            Case Enums.PackageType.TOGGLE_LDON
                                 cmd_success = Commands.ToggleLD(ToPanel.Serial, Package_string, True)
                                 If (cmd_success) Then
                                     Using conn As DbConnection = DAL.Common.GetNewConnection()
@@ -1604,7 +1604,7 @@ Partial Friend Class PackageProcessing
                                         End Using
                                     End Using
                                 End If
-                            Case Enums.ServerPackageTypes.DisarmLocalDoors
+                            Case Enums.PackageType.TOGGLE_LDOFF
                                 cmd_success = Commands.ToggleLD(ToPanel.Serial, Package_string, False)
                                 If (cmd_success) Then
                                     Using conn As DbConnection = DAL.Common.GetNewConnection()
@@ -1616,7 +1616,7 @@ Partial Friend Class PackageProcessing
                                         End Using
                                     End Using
                                 End If
-                            Case Enums.ServerPackageTypes.GetClock
+                            Case Enums.PackageType.SETPANEL_TIME
                                 'Clock Synchronization
                                 Dim EngDate As Date = Now
                                 Dim changedate As String = Nothing
@@ -1644,7 +1644,7 @@ Partial Friend Class PackageProcessing
                                     End If
                                 End If
                                 Select Case ToPanel.Type
-                                    Case Enums.PanelType.ICWS, Enums.PanelType.CA150WLN, Enums.PanelType.CA150EVKX, Enums.PanelType.CA150EVTX
+                                    Case Enums.PanelType.CA8WLS, Enums.PanelType.CA150WLN, Enums.PanelType.CA150EVKX, Enums.PanelType.CA150EVTX
                                         ' These four panel types keep the daylight saving dates at
                                         ' &H390. Every other type uses &H39A.
                                         PackagesComm.CreateUploadPackage(ToPanel.Serial, buff, &H390, 0)
@@ -1684,7 +1684,7 @@ Partial Friend Class PackageProcessing
                                     cmd_success = PackagesComm.SendPackage(Package_string)
                                 End If
 
-                            Case Enums.ServerPackageTypes.ClearMemoryViewer
+                            Case Enums.PackageType.MemoryViewer
 
                                 Using conn As DbConnection = DAL.Common.GetNewConnection()
                                     ' Old rows for this principal are deleted first, so the viewer
@@ -1724,10 +1724,10 @@ Partial Friend Class PackageProcessing
                             Case 62, 64, 65, 71
                                 If (Action = 62) Then
                                     ' Status 30 marks the recovery as in progress. The package
-                                    ' counts as successful whatever UpdateGroups does, because no
+                                    ' counts as successful whatever ACUDisasterRecovery does, because no
                                     ' result is checked.
                                     UpdateServerPackageStatus(PackageID, 30)
-                                    Call DisasterRecovery.UpdateGroups(ToPanel.Serial, ToPanel_ID, ToPanel.Type, MemoryAmount, ToPanel.Site_ID)
+                                    Call DisasterRecovery.ACUDisasterRecovery(ToPanel.Serial, ToPanel_ID, ToPanel.Type, MemoryAmount, ToPanel.Site_ID)
                                     cmd_success = True
                                 ElseIf (Action <> 64) Then
                                     cmd_success = Status.PollEpromStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer)
@@ -1903,7 +1903,7 @@ Partial Friend Class PackageProcessing
                                     PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                     cmd_success = PackagesComm.SendPackage(Package_string)
                                 End If
-                            Case Enums.ServerPackageTypes.RetrievePanelType
+                            Case Enums.PackageType.JumperSettings
                                 Dim J18 As String = String.Empty
                                 Dim J16 As String = String.Empty
                                 Dim J3 As String = String.Empty
@@ -1932,7 +1932,7 @@ Partial Friend Class PackageProcessing
                                 Dim J18LB As String
                                 Dim J3LB As String
                                 Select Case ToPanel.Type
-                                    Case Enums.PanelType.ICWS, Enums.PanelType.CA150WLN, Enums.PanelType.CA150EVKX, Enums.PanelType.CA150EVTX
+                                    Case Enums.PanelType.CA8WLS, Enums.PanelType.CA150WLN, Enums.PanelType.CA150EVKX, Enums.PanelType.CA150EVTX
                                         ' These addresses are kept as decimal text and converted
                                         ' with CLng when polled.
                                         J18LB = "1520"
@@ -2309,7 +2309,7 @@ Partial Friend Class PackageProcessing
                                 ' The panel-type package counts as successful whether or not the
                                 ' individual polls answered.
                                 cmd_success = True
-                            Case Enums.ServerPackageTypes.GetFirmwareVersion
+                            Case Enums.PackageType.SETPANEL_Version
                                 Status.PollEpromStatus(ToPanel.Serial, Package_string, &HFFE9, 4, 0, Answer)
                                 ' The version is stored only when more than three characters came
                                 ' back.
@@ -2327,12 +2327,12 @@ Partial Friend Class PackageProcessing
                                     cmd_success = True
                                 End If
 
-                            Case Enums.ServerPackageTypes.DisableConnectionForMaintenance
+                            Case Enums.PackageType.KONE_Specific_Connected_Mask
                                 Select Case ToPanel.SubType
                                     Case 1
                                         ' SubType 1 and 2 queue the same Specific_Mask: this
                                         ' action sends State.Connected, and
-                                        ' EnableConnectionForMaintenance below sends
+                                        ' KONE_Specific_Disconnected_Mask below sends
                                         ' State.Disconnected. Other subtypes queue nothing but
                                         ' still count as successful.
                                         ToPanel.Parent.AddToKONEMsgQueue(KONE.Specific_Mask(ToPanel, Enums.State.Connected))
@@ -2341,7 +2341,7 @@ Partial Friend Class PackageProcessing
                                 End Select
                                 cmd_success = True
 
-                            Case Enums.ServerPackageTypes.EnableConnectionForMaintenance
+                            Case Enums.PackageType.KONE_Specific_Disconnected_Mask
                                 Select Case ToPanel.SubType
                                     Case 1
                                         ToPanel.Parent.AddToKONEMsgQueue(KONE.Specific_Mask(ToPanel, Enums.State.Disconnected))
@@ -2350,7 +2350,7 @@ Partial Friend Class PackageProcessing
                                 End Select
                                 cmd_success = True
 
-                            Case Enums.ServerPackageTypes.DestinationDispatch
+                            Case Enums.PackageType.KONE_Global_Connected_Mask
                                 Select Case ToPanel.SubType
                                     Case 1
                                         ' SubType 1 queues a DOP mask and SubType 2 a COP mask.
@@ -2361,7 +2361,7 @@ Partial Friend Class PackageProcessing
                                 End Select
                                 cmd_success = True
 
-                            Case Enums.ServerPackageTypes.DisabledDestinationDispatch
+                            Case Enums.PackageType.KONE_Global_Disconnected_Mask
                                 Select Case ToPanel.SubType
                                     Case 1
                                         ToPanel.Parent.AddToKONEMsgQueue(KONE.Global_Mask(ToPanel.Site_ID, Enums.MaskType.DOP, Enums.State.Disconnected))
@@ -2369,7 +2369,7 @@ Partial Friend Class PackageProcessing
                                         ToPanel.Parent.AddToKONEMsgQueue(KONE.Global_Mask(ToPanel.Site_ID, Enums.MaskType.COP, Enums.State.Disconnected))
                                 End Select
 
-                            Case Enums.ServerPackageTypes.OpenKoneDoorDispatch
+                            Case Enums.PackageType.TKE_Register_Call
                                 If (ToPanel.Type = Enums.PanelType.CA150EVKX AndAlso ToPanel.SubType = 1) Then
                                     ' The KONE path needs MemoryLocation as Guid text and
                                     ' MemoryAmount between 0 and 65535. Convert.ToUInt16 throws
@@ -2390,7 +2390,7 @@ Partial Friend Class PackageProcessing
                                 cmd_success = True
                             ' Only CA100 and SDAC panels take this upload. Any other panel type
                             ' sends nothing.
-                            Case Enums.ServerPackageTypes.UpdateReaderSDAC
+                            Case Enums.PackageType.UpdateReaderSDAC
                                 If (ToPanel.Type = Enums.PanelType.CA100 OrElse ToPanel.Type = Enums.PanelType.SDAC) Then
                                     PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                     cmd_success = PackagesComm.SendPackage(Package_string)
@@ -2399,16 +2399,16 @@ Partial Friend Class PackageProcessing
                     End If
 DonePackage:
 
-                    ' The package statuses used here are: 10 for success (ReturnPanelStatus always
+                    ' The package statuses used here are: 10 for success (AUXOUTPUT_UPDATESTATUS always
                     ' counts as success), 1 to put the package back for the next poll, 20 for
                     ' failure.
-                    If (cmd_success Or Action = Enums.ServerPackageTypes.ReturnPanelStatus) Then
+                    If (cmd_success Or Action = Enums.PackageType.AUXOUTPUT_UPDATESTATUS) Then
                         UpdateServerPackageStatus(PackageID, 10)
                     Else
                         ' A failed card or group package without Answer_pending goes back to
                         ' status 1 and is retried on the next poll. Every other failure ends at 20
                         ' and is written to the system log with category 7.
-                        If (Action = Enums.ServerPackageTypes.UpdateOrDeleteCard Or Action = Enums.ServerPackageTypes.DownloadGroups) Then
+                        If (Action = Enums.PackageType.SETPANEL_UPLOADCHANGEDCARDS Or Action = Enums.PackageType.SETPANEL_GROUPUPDATE) Then
                             If (Answer_pending) Then
                                 UpdateServerPackageStatus(PackageID, 20)
                             Else

@@ -23,7 +23,7 @@ Friend Class PackagesComm
             c = Utils.AscB(Mid$(pkg, count, 1))
             PkgChkSum = PkgChkSum + c
             If c = 16 Then
-                pkg = Left$(pkg, count) & Chr$(16) & Mid$(pkg, count + 1)
+                pkg = Left$(pkg, count) & Chr(16) & Mid$(pkg, count + 1)
                 PkgChkSum = PkgChkSum + 16
                 NumBytes = NumBytes + 1
                 count = count + 1
@@ -49,7 +49,7 @@ Friend Class PackagesComm
         PkgSize = Len(Package)
 
         'Package Header with serial #
-        PkgHdr = Chr$(&H10) & Chr$(&H2) & SNum & Chr$(22) & ChrW(LowMemLoc) & ChrW(HighMemLoc) & ChrW(Length) & ChrW(C) & ChrW(MemBank)
+        PkgHdr = Chr(&H10) & Chr(&H2) & SNum & Chr(22) & ChrW(LowMemLoc) & ChrW(HighMemLoc) & ChrW(Length) & ChrW(C) & ChrW(MemBank)
 
         'add PKgChksum for 10, 02, serial #, 16, high and low MemLocation,  Memory Bank
         PkgChkSum = PkgChkSum + 16 + 2 + 22 + LowMemLoc + HighMemLoc + Length + C + MemBank
@@ -65,7 +65,7 @@ Friend Class PackagesComm
         y = 8
         For Z = 8 To 15 Step 1
             If Utils.AscB(Mid$(PkgHdr, y, 1)) = 16 Then
-                PkgHdr = Left$(PkgHdr, y) & Chr$(16) & Mid$(PkgHdr, y + 1)
+                PkgHdr = Left$(PkgHdr, y) & Chr(16) & Mid$(PkgHdr, y + 1)
                 PkgSize = PkgSize + 1
                 PkgChkSum = PkgChkSum + 16
                 y = y + 1
@@ -80,16 +80,16 @@ Friend Class PackagesComm
 
         'Package tail
         Dim PkgTail As String
-        PkgTail = Chr$(16) & Chr$(3) & ChrW(Length)
+        PkgTail = Chr(16) & Chr(3) & ChrW(Length)
 
         PkgChkSum = PkgChkSum + 16 + 3 + Length + C          'Add hex 10, 03, and PKg length to Pkg chksum
         If Length = 16 Then                'Length
-            PkgTail = PkgTail & Chr$(16)
+            PkgTail = PkgTail & Chr(16)
             PkgChkSum = PkgChkSum + 16
         End If
         PkgTail = PkgTail & ChrW(C)
         If C = &H10 Then
-            PkgTail = PkgTail & Chr$(16)
+            PkgTail = PkgTail & Chr(16)
             PkgChkSum = PkgChkSum + 16
         End If
 
@@ -97,9 +97,9 @@ Friend Class PackagesComm
         Low = PkgChkSum Mod 256                'Checksum
         high = (PkgChkSum \ 256) Mod 256
         PkgTail = PkgTail & ChrW(Low)
-        If Low = 16 Then PkgTail = PkgTail & Chr$(16)
+        If Low = 16 Then PkgTail = PkgTail & Chr(16)
         PkgTail = PkgTail & ChrW(high)
-        If high = 16 Then PkgTail = PkgTail & Chr$(16)
+        If high = 16 Then PkgTail = PkgTail & Chr(16)
 
         Package = PkgHdr & Package & PkgTail
 
@@ -117,7 +117,7 @@ Friend Class PackagesComm
         a = NumBytes Mod 256
         b = (NumBytes \ 256) Mod 256
 
-        Package = Chr$(&H10) & Chr$(&H2) & SNum & "I" & ChrW(LowMemLoc) & ChrW(HighMemLoc) & ChrW(a) & ChrW(b) & ChrW(Bank) & Chr$(&H10) & Chr$(&H3)
+        Package = Chr(&H10) & Chr(&H2) & SNum & "I" & ChrW(LowMemLoc) & ChrW(HighMemLoc) & ChrW(a) & ChrW(b) & ChrW(Bank) & Chr(&H10) & Chr(&H3)
         PkgChkSum = 91 + LowMemLoc + HighMemLoc + a + b + Bank + 16 + 3          '16, 3, Serial #, and Package information
         Dim PkgLen As Integer
         Dim i As Integer
@@ -131,7 +131,7 @@ Friend Class PackagesComm
         Pos = 11
         For i = 11 To 15
             If Utils.AscB(Mid$(Package, Pos, 1)) = 16 Then
-                Package = Left$(Package, Pos) & Chr$(16) & Mid$(Package, Pos + 1)
+                Package = Left$(Package, Pos) & Chr(16) & Mid$(Package, Pos + 1)
                 PkgLen = PkgLen + 1
                 PkgChkSum = PkgChkSum + 16
                 Pos = Pos + 1
@@ -145,13 +145,13 @@ Friend Class PackagesComm
         PkgChkSum = PkgChkSum + a + b          'Package length information
         Package = Package & ChrW(a)
         If a = &H10 Then
-            Package = Package & Chr$(16)
+            Package = Package & Chr(16)
             PkgChkSum = PkgChkSum + 16
         End If
 
         Package = Package & ChrW(b)
         If b = &H10 Then
-            Package = Package & Chr$(16)
+            Package = Package & Chr(16)
             PkgChkSum = PkgChkSum + 16
         End If
 
@@ -160,12 +160,12 @@ Friend Class PackagesComm
 
         Package = Package & ChrW(a)
         If a = &H10 Then
-            Package = Package & Chr$(16)
+            Package = Package & Chr(16)
         End If
 
         Package = Package & ChrW(b)
         If b = &H10 Then
-            Package = Package & Chr$(16)
+            Package = Package & Chr(16)
         End If
 
 
@@ -297,7 +297,7 @@ Friend Class PackagesComm
                         If CDbl(RecChars) = 2 Then Flag = 2 Else Flag = 0
                         bits = 2
                         chksum = 16 + 2
-                        PkgData = Chr$(&H10) & Chr$(2)
+                        PkgData = Chr(&H10) & Chr(2)
                     Case 2
                         If CDbl(RecChars) = 16 Then
                             Flag = 3                            ' Look for the 16 at the end of the package.
@@ -480,7 +480,7 @@ Friend Class PackagesComm
 
                             If OpCode <> 0 Then
                                 If OpCode = Enums.OptCodes.UPLOAD_FROM_ACU Then
-                                    If PkgData = Chr$(6) & Chr$(78) Then
+                                    If PkgData = Chr(6) & Chr(78) Then
                                         DataErr = DataErr Or &H2
                                         PkgData = vbNullString
                                         Exit Sub
@@ -617,7 +617,7 @@ Friend Class PackagesComm
         high = (PKgLen \ 256) Mod 256
 
         'Package Header with serial #
-        PkgHdr = Chr$(&H10) & Chr$(&H2) & SNum & Chr$(22) & ChrW(LowMemLoc) & ChrW(HighMemLoc) & ChrW(Low) & ChrW(high) & Chr$(&H3)
+        PkgHdr = Chr(&H10) & Chr(&H2) & SNum & Chr(22) & ChrW(LowMemLoc) & ChrW(HighMemLoc) & ChrW(Low) & ChrW(high) & Chr(&H3)
 
         'add Pkgchksum for 10, 02, serial #, Memory Location, and 16
         ChkSum = ChkSum + 16 + 2 + 22 + LowMemLoc + HighMemLoc + Low + high + 3
@@ -634,7 +634,7 @@ Friend Class PackagesComm
         x = 11
         For i = 11 To 15 Step 1
             If Utils.AscB(Mid$(PkgHdr, x, 1)) = 16 Then
-                PkgHdr = Left$(PkgHdr, x) & Chr$(16) & Mid$(PkgHdr, x + 1)
+                PkgHdr = Left$(PkgHdr, x) & Chr(16) & Mid$(PkgHdr, x + 1)
                 PKgLen = PKgLen + 1
                 ChkSum = ChkSum + 16
                 x = x + 1
@@ -650,24 +650,24 @@ Friend Class PackagesComm
         ChkSum = ChkSum + 16 + 3 + Low + high                                     'Add Pkglength and Pkgheader to Pkgchksum+
         Dim PkgTail As String
         PkgTail = String.Empty
-        PkgTail = Chr$(&H10) & Chr$(&H3) & ChrW(Low)
+        PkgTail = Chr(&H10) & Chr(&H3) & ChrW(Low)
 
         If Low = &H10 Then
-            PkgTail = PkgTail & Chr$(16)
+            PkgTail = PkgTail & Chr(16)
             ChkSum = ChkSum + 16
         End If
         PkgTail = PkgTail & ChrW(high)
         If high = &H10 Then
-            PkgTail = PkgTail & Chr$(16)
+            PkgTail = PkgTail & Chr(16)
             ChkSum = ChkSum + 16
         End If
 
         Low = ChkSum Mod 256                               'Checksum
         high = (ChkSum \ 256) Mod 256
         PkgTail = PkgTail & ChrW(Low)
-        If Low = &H10 Then PkgTail = PkgTail & Chr$(16)
+        If Low = &H10 Then PkgTail = PkgTail & Chr(16)
         PkgTail = PkgTail & ChrW(high)
-        If high = &H10 Then PkgTail = PkgTail & Chr$(16)
+        If high = &H10 Then PkgTail = PkgTail & Chr(16)
 
         Package = PkgHdr & Package & PkgTail
 
@@ -771,7 +771,7 @@ Friend Class PackagesComm
         '	Add in the password an RUB entry for opcodes that require a password
 
         If piOpCode = Enums.OptCodes.GO_ONLINE OrElse piOpCode = Enums.OptCodes.GO_ONLINEKEPP OrElse piOpCode = Enums.OptCodes.DGA_GO_ONLINE OrElse piOpCode = Enums.OptCodes.Go_ONLINE_LOW Then
-            psPWord = Utils.PadN(RTrim(psPWord) + Chr$(&HD), 7)     'Pad on the ending RUB
+            psPWord = Utils.PadN(RTrim(psPWord) + Chr(&HD), 7)     'Pad on the ending RUB
             'make sure that any imbedded 10h values are doubled when
             'added to the data package. Also build the checksum value
             liPwPos = 0
@@ -819,7 +819,7 @@ Friend Class PackagesComm
 
         lsDLChrW = ChrW(liLowChkSum)
         If liLowChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -827,7 +827,7 @@ Friend Class PackagesComm
 
         lsDLChrW = lsDLChrW & ChrW(liHighChkSum)
         If liHighChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -841,9 +841,9 @@ Friend Class PackagesComm
         '	found within the checksum itself.
 
         lsDLChrW = lsDLChrW & ChrW(liLoChkSum)
-        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
         lsDLChrW = lsDLChrW & ChrW(liHiChkSum)
-        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
 
 
         'an assembled data package example:  DLE, STX, $30db15<*,
@@ -858,7 +858,7 @@ Friend Class PackagesComm
 
         '	Now put it all together and ship it out.
 
-        GsAssembleDataPackage = Chr$(&H10) & Chr$(&H2) & lsSNum & ChrW(piOpCode) & psPWord & Chr$(&H10) & Chr$(&H3) & lsDLChrW
+        GsAssembleDataPackage = Chr(&H10) & Chr(&H2) & lsSNum & ChrW(piOpCode) & psPWord & Chr(&H10) & Chr(&H3) & lsDLChrW
 
     End Function
 
@@ -917,7 +917,7 @@ Friend Class PackagesComm
 
         lsDLChrW = ChrW(liLowChkSum)
         If liLowChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -925,7 +925,7 @@ Friend Class PackagesComm
 
         lsDLChrW = lsDLChrW & ChrW(liHighChkSum)
         If liHighChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -939,9 +939,9 @@ Friend Class PackagesComm
         '	found within the checksum itself.
 
         lsDLChrW = lsDLChrW & ChrW(liLoChkSum)
-        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
         lsDLChrW = lsDLChrW & ChrW(liHiChkSum)
-        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
 
 
         'an assembled data package example:  DLE, STX, $30db15<*,
@@ -959,9 +959,9 @@ Friend Class PackagesComm
         If LockDownState = True Then
 
 
-            gsAssembleDataPackageToggleLD = Chr$(&H10) & Chr$(&H2) & lsSNum & ChrW(piOpCode) & ChrW(Lock) & LSPW & Chr$(&H10) & Chr$(&H3) & lsDLChrW
+            gsAssembleDataPackageToggleLD = Chr(&H10) & Chr(&H2) & lsSNum & ChrW(piOpCode) & ChrW(Lock) & LSPW & Chr(&H10) & Chr(&H3) & lsDLChrW
         Else
-            gsAssembleDataPackageToggleLD = Chr$(&H10) & Chr$(&H2) & lsSNum & ChrW(piOpCode) & ChrW(Unlock) & LSPW & Chr$(&H10) & Chr$(&H3) & lsDLChrW
+            gsAssembleDataPackageToggleLD = Chr(&H10) & Chr(&H2) & lsSNum & ChrW(piOpCode) & ChrW(Unlock) & LSPW & Chr(&H10) & Chr(&H3) & lsDLChrW
         End If
     End Function
 
@@ -1033,7 +1033,7 @@ Friend Class PackagesComm
 
         lsDLChrW = ChrW(liLowChkSum)
         If liLowChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1041,7 +1041,7 @@ Friend Class PackagesComm
 
         lsDLChrW = lsDLChrW & ChrW(liHighChkSum)
         If liHighChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1055,9 +1055,9 @@ Friend Class PackagesComm
         '	found within the checksum itself.
 
         lsDLChrW = lsDLChrW & ChrW(liLoChkSum)
-        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
         lsDLChrW = lsDLChrW & ChrW(liHiChkSum)
-        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
 
 
         'an assembled data package example:  DLE, STX, $30db15<*,
@@ -1074,7 +1074,7 @@ Friend Class PackagesComm
 
 
 
-        gsAssembleDataPackageSyncClock = Chr$(&H10) & Chr$(&H2) & lsSNum & ChrW(piOpCode) & SyncDateTime & LSPD & Chr$(&H10) & Chr$(&H3) & lsDLChrW
+        gsAssembleDataPackageSyncClock = Chr(&H10) & Chr(&H2) & lsSNum & ChrW(piOpCode) & SyncDateTime & LSPD & Chr(&H10) & Chr(&H3) & lsDLChrW
 
 
 
@@ -1151,7 +1151,7 @@ Friend Class PackagesComm
         laDL = Nothing
 
         If liLowChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1159,7 +1159,7 @@ Friend Class PackagesComm
 
         lsDLChrW = lsDLChrW & ChrW(liHighChkSum)
         If liHighChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1173,9 +1173,9 @@ Friend Class PackagesComm
         '	found within the checksum itself.
 
         lsDLChrW = lsDLChrW & ChrW(liLoChkSum)
-        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
         lsDLChrW = lsDLChrW & ChrW(liHiChkSum)
-        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
 
 
         'an assembled data package example:  DLE, STX, $30db15<*,
@@ -1194,18 +1194,18 @@ Friend Class PackagesComm
             Sixteen = &H10
 
             If FloorSecured = True Then
-                gsAssembleDataPackageElvFloorControl = Chr$(16) + Chr$(2) + lsSNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & Chr(0) & laDL & Chr$(16) & Chr$(3) & lsDLChrW
+                gsAssembleDataPackageElvFloorControl = Chr(16) + Chr(2) + lsSNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & Chr(0) & laDL & Chr(16) & Chr(3) & lsDLChrW
             Else
-                gsAssembleDataPackageElvFloorControl = Chr$(16) + Chr$(2) + lsSNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & ChrW(128) & laDL & Chr$(16) & Chr$(3) & lsDLChrW
+                gsAssembleDataPackageElvFloorControl = Chr(16) + Chr(2) + lsSNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & ChrW(128) & laDL & Chr(16) & Chr(3) & lsDLChrW
             End If
 
 
         Else
 
             If FloorSecured = True Then
-                gsAssembleDataPackageElvFloorControl = Chr$(16) + Chr$(2) + lsSNum + ChrW(piOpCode) & ChrW(FloorNumber) & Chr(0) & laDL & Chr$(16) & Chr$(3) & lsDLChrW
+                gsAssembleDataPackageElvFloorControl = Chr(16) + Chr(2) + lsSNum + ChrW(piOpCode) & ChrW(FloorNumber) & Chr(0) & laDL & Chr(16) & Chr(3) & lsDLChrW
             Else
-                gsAssembleDataPackageElvFloorControl = Chr$(16) + Chr$(2) + lsSNum + ChrW(piOpCode) & ChrW(FloorNumber) & ChrW(128) & laDL & Chr$(16) & Chr$(3) & lsDLChrW
+                gsAssembleDataPackageElvFloorControl = Chr(16) + Chr(2) + lsSNum + ChrW(piOpCode) & ChrW(FloorNumber) & ChrW(128) & laDL & Chr(16) & Chr(3) & lsDLChrW
             End If
 
         End If
@@ -1285,7 +1285,7 @@ Friend Class PackagesComm
         laDL = Nothing
 
         If liLowChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1293,7 +1293,7 @@ Friend Class PackagesComm
 
         lsDLChrW = lsDLChrW & ChrW(liHighChkSum)
         If liHighChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1305,9 +1305,9 @@ Friend Class PackagesComm
         '	found within the checksum itself.
 
         lsDLChrW = lsDLChrW & ChrW(liLoChkSum)
-        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
         lsDLChrW = lsDLChrW & ChrW(liHiChkSum)
-        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
 
 
         'an assembled data package example:  DLE, STX, $30db15<*,
@@ -1326,18 +1326,18 @@ Friend Class PackagesComm
             Sixteen = &H10
 
             If TimeZoneState = True Then
-                gsAssembleDataPackageToggleTZ = Chr$(16) + Chr$(2) + psSiteNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & ChrW(on1) & laDL & Chr$(16) & Chr$(3) & lsDLChrW
+                gsAssembleDataPackageToggleTZ = Chr(16) + Chr(2) + psSiteNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & ChrW(on1) & laDL & Chr(16) & Chr(3) & lsDLChrW
             Else
-                gsAssembleDataPackageToggleTZ = Chr$(16) + Chr$(2) + psSiteNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & ChrW(off1) & laDL & Chr$(16) & Chr$(3) & lsDLChrW
+                gsAssembleDataPackageToggleTZ = Chr(16) + Chr(2) + psSiteNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & ChrW(off1) & laDL & Chr(16) & Chr(3) & lsDLChrW
             End If
 
 
         Else
 
             If TimeZoneState = True Then
-                gsAssembleDataPackageToggleTZ = Chr$(16) + Chr$(2) + psSiteNum + ChrW(piOpCode) & ChrW(TimeZoneNum) & ChrW(on1) & laDL & Chr$(16) & Chr$(3) & lsDLChrW
+                gsAssembleDataPackageToggleTZ = Chr(16) + Chr(2) + psSiteNum + ChrW(piOpCode) & ChrW(TimeZoneNum) & ChrW(on1) & laDL & Chr(16) & Chr(3) & lsDLChrW
             Else
-                gsAssembleDataPackageToggleTZ = Chr$(16) + Chr$(2) + psSiteNum + ChrW(piOpCode) & ChrW(TimeZoneNum) & ChrW(off1) & laDL & Chr$(16) & Chr$(3) & lsDLChrW
+                gsAssembleDataPackageToggleTZ = Chr(16) + Chr(2) + psSiteNum + ChrW(piOpCode) & ChrW(TimeZoneNum) & ChrW(off1) & laDL & Chr(16) & Chr(3) & lsDLChrW
             End If
 
         End If
@@ -1401,7 +1401,7 @@ Friend Class PackagesComm
 
         piDLChrW = ChrW(piLowChkSum)
         If piLowChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            piDLChrW = piDLChrW & Chr$(&H10)
+            piDLChrW = piDLChrW & Chr(&H10)
             piChkSum = piChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1409,7 +1409,7 @@ Friend Class PackagesComm
 
         piDLChrW = piDLChrW & ChrW(piHighChkSum)
         If piHighChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            piDLChrW = piDLChrW & Chr$(&H10)
+            piDLChrW = piDLChrW & Chr(&H10)
             piChkSum = piChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1423,9 +1423,9 @@ Friend Class PackagesComm
         '	found within the checksum itself.
 
         piDLChrW = piDLChrW & ChrW(piLoChkSum)
-        If piLoChkSum = &H10 Then piDLChrW = piDLChrW & Chr$(&H10)
+        If piLoChkSum = &H10 Then piDLChrW = piDLChrW & Chr(&H10)
         piDLChrW = piDLChrW & ChrW(piHiChkSum)
-        If piHiChkSum = &H10 Then piDLChrW = piDLChrW & Chr$(&H10)
+        If piHiChkSum = &H10 Then piDLChrW = piDLChrW & Chr(&H10)
 
 
         'an assembled data package example:  DLE, STX, $30db15<*,
@@ -1443,10 +1443,10 @@ Friend Class PackagesComm
         If IOCBOutput = &H10 Then
             Sixteen = &H10
 
-            gsAssembleDataPackageIOCB = Chr$(16) + Chr$(2) + psSiteNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & DL & Chr$(16) & Chr$(3) & piDLChrW
+            gsAssembleDataPackageIOCB = Chr(16) + Chr(2) + psSiteNum + ChrW(piOpCode) & ChrW(Sixteen) & ChrW(Sixteen) & DL & Chr(16) & Chr(3) & piDLChrW
         Else
 
-            gsAssembleDataPackageIOCB = Chr$(16) + Chr$(2) + psSiteNum + ChrW(piOpCode) & ChrW(IOCBOutput) & DL & Chr$(16) & Chr$(3) & piDLChrW
+            gsAssembleDataPackageIOCB = Chr(16) + Chr(2) + psSiteNum + ChrW(piOpCode) & ChrW(IOCBOutput) & DL & Chr(16) & Chr(3) & piDLChrW
         End If
     End Function
 
@@ -1486,7 +1486,7 @@ Friend Class PackagesComm
         '	Add in the password an RUB entry for opcodes that require a password
 
         If piOpCode = 115 OrElse piOpCode = 114 OrElse piOpCode = 122 Then
-            psPWord = Utils.PadN(RTrim(psPWord) + Chr$(&HD), 7)     'Pad on the ending RUB
+            psPWord = Utils.PadN(RTrim(psPWord) + Chr(&HD), 7)     'Pad on the ending RUB
 
             'make sure that any imbedded 10h values are doubled when
             'added to the data package. Also build the checksum value
@@ -1517,7 +1517,7 @@ Friend Class PackagesComm
 
         lsDLChrW = ChrW(liLowChkSum)
         If liLowChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1525,7 +1525,7 @@ Friend Class PackagesComm
 
         lsDLChrW = lsDLChrW & ChrW(liHighChkSum)
         If liHighChkSum = &H10 Then            ' add a DLE after the length if length = 10 hex.
-            lsDLChrW = lsDLChrW & Chr$(&H10)
+            lsDLChrW = lsDLChrW & Chr(&H10)
             liChkSum = liChkSum + &H10            ' Don't forget that an extra DLE was inserted.
         End If
 
@@ -1539,9 +1539,9 @@ Friend Class PackagesComm
         '	found within the checksum itself.
 
         lsDLChrW = lsDLChrW & ChrW(liLoChkSum)
-        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liLoChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
         lsDLChrW = lsDLChrW & ChrW(liHiChkSum)
-        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr$(&H10)
+        If liHiChkSum = &H10 Then lsDLChrW = lsDLChrW & Chr(&H10)
 
 
         'an assembled data package example:  DLE, STX, $30db15<*,
@@ -1556,7 +1556,7 @@ Friend Class PackagesComm
 
         '	Now put it all together and ship it out.
 
-        oldGsAssembleDataPackage = Chr$(&H10) & Chr$(&H2) & lsSNum & ChrW(piOpCode) & psPWord & Chr$(&H10) & Chr$(&H3) & lsDLChrW
+        oldGsAssembleDataPackage = Chr(&H10) & Chr(&H2) & lsSNum & ChrW(piOpCode) & psPWord & Chr(&H10) & Chr(&H3) & lsDLChrW
 
     End Function
 

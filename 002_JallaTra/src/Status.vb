@@ -9,7 +9,7 @@ Friend Class Status
         P.HasAlarms = False
         P.HasTransactions = False
         P.GotStatusResponse = False
-        Dim PackageData As String = JallaTra.PackagesComm.GsAssembleDataPackage(If(P.Parent.IsDGA, Enums.OptCodes.Get_Status_Panel, If(P.Type = Enums.PanelType.SDAC, Enums.OptCodes.SDAC_Get_Status, Enums.OptCodes.Get_Status)), P.Serial, String.Empty)
+        Dim PackageData As String = JallaTra.PackagesComm.GsAssembleDataPackage(If(P.Parent.IsDGA, Enums.OptCodes.DGA_CHECK_STATUS, If(P.Type = Enums.PanelType.SDAC, Enums.OptCodes.CHECK_STATUS_LOW, Enums.OptCodes.CHECK_STATUS)), P.Serial, String.Empty)
         Dim DataLength As Long
 
         ' On a network link nothing is sent unless the socket is connected. The flags then
@@ -18,7 +18,7 @@ Friend Class Status
             If JallaTra.PackagesComm.Senddata(PackageData) Then
                 If JallaTra.PackagesComm.ReceiveDataPkg(PackageData, DataLength) AndAlso Len(PackageData) > 0 Then
                     Dim datavalide As Boolean = False
-                    JallaTra.PackagesComm.VerifyData(PackageData, DataLength, If(P.Parent.IsDGA, Enums.OptCodes.Get_Status_Panel, If(P.Type = Enums.PanelType.SDAC, Enums.OptCodes.SDAC_Get_Status, Enums.OptCodes.Get_Status)), datavalide)
+                    JallaTra.PackagesComm.VerifyData(PackageData, DataLength, If(P.Parent.IsDGA, Enums.OptCodes.DGA_CHECK_STATUS, If(P.Type = Enums.PanelType.SDAC, Enums.OptCodes.CHECK_STATUS_LOW, Enums.OptCodes.CHECK_STATUS)), datavalide)
                     ' A reply is counted only when VerifyData leaves the flag False and the
                     ' first character is "F" or "T". Any other reply leaves GotStatusResponse
                     ' False, and GetStatus then counts it as a miss.
@@ -1182,11 +1182,11 @@ Friend Class Status
 
                 con.Close()
             End Using
-            PackagesComm.CreatePackage(Enums.OptCodes.Panel_IO, CStr(769), 0, 8, PackageData, teminfo, Panel_ID, Site_ID)
+            PackagesComm.CreatePackage(Enums.PackageType.DOOR_STATUS, CStr(769), 0, 8, PackageData, teminfo, Panel_ID, Site_ID)
 
-            PackagesComm.CreatePackage(Enums.OptCodes.Get_All_Alarms_DAA, CStr(4624), 0, 8, PackageData, teminfo, Panel_ID, Site_ID)
-            PackagesComm.CreatePackage(Enums.OptCodes.Get_All_Security_Levels, CStr(160), 0, 4, PackageData, teminfo, Panel_ID, Site_ID)
-            PackagesComm.CreatePackage(Enums.OptCodes.Get_UIC_OLD, CStr(1712), 0, 2, PackageData, teminfo, Panel_ID, Site_ID)
+            PackagesComm.CreatePackage(Enums.PackageType.AI_STATUS, CStr(4624), 0, 8, PackageData, teminfo, Panel_ID, Site_ID)
+            PackagesComm.CreatePackage(Enums.PackageType.READERACCESS_STATUS, CStr(160), 0, 4, PackageData, teminfo, Panel_ID, Site_ID)
+            PackagesComm.CreatePackage(Enums.PackageType.AUXOUTPUT_STATUS, CStr(1712), 0, 2, PackageData, teminfo, Panel_ID, Site_ID)
 
             ' This tests the literal 0 alongside CA4000. Both also get the IOCB reset and the
             ' IO and sounder requests.
@@ -1203,8 +1203,8 @@ Friend Class Status
                     End Using
                 End Using
 
-                PackagesComm.CreatePackage(Enums.OptCodes.Get_Status_New_IO, CStr(9632), 0, 64, PackageData, teminfo, Panel_ID, Site_ID)
-                PackagesComm.CreatePackage(Enums.OptCodes.Get_Status_Sounders, CStr(6848), 0, 8, PackageData, teminfo, Panel_ID, Site_ID)
+                PackagesComm.CreatePackage(Enums.PackageType.IOCBOUTPUT_STATUS, CStr(9632), 0, 64, PackageData, teminfo, Panel_ID, Site_ID)
+                PackagesComm.CreatePackage(Enums.PackageType.IOCBINPUT_STATUS, CStr(6848), 0, 8, PackageData, teminfo, Panel_ID, Site_ID)
             End If
 
         ElseIf ACUType = JallaTra.Enums.PanelType.EC1000 OrElse ACUType = JallaTra.Enums.PanelType.EC2000 Then
@@ -1220,7 +1220,7 @@ Friend Class Status
                 End Using
             End Using
 
-            PackagesComm.CreatePackage(Enums.OptCodes.Get_ECU_Traffic_Status, CStr(918), 0, 5, PackageData, teminfo, Panel_ID, Site_ID)
+            PackagesComm.CreatePackage(Enums.PackageType.AUXOUTPUT_STATUS, CStr(918), 0, 5, PackageData, teminfo, Panel_ID, Site_ID)
 
         ElseIf ACUType = JallaTra.Enums.PanelType.CA8WLS OrElse ACUType = JallaTra.Enums.PanelType.CA150WLN Then
             SQL = "UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus INNER JOIN Door ON Door.ID = DeviceStatus.Device_ID WHERE Door.Panel_ID = @Panel_ID "
@@ -1232,14 +1232,14 @@ Friend Class Status
                     con.Close()
                 End Using
             End Using
-            PackagesComm.CreatePackage(Enums.OptCodes.Panel_IO, CStr(769), 0, 8, PackageData, teminfo, Panel_ID, Site_ID)
+            PackagesComm.CreatePackage(Enums.PackageType.DOOR_STATUS, CStr(769), 0, 8, PackageData, teminfo, Panel_ID, Site_ID)
 
         End If
 
         ' The aux output request is also built for every type whose value is 5 or less, in
         ' addition to the wireless types and SDAC.
         If ACUType <= 5 OrElse ACUType = JallaTra.Enums.PanelType.CA8WLS OrElse ACUType = JallaTra.Enums.PanelType.CA150WLN OrElse ACUType = JallaTra.Enums.PanelType.SDAC Then
-            PackagesComm.CreatePackage(Enums.OptCodes.Get_Status_Aux_Outputs, CStr(512), 2, 32, PackageData, teminfo, Panel_ID, Site_ID)
+            PackagesComm.CreatePackage(Enums.PackageType.TZ_STATUS, CStr(512), 2, 32, PackageData, teminfo, Panel_ID, Site_ID)
         End If
     End Sub
 

@@ -129,7 +129,7 @@ Friend Class TKEESConfigurationCommand
         _landingMatrix = Enumerable.Repeat(Of Byte)(255, _landingMatrix.Length).ToArray()
         Dim dt As New DataTable
         Using cmd As DbCommand = DAL.Common.GetNewCommand("sp_GetKONEConnectedMask")
-            cmd.CommandType = CommandType.StoredProcedure
+            cmd.CommandType = Data.CommandType.StoredProcedure
             cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, panelID))
             DAL.Common.FillDataTable(cmd, dt)
         End Using

@@ -56,6 +56,21 @@ Namespace Enums
         OSS_RESPONSE = 9      ' OSS response
     End Enum
 
+    ''' <summary>
+    ''' KONE access type of a destination call.
+    ''' </summary>
+    Friend Enum AccessType As Integer
+        ONBOARD_ACCESS = 1
+    End Enum
+
+    ''' <summary>
+    ''' KONE DOP configuration message types, sent as a 2-byte value.
+    ''' </summary>
+    Friend Enum ACMS_3_DOPConfigurationMsgType As Integer
+        ACMS3_DCMT_HAS_COP_CALL_TYPE = 1
+        ACMS3_DOP_SET_BEHAVIOUR_ACCORDING_TO_MAP_REQUEST = 2
+    End Enum
+
     Friend Enum ArmedStatus As Integer
         Unknown = 0
         Armed = 1
@@ -70,6 +85,14 @@ Namespace Enums
         Timed = 4
         Normal = 5
         Pulse = 6
+    End Enum
+
+    ''' <summary>
+    ''' How the service reaches a panel: 0 opens its serial port, 1 its network port.
+    ''' </summary>
+    Friend Enum ConnectionType As Integer
+        COM = 0
+        NIC = 1
     End Enum
 
     ''' <summary>
@@ -235,6 +258,7 @@ Namespace Enums
         SYNC_CLOCK = &H98
         TRIGGER_CARDCOUNT = &H9B
         TOGGLE_LD = &H9C
+        Set_Panel_Inputs = &HE1             'IOCB output toggle/pulse
     End Enum
 
     Friend Enum OutputModuleTypes As Integer
@@ -394,6 +418,7 @@ Namespace Enums
         KONE_Global_Connected_Mask = 302
         KONE_Global_Disconnected_Mask = 303
         TKE_Register_Call = 310
+        UpdateReaderSDAC = 320
 
     End Enum
 
@@ -422,6 +447,11 @@ Namespace Enums
         KC4A = 16
         KC8A = 17
         SDAC = 18
+        ' No query loads these types: IP150 only bounds the IOCB test (types below it run it), and the
+        ' R controllers are read without a version check in Credential.CheckIfCardCountDownEnabled.
+        IP150 = 19
+        Type2000R = 20
+        Type8000R = 21
     End Enum
 
     Friend Enum ResponseCode As Integer
