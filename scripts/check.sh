@@ -5,6 +5,7 @@ set -uo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 SQLSERVER_PORT="${SQLSERVER_PORT:-14330}"; export SQLSERVER_PORT
+make -s -C stubs/cbx_enc || exit 1
 dotnet build AccessControl.sln -nologo -v:q || exit 1
 LOG=$(mktemp); STANDIN_PID=""
 if [ -d stubs/sqlserver ]; then
