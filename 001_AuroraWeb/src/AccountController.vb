@@ -1,6 +1,6 @@
 Imports Valvivio.Data.DataController
 Imports System.Drawing.Printing
-Imports System.Web
+Imports System.Web, System
 Imports AuroraWeb.HtmlHelpers
 Imports System.Web.Mvc
 Imports Valvivio
@@ -136,7 +136,7 @@ Public Class AccountController
                         Dim authTicket As New System.Web.Security.FormsAuthenticationTicket(1, model.UserName & ipString, DateTime.Now, DateTime.Now.AddMinutes(20), False, userData)
                         Dim encTicket As String = System.Web.Security.FormsAuthentication.Encrypt(authTicket)
                         Dim cookie As New System.Web.HttpCookie(System.Web.Security.FormsAuthentication.FormsCookieName, encTicket)
-                        cookie.SameSite = SameSiteMode.Strict
+                        cookie.Path = "/; SameSite=Strict"
                         Response.Cookies.Add(cookie)
                         If HttpContext.Cache.Item(DirectCast(returnPrincipal, ValvivioPrincipal).ID.ToString.ToUpper & ipString) Is Nothing Then HttpContext.Cache.Insert(DirectCast(returnPrincipal, ValvivioPrincipal).ID.ToString.ToUpper & ipString, returnPrincipal, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, System.TimeSpan.FromMinutes(20), System.Web.Caching.CacheItemPriority.High, onCacheRemove)
 
@@ -148,7 +148,7 @@ Public Class AccountController
                             Response.AppendCookie(cultureCookie)
                         Else
                             cultureCookie.Value = DirectCast(returnPrincipal, ValvivioPrincipal).Preferences.PreferredCulture.Name
-                            cultureCookie.SameSite = SameSiteMode.Strict
+                            cultureCookie.Path = "/; SameSite=Strict"
                             Response.Cookies.Set(cultureCookie)
                         End If
 

@@ -1,5 +1,5 @@
 Imports System.App_GlobalResources
-Imports System.Web
+Imports System.Web, System
 Imports System.Web.Mvc
 Imports System.ComponentModel.DataAnnotations
 Imports Valvivio

@@ -1,9 +1,9 @@
 Imports System.Web
 
 Public Class EPlexDoorStatusViewModel
-    Private _selectedSite As Keyscan.Site
+    Private _selectedSite As Valvivio.Site
     Private _selectedSiteID As Guid
-    Private _selectedDoorGroup As Keyscan.DoorGroup
+    Private _selectedDoorGroup As Valvivio.DoorGroup
     Private _selectedDoorGroupID As Guid
     Private _refreshTimerOptions As List(Of Double)
 
@@ -22,23 +22,23 @@ Public Class EPlexDoorStatusViewModel
         End Get
     End Property
 
-    Public ReadOnly Property SiteOptions As IEnumerable(Of Keyscan.Site)
+    Public ReadOnly Property SiteOptions As IEnumerable(Of Valvivio.Site)
         Get
-            ' Only the sites held by the signed-in KeyscanPrincipal are offered, sorted by name.
-            Dim sites = CType(HttpContext.Current.User, Keyscan.KeyscanPrincipal).Sites
+            ' Only the sites held by the signed-in ValvivioPrincipal are offered, sorted by name.
+            Dim sites = CType(HttpContext.Current.User, Valvivio.ValvivioPrincipal).Sites
             If sites IsNot Nothing AndAlso sites.Count > 0 Then
                 Return sites.OrderBy(Function(s) s.Name)
             Else
-                Return New List(Of Keyscan.Site)
+                Return New List(Of Valvivio.Site)
             End If
         End Get
     End Property
 
-    Public ReadOnly Property DoorGroups As IEnumerable(Of Keyscan.DoorGroup)
+    Public ReadOnly Property DoorGroups As IEnumerable(Of Valvivio.DoorGroup)
         Get
             If SelectedSite IsNot Nothing Then
                 Dim groups = SelectedSite.DoorGroups _
-                    .Where(Function(dg) TypeOf dg Is Keyscan.DoorGroup) _
+                    .Where(Function(dg) TypeOf dg Is Valvivio.DoorGroup) _
                     .Select(Function(dg) dg)
 
                 ' An empty result falls through to an empty list, so callers never get Nothing.
@@ -47,18 +47,18 @@ Public Class EPlexDoorStatusViewModel
                 End If
             End If
 
-            Return New List(Of Keyscan.DoorGroup)
+            Return New List(Of Valvivio.DoorGroup)
         End Get
     End Property
 
-    Public Property SelectedSite As Keyscan.Site
+    Public Property SelectedSite As Valvivio.Site
         Get
             If _selectedSite Is Nothing And Not _selectedSiteID = Guid.Empty Then
-                _selectedSite = CType(HttpContext.Current.User, Keyscan.KeyscanPrincipal).Sites.FirstOrDefault(Function(x) x.ID = _selectedSiteID)
+                _selectedSite = CType(HttpContext.Current.User, Valvivio.ValvivioPrincipal).Sites.FirstOrDefault(Function(x) x.ID = _selectedSiteID)
             End If
             Return _selectedSite
         End Get
-        Set(value As Keyscan.Site)
+        Set(value As Valvivio.Site)
             _selectedSite = value
         End Set
     End Property
@@ -71,12 +71,12 @@ Public Class EPlexDoorStatusViewModel
             _selectedSiteID = value
             ' Guid.Empty leaves any previously resolved site in place rather than clearing it.
             If Not _selectedSiteID = Guid.Empty Then
-                _selectedSite = CType(HttpContext.Current.User, Keyscan.KeyscanPrincipal).Sites.FirstOrDefault(Function(x) x.ID = _selectedSiteID)
+                _selectedSite = CType(HttpContext.Current.User, Valvivio.ValvivioPrincipal).Sites.FirstOrDefault(Function(x) x.ID = _selectedSiteID)
             End If
         End Set
     End Property
 
-    Public Property SelectedDoorGroup As Keyscan.DoorGroup
+    Public Property SelectedDoorGroup As Valvivio.DoorGroup
         Get
             If _selectedDoorGroup Is Nothing AndAlso SelectedSite IsNot Nothing And Not _selectedDoorGroupID = Guid.Empty Then
                 _selectedDoorGroup = SelectedSite.DoorGroups.FirstOrDefault(Function(x) x.ID = _selectedDoorGroupID)
@@ -87,7 +87,7 @@ Public Class EPlexDoorStatusViewModel
                 ' and if its armed status is still Unknown the whole group is reloaded before each
                 ' door's status is refreshed.
                 _selectedDoorGroup.AssignedDoors(0).RefreshStatus()
-                If CType(_selectedDoorGroup.AssignedDoors(0), Keyscan.TogglableDevice).ArmedStatus = Keyscan.Enums.DeviceStatus.Unknown Then
+                If CType(_selectedDoorGroup.AssignedDoors(0), Valvivio.TogglableDevice).ArmedStatus = Valvivio.Enums.DeviceStatus.Unknown Then
                     _selectedDoorGroup.Refresh(False)
                 End If
                 For Each door In _selectedDoorGroup.AssignedDoors
@@ -96,7 +96,7 @@ Public Class EPlexDoorStatusViewModel
             End If
             Return _selectedDoorGroup
         End Get
-        Set(value As Keyscan.DoorGroup)
+        Set(value As Valvivio.DoorGroup)
             _selectedDoorGroup = value
         End Set
     End Property

@@ -1,8 +1,8 @@
 Imports System.ComponentModel.DataAnnotations
 Imports System.Web
 Imports AuroraWeb.HtmlHelpers
-Imports Keyscan
-Imports Keyscan.Enums
+Imports Valvivio
+Imports Valvivio.Enums
 
 Public Class ElevatorGroupAccessControlViewModel
 
@@ -22,8 +22,8 @@ Public Class ElevatorGroupAccessControlViewModel
 
     Public ReadOnly Property SiteOptions As IEnumerable(Of Site)
         Get
-            ' Fails with InvalidCastException if the current user is not a KeyscanPrincipal.
-            Return CType(HttpContext.Current.User, KeyscanPrincipal).Sites.OrderBy(Function(s) s.Name)
+            ' Fails with InvalidCastException if the current user is not a ValvivioPrincipal.
+            Return CType(HttpContext.Current.User, ValvivioPrincipal).Sites.OrderBy(Function(s) s.Name)
         End Get
     End Property
 
@@ -47,7 +47,7 @@ Public Class ElevatorGroupAccessControlViewModel
         Get
             If _selectedSite Is Nothing And Not _selectedSiteID.Equals(Guid.Empty) Then
                 ' Getting from Database
-                _selectedSite = CType(HttpContext.Current.User, KeyscanPrincipal).Sites.FirstOrDefault(Function(x) x.ID.Equals(_selectedSiteID))
+                _selectedSite = CType(HttpContext.Current.User, ValvivioPrincipal).Sites.FirstOrDefault(Function(x) x.ID.Equals(_selectedSiteID))
             End If
 
             Return _selectedSite
@@ -69,7 +69,7 @@ Public Class ElevatorGroupAccessControlViewModel
             _selectedSiteID = Value
             ' An empty ID leaves the previously selected site in place.
             If Not _selectedSiteID.Equals(Guid.Empty) Then
-                SelectedSite = CType(HttpContext.Current.User, KeyscanPrincipal).Sites.FirstOrDefault(Function(x) x.ID.Equals(_selectedSiteID))
+                SelectedSite = CType(HttpContext.Current.User, ValvivioPrincipal).Sites.FirstOrDefault(Function(x) x.ID.Equals(_selectedSiteID))
             End If
         End Set
     End Property
@@ -298,7 +298,7 @@ Public Class ElevatorGroupAccessControlViewModel
                 ' The loop stops at the first rejected schedule, so floors earlier in the list
                 ' keep the new value.
                 errorList.Add("SelectedTimeZoneID", ex)
-            Catch cex As KeyscanConcurrencyException
+            Catch cex As ValvivioConcurrencyException
                 SelectedSite.ElevatorGroupAccessLevels.Refresh()
                 ' A concurrency conflict reloads the entries and runs the whole method again. The
                 ' counter lives on the instance and is not reset here, so this allows at most

@@ -1,6 +1,6 @@
 Imports System.Reflection
 Imports System.Runtime.Remoting
-Imports System.Web
+Imports System.Web, System
 Imports System.Web.Mvc
 Imports System.Web.Optimization
 Imports System.Web.Routing

@@ -542,7 +542,7 @@ Public Class TimeZoneSettingsBySiteViewModel
                             Else
                                 ' Reached when a new row fails the same-day and overlap check
                                 ' above. The row is not added.
-                                eplexErrors.Add(AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("EPlexSchedules1TPperday"))
+                                eplexErrors.Add(Global.AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("EPlexSchedules1TPperday"))
                             End If
                         End If
                     Else
@@ -619,12 +619,12 @@ Public Class TimeZoneSettingsBySiteViewModel
             ' A time of 00:00 counts as no time chosen, so midnight can never be added through
             ' the day selector. Day 0 with 00:00 adds nothing and reports no error.
             If proposedDefaultOffTimeHour > 0 OrElse proposedDefaultOffTimeMinute > 0 Then
-                result.Add("", New ValidationException(AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("NoSelectedDefaultOffDays")))
+                result.Add("", New ValidationException(Global.AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("NoSelectedDefaultOffDays")))
             End If
         End If
         If proposedDefaultOffDays > 0 Then
             If proposedDefaultOffTimeHour = 0 AndAlso proposedDefaultOffTimeMinute = 0 Then
-                result.Add("", New ValidationException(AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("NoSelectedDefaultOffTime")))
+                result.Add("", New ValidationException(Global.AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("NoSelectedDefaultOffTime")))
             End If
         End If
         If proposedDefaultOffDays >= 0 Then
@@ -1101,7 +1101,7 @@ Public Class TimeZoneSettingsBySiteViewModel
                 ' starts. For example, 2.22:00 to 3.02:00 is rejected. A deletion row passes
                 ' here only when its end value is missing too, so that both sides hold -1 day.
                 If _startTs.Days <> _endTs.Days OrElse _startTs > _endTs Then
-                    _errors.Add(AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("EPlexScheduleTPCannotCross"))
+                    _errors.Add(Global.AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("EPlexScheduleTPCannotCross"))
                 Else
                     Dim existingTimePeriod = timeZone.TimeZoneTimePeriods.FirstOrDefault(Function(x) x.StartTime = StartKey)
                     If existingTimePeriod Is Nothing Then
@@ -1117,7 +1117,7 @@ Public Class TimeZoneSettingsBySiteViewModel
                 End If
             Else
                 ' Reached when the keys differ or the start key is malformed.
-                _errors.Add(AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("InvalidTimDetails"))
+                _errors.Add(Global.AuroraWeb.HtmlHelpers.AuroraWebExtensions.RetrieveResource("InvalidTimDetails"))
             End If
         End Sub
 

@@ -1,5 +1,5 @@
 Imports System.ComponentModel.DataAnnotations
-Imports System.Web
+Imports System.Web, System
 Imports Valvivio
 ''' <summary>
 ''' View model for the transaction report page. It holds the user's choices, copies them onto a

@@ -1,7 +1,7 @@
 #Region " Imports "
 
 Imports System.ComponentModel.DataAnnotations
-Imports System.Web
+Imports System.Web, System
 Imports System.Web.Mvc
 Imports Valvivio
 

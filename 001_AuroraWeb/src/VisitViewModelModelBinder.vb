@@ -3,7 +3,7 @@
 Imports System.ComponentModel.DataAnnotations
 Imports System.Globalization
 Imports System.Security
-Imports System.Web
+Imports System.Web, System
 Imports System.Web.Mvc
 
 #End Region

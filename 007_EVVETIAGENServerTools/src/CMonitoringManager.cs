@@ -197,7 +197,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes Login(ulong clientId, string workstation, EVVETIATools.eClientType clientType, ref ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -213,7 +213,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes Login(ulong clientId, string workstation, EVVETIATools.eClientType clientType, EVVETIATools.eWinAppType winAppType, string clientName, string sessionID, ref ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -229,7 +229,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes Logout(ulong clientId, EVVETIATools.eClientType clientType, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -245,7 +245,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes Logout(ulong clientID, EVVETIATools.eClientType clientType, EVVETIATools.eWinAppType winAppType, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -261,7 +261,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes LogoutAutomatic(ulong clientID, EVVETIATools.eClientType clientType, EVVETIATools.eWinAppType winAppType)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -277,11 +277,11 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes LogoutAutomatic(ulong clientID, EVVETIATools.eClientType clientType)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
-                eRetVal = MonitoringManager.LogoutAutomatic(clientID, clientType, EVVETIATools.eWinAppType.INFORMATION_NOT_AVAIL);
+                eRetVal = MonitoringManager.LogoutAutomatic(clientID, clientType, EVVETIATools.eWinAppType.none);
             }
             catch (Exception e)
             {
@@ -442,7 +442,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eClientStatus GetClientStatus(ulong ulSessionTicket)
         {
-            EVVETIATools.eClientStatus eRetVal = EVVETIATools.eClientStatus.INFORMATION_NOT_AVAIL;
+            EVVETIATools.eClientStatus eRetVal = EVVETIATools.eClientStatus.none;
 
             try
             {
@@ -458,7 +458,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public ulong GetClientStatus(ulong clientId, ref long retStatus, EVVETIATools.eClientType clientType, EVVETIATools.eWinAppType winAppType, ulong ulSessionTicket)
         {
-            ulong ulRetVal = (ulong)EVVETIATools.eClientStatus.INFORMATION_NOT_AVAIL;
+            ulong ulRetVal = (ulong)EVVETIATools.eClientStatus.none;
 
             try
             {
@@ -473,7 +473,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public ulong GetClientStatus(ulong clientId, EVVETIATools.eClientType clientType,  ulong ulSessionTicket)
         {
-            ulong ulRetVal = (ulong)EVVETIATools.eClientStatus.INFORMATION_NOT_AVAIL;
+            ulong ulRetVal = (ulong)EVVETIATools.eClientStatus.none;
 
             try
             {
@@ -489,7 +489,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public ulong GetEncoderStatus(ulong encoderId, ref long retStatus, ref string ReqComputerName, ref string RequesterName, ref bool DoesEncoderNeedCleaning, ulong ulSessionTicket)
         {
-            ulong ulRetVal = (ulong)EVVETIATools.eClientStatus.INFORMATION_NOT_AVAIL;
+            ulong ulRetVal = (ulong)EVVETIATools.eClientStatus.none;
 
             try
             {
@@ -505,7 +505,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eObjStatus GetObjectStatus(ulong ulSessionTicket)
         {
-            EVVETIATools.eObjStatus eRetVal = EVVETIATools.eObjStatus.INFORMATION_NOT_AVAIL;
+            EVVETIATools.eObjStatus eRetVal = EVVETIATools.eObjStatus.none;
 
             try
             {
@@ -521,7 +521,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eClientType GetClientType(ulong ulSessionTicket)
         {
-            EVVETIATools.eClientType eRetVal = EVVETIATools.eClientType.INFORMATION_NOT_AVAIL;
+            EVVETIATools.eClientType eRetVal = EVVETIATools.eClientType.none;
 
             try
             {
@@ -585,7 +585,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eWinAppType GetWinAppType(ulong ulSessionTicket)
         {
-            EVVETIATools.eWinAppType eRetVal = EVVETIATools.eWinAppType.INFORMATION_NOT_AVAIL;
+            EVVETIATools.eWinAppType eRetVal = EVVETIATools.eWinAppType.none;
 
             try
             {
@@ -633,7 +633,7 @@ namespace EVVETIA.GEN.Server.Tools
  
         public EVVETIATools.eMonRetCodes ClientCloseRequest(ulong clientId, EVVETIATools.eClientType clientType, EVVETIATools.eWinAppType winAppType, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -649,7 +649,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes ClientUnavailable(ulong clientId, EVVETIATools.eClientType clientType, EVVETIATools.eWinAppType winAppType, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -697,7 +697,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes GetFirst(ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -712,7 +712,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes GetNext(ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -728,7 +728,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eTransStatus GetTransactionStatus(ulong ulSessionTicket)
         {
-            EVVETIATools.eTransStatus eRetVal = EVVETIATools.eTransStatus.INFORMATION_NOT_AVAIL;
+            EVVETIATools.eTransStatus eRetVal = EVVETIATools.eTransStatus.none;
 
             try
             {
@@ -744,7 +744,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eTransStatus GetTransactionStatus(long TransID, ulong ulSessionTicket)
         {
-            EVVETIATools.eTransStatus eRetVal = EVVETIATools.eTransStatus.INFORMATION_NOT_AVAIL;
+            EVVETIATools.eTransStatus eRetVal = EVVETIATools.eTransStatus.none;
 
             try
             {
@@ -760,7 +760,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes SetTransactionStatus(long TransID, EVVETIATools.eTransStatus transStatus, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -777,7 +777,7 @@ namespace EVVETIA.GEN.Server.Tools
         public EVVETIATools.eMonRetCodes ClientRequestEncoder(ulong clientId, EVVETIATools.eClientType clientType, ulong EncID,
             long TransID, string ReqComputerName, string RequesterName, bool CleanEncoder, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -794,7 +794,7 @@ namespace EVVETIA.GEN.Server.Tools
         #region CWU
         public EVVETIATools.eMonRetCodes PauseHeartbeat(ulong clientId, EVVETIATools.eClientType clientType, EVVETIATools.eWinAppType winAppType, string sSessionID)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -809,7 +809,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes ResumeHeartbeat(ulong clientId, EVVETIATools.eClientType clientType, EVVETIATools.eWinAppType winAppType, string sSessionID)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -825,7 +825,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes PMSBatchSignalHeartbeat(string sWorkstationName, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -840,7 +840,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes EncoderBatchSignalHeartbeat(string sWorkstationName, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -855,7 +855,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes EncoderIsFaulty(ulong EncID, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -870,7 +870,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes EncoderIsProcessingRequest(ulong EncID, long pTransID, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -885,7 +885,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes EncoderIsStarting(ulong EncID)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -900,7 +900,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes EncoderIsBusy(ulong EncID, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -915,7 +915,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes EncoderIsProcessingData(ulong EncID, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -930,7 +930,7 @@ namespace EVVETIA.GEN.Server.Tools
         }
         public EVVETIATools.eMonRetCodes EncoderIsReadyToEncode(ulong EncID, int CyclesSinceLastCleaning, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -981,7 +981,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes EncoderIsProcessingRequestRemoveCard(long EncID, long pTransID, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {
@@ -997,7 +997,7 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.eMonRetCodes EncoderIsProcessingCardReadingEncodingStarted(long EncID, long pTransID, ulong ulSessionTicket)
         {
-            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.NOK;
+            EVVETIATools.eMonRetCodes eRetVal = EVVETIATools.eMonRetCodes.Failed;
 
             try
             {

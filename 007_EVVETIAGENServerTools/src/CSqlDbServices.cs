@@ -644,19 +644,19 @@ namespace EVVETIA.GEN.Server.Tools
 		//-------------------------------------------------------------------
 		public EVVETIATools.SQLServerType GetSqlServerType()
 		{
-			sqlServerType = EVVETIATools.SQLServerType.SQL2005;		
+			sqlServerType = EVVETIATools.SQLServerType.SQLServer2005;		
 
 			try
 			{
 				if (serverType == "SQL2000")
 				{
-					sqlServerType = EVVETIATools.SQLServerType.SQL2000;
+					sqlServerType = EVVETIATools.SQLServerType.SQLServer2000;
 				}
 			}
 			catch (Exception ex)
 			{
 				LogEvent.LogError("Get SQL Server type failed: " + ex.Message);    
-				sqlServerType = EVVETIATools.SQLServerType.SQL2005;
+				sqlServerType = EVVETIATools.SQLServerType.SQLServer2005;
 			}
 				 
 			return sqlServerType;
@@ -875,12 +875,12 @@ namespace EVVETIA.GEN.Server.Tools
 			{
 				switch (SqlServerType)
 				{
-					case EVVETIATools.SQLServerType.SQL2000: 
+					case EVVETIATools.SQLServerType.SQLServer2000: 
 						strSql = GetSQLServerFolder("select top 1 [filename] FROM [sysfiles] where fileid=1");
 						strFile = Path.GetDirectoryName(strSql);
 						strResult = Path.GetDirectoryName(strFile);
 						break;
-					case EVVETIATools.SQLServerType.SQL2005: 
+					case EVVETIATools.SQLServerType.SQLServer2005: 
 						strSql = GetSQLServerFolder("select top 1 physical_name from sys.database_files where type = 0");
 						strFile = Path.GetDirectoryName(strSql);
 						strResult = Path.GetDirectoryName(strFile);
@@ -1516,7 +1516,7 @@ namespace EVVETIA.GEN.Server.Tools
 				}
 
 				sSQL = "USE master RESTORE DATABASE " + QuoteSqlIdentifier(db) + " FROM DISK = N'" + EscapeSqlLiteral(restoreFile) + "'";
-				if (SqlServerType == EVVETIATools.SQLServerType.SQL2005)
+				if (SqlServerType == EVVETIATools.SQLServerType.SQLServer2005)
 				{
 					sSQL += " WITH REPLACE";
 				}
@@ -1553,7 +1553,7 @@ namespace EVVETIA.GEN.Server.Tools
                 }
 
                 sSQL = "USE master;ALTER DATABASE " + QuoteSqlIdentifier(db) + " SET SINGLE_USER WITH ROLLBACK IMMEDIATE;RESTORE DATABASE " + QuoteSqlIdentifier(db) + " FROM DISK = N'" + EscapeSqlLiteral(restoreFile) + "'";
-                if (SqlServerType == EVVETIATools.SQLServerType.SQL2005)
+                if (SqlServerType == EVVETIATools.SQLServerType.SQLServer2005)
                 {
                     sSQL += " WITH REPLACE;";
                 }

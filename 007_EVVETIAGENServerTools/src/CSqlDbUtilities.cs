@@ -528,15 +528,15 @@ namespace EVVETIA.GEN.Server.Tools
 
         public EVVETIATools.SQLServerType GetSqlServerType()
         {
-            this.sqlServerType = EVVETIATools.SQLServerType.SQL2005;
+            this.sqlServerType = EVVETIATools.SQLServerType.SQLServer2005;
             try
             {
                 if (this.serverType == "SQL2000")
-                    this.sqlServerType = EVVETIATools.SQLServerType.SQL2000;
+                    this.sqlServerType = EVVETIATools.SQLServerType.SQLServer2000;
             }
             catch (Exception)
             {
-                this.sqlServerType = EVVETIATools.SQLServerType.SQL2005;
+                this.sqlServerType = EVVETIATools.SQLServerType.SQLServer2005;
             }
 
             return this.sqlServerType;
@@ -735,13 +735,13 @@ namespace EVVETIA.GEN.Server.Tools
             {
                 switch (SqlServerType)
                 {
-                    case EVVETIATools.SQLServerType.SQL2000:
+                    case EVVETIATools.SQLServerType.SQLServer2000:
                         tempf1 = GetSQLServerFolder("select top 1 [filename] FROM [sysfiles] where fileid=1");
                         tempf2 = Path.GetDirectoryName(tempf1);
                         sqlDataFolder = Path.GetDirectoryName(tempf2);
                         break;
 
-                    case EVVETIATools.SQLServerType.SQL2005:
+                    case EVVETIATools.SQLServerType.SQLServer2005:
                         tempf1 = GetSQLServerFolder("select top 1 physical_name from sys.database_files where type = 0");
                         tempf2 = Path.GetDirectoryName(tempf1);
                         sqlDataFolder = Path.GetDirectoryName(tempf2);
@@ -1393,7 +1393,7 @@ namespace EVVETIA.GEN.Server.Tools
                     System.Data.SqlClient.SqlConnection.ClearAllPools();
 
                 sql = "USE master RESTORE DATABASE " + SqlIdentifier(db) + " FROM DISK = N'" + SqlLiteral(restoreFile) + "'";
-                if (SqlServerType == EVVETIATools.SQLServerType.SQL2005)
+                if (SqlServerType == EVVETIATools.SQLServerType.SQLServer2005)
                     sql = sql + " WITH REPLACE";
 
                 int linesAffected = this.ExecuteSqlStatement(sql);
@@ -1422,7 +1422,7 @@ namespace EVVETIA.GEN.Server.Tools
 
                 sql = "USE master;ALTER DATABASE " + SqlIdentifier(db) + " SET SINGLE_USER WITH ROLLBACK IMMEDIATE;" +
                     "RESTORE DATABASE " + SqlIdentifier(db) + " FROM DISK = N'" + SqlLiteral(restoreFile) + "'";
-                if (SqlServerType == EVVETIATools.SQLServerType.SQL2005)
+                if (SqlServerType == EVVETIATools.SQLServerType.SQLServer2005)
                     sql = sql + " WITH REPLACE;";
 
                 sql = sql + "ALTER DATABASE " + SqlIdentifier(db) + " SET MULTI_USER;";

@@ -9,7 +9,7 @@ Imports System.Net.Mail
 Imports System.Security
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports System.Web
+Imports System.Web, System
 Imports System.Web.Mvc
 Imports AuroraWeb.HtmlHelpers.AuroraWebExtensions
 Imports Valvivio
@@ -184,7 +184,7 @@ Public Class PeopleController
                             ViewData("Sites") = DirectCast(User, ValvivioPrincipal).Sites
                             Return RedirectToAction("Details", New With {.ID = viewmodel.Person.ID})
                         Catch ex As ValvivioValidationException
-                            For Each err In ex.InvalidPropertyErrors
+                            For Each err As ValvivioValidationError In ex.InvalidPropertyErrors
                                 Me.ModelState.AddModelError("", err.ErrorMessage)
                             Next
                             ViewData("Type") = viewmodel.Type.ID
@@ -346,7 +346,7 @@ Public Class PeopleController
                                 viewmodel.SelectedTab = selectedTab
 
                             Catch ex As ValvivioValidationException
-                                For Each err In ex.InvalidPropertyErrors
+                                For Each err As ValvivioValidationError In ex.InvalidPropertyErrors
                                     Me.ModelState.AddModelError("", err.ErrorMessage)
                                 Next
                                 ErrorManagement.LogError(String.Format("Unexpected validation error: {0}", If(ex.InvalidPropertyErrors IsNot Nothing AndAlso ex.InvalidPropertyErrors.Count > 0, ex.InvalidPropertyErrors(0).ToString(), "unknown property errors")))
@@ -868,7 +868,7 @@ Public Class PeopleController
                         viewmodel.SelectedTab = selectedTab
 
                     Catch ex As ValvivioValidationException
-                        For Each err In ex.InvalidPropertyErrors
+                        For Each err As ValvivioValidationError In ex.InvalidPropertyErrors
                             Me.ModelState.AddModelError("", err.ErrorMessage)
                         Next
                         ErrorManagement.LogError(String.Format("Unexpected validation error: {0}", If(ex.InvalidPropertyErrors IsNot Nothing AndAlso ex.InvalidPropertyErrors.Count > 0, ex.InvalidPropertyErrors(0).ToString(), "unknown property errors")))
@@ -1264,7 +1264,7 @@ Public Class PeopleController
                                     p.RejectChanges()
                                     Return View(viewModel)
                                 Catch ex As ValvivioValidationException
-                                    For Each err In ex.InvalidPropertyErrors
+                                    For Each err As ValvivioValidationError In ex.InvalidPropertyErrors
                                         Me.ModelState.AddModelError("", err.ErrorMessage)
                                     Next
                                     ErrorManagement.LogError(String.Format("Unexpected validation error: {0}", If(ex.InvalidPropertyErrors IsNot Nothing AndAlso ex.InvalidPropertyErrors.Count > 0, ex.InvalidPropertyErrors(0).ToString(), "unknown property errors")))
@@ -1451,7 +1451,7 @@ Public Class PeopleController
                                     ViewData("Sites") = DirectCast(User, ValvivioPrincipal).Sites
                                     Return View(viewModel)
                                 Catch ex As ValvivioValidationException
-                                    For Each err In ex.InvalidPropertyErrors
+                                    For Each err As ValvivioValidationError In ex.InvalidPropertyErrors
                                         Me.ModelState.AddModelError("", err.ErrorMessage)
                                     Next
                                     p.RejectChanges()

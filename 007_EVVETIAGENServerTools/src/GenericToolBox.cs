@@ -1,0 +1,7 @@
+// The namespaces CSqlDbManager and RecoverAction import; none of their types is used.
+namespace GenericToolBox
+{
+	namespace Collections
+	{
+	}
+}
