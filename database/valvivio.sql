@@ -50,14 +50,6 @@ CREATE TABLE ValvivioPrincipalPreferredSites (
 )
 GO
 
--- The product's registration: licensed features and seats. Nothing here writes a row.
-CREATE TABLE SoftwareRegistration (
-    LicenseType int NOT NULL,
-    Seats int NOT NULL DEFAULT 0,
-    ExpirationDate datetime NULL
-)
-GO
-
 -- People: types, optional fields, photos and visits.
 CREATE TABLE PersonType (
     ID uniqueidentifier NOT NULL PRIMARY KEY,
