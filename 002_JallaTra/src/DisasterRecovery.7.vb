@@ -20,7 +20,7 @@ Partial Class DisasterRecovery
         Dim SetList As String = String.Join(", ", Fields.Select(Function(f) $"{f} = @{f}"))
         Dim SQL As String = "DECLARE @TimeZone_ID UNIQUEIDENTIFIER = (SELECT TimeZone_ID FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) " &
                             "IF @TimeZone_ID IS NOT NULL " &
-                            $"IF EXISTS (SELECT * FROM Schedule WHERE TimeZone_ID = @TimeZone_ID) UPDATE Schedule SET {SetList} WHERE TimeZone_ID = @TimeZone_ID " &
+                            $"IF EXISTS (SELECT TimeZone_ID FROM Schedule WHERE TimeZone_ID = @TimeZone_ID) UPDATE Schedule SET {SetList} WHERE TimeZone_ID = @TimeZone_ID " &
                             $"ELSE INSERT INTO Schedule (TimeZone_ID, {String.Join(", ", Fields)}) VALUES (@TimeZone_ID, {String.Join(", ", Fields.Select(Function(f) "@" & f))}) "
 
         Using Connection As DbConnection = DAL.Common.GetNewConnection

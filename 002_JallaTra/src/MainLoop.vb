@@ -198,6 +198,10 @@ Public Class MainLoop
                 Dim CommandText As String = String.Empty
                 Select Case CommsObj.Type
                     Case CommsType.Reverse
+                        ' Panels dial in on ListenPort; there are no addresses to poll.
+                        ReverseComms()
+                        CommsObj.DeleteFailedServerPackages()
+                        Continue While
                     Case CommsType.VirtualElevator
 
                         Dim Where = "(Panel.Type = 13 OR Panel.Type = 14)"
@@ -316,6 +320,8 @@ Public Class MainLoop
                     SharedValues.TryInactivePanelsCOM = DateTime.UtcNow.AddMinutes(4)
                     SharedValues.NICCheckInactive = True
                 End If
+                ' The serial thread (no IP) checks its inactive panels on the same 4-minute turn.
+                If IP Is Nothing Then SharedValues.SerialCheckInactive = SharedValues.NICCheckInactive
 
                 lstPanels.Clear()
                 ' With NICCheckInactive True the query takes every status except 1. Otherwise
@@ -362,7 +368,90 @@ Public Class MainLoop
 
     End Sub
 
+    ''' <summary>
+    ''' Polls the serial panels (CommsType 0) the way Process polls one address: without an IP,
+    ''' LoadACUList and ProcessPackage take the serial panels.
+    ''' </summary>
     Private Shared Sub Serial()
+        Process(Nothing)
+    End Sub
+
+    Private Shared ReverseListener As TcpListener
+
+    ''' <summary>
+    ''' Runs on the StartComms thread, which StartComms set to encrypt. Takes a panel waiting on
+    ''' ListenPort (waiting up to 5 seconds), then runs one pass of packages and transactions for
+    ''' each connection, with that connection's socket and cipher state from its IPInfo.
+    ''' </summary>
+    Private Shared Sub ReverseComms()
+        If ReverseListener Is Nothing Then
+            ReverseListener = New TcpListener(IPAddress.Any, CommsObj.ListenPort)
+            ReverseListener.Start()
+        End If
+        SharedValues.usingnic = True
+        If ReverseListener.Server.Poll(5000000, SelectMode.SelectRead) Then AcceptReverse(ReverseListener.AcceptSocket())
+
+        For Each ipItem As IPInfo In CommsObj.ConnectedIPs.ToList()
+            SharedValues.Socket = ipItem.Socket
+            SharedValues.encHandle = ipItem.IPencHandle
+            SharedValues.ThreadEncryptVector = ipItem.EncryptVector
+            SharedValues.ThreadDecryptVector = ipItem.DecryptVector
+
+            Dim lstPanels As New List(Of Panel)
+            LoadACUList(CommsObj, lstPanels, ipItem.IP)
+            PackageProcessing.ProcessPackage(CommsObj, lstPanels, ipItem.IP, ipItem.Site_ID, ipItem)
+            Tranactions.GetTrans(lstPanels)
+
+            ' Senddata replaces the decrypt vector with each package it sends.
+            ipItem.DecryptVector = SharedValues.ThreadDecryptVector
+            If Not ipItem.Socket.Connected Then
+                ipItem.Socket.Close()
+                CommsObj.ConnectedIPs.Remove(ipItem)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A panel that dialled in is known by its address: the master panel (CommsType 2, no
+    ''' CommsMasterPanel_ID) at that address on this server. As on an outbound connection, the
+    ''' vector goes first, in clear. An address with no master panel is hung up on.
+    ''' </summary>
+    Private Shared Sub AcceptReverse(ByVal socket As Socket)
+        Dim ipItem As New IPInfo With {.Socket = socket, .IP = CType(socket.RemoteEndPoint, IPEndPoint).Address.ToString(), .Port = CType(socket.RemoteEndPoint, IPEndPoint).Port}
+        socket.ReceiveTimeout = 5000
+        socket.SendTimeout = 5000
+
+        Using DbConnection = JallaTra.DAL.Common.GetNewConnection()
+            Using DbCommand = JallaTra.DAL.Common.GetNewCommand("SELECT ID, SerialNumber, Site_ID FROM Panel WITH (NOLOCK) WHERE Deleted = 0 AND CommsType = 2 AND CommsMasterPanel_ID IS NULL AND CommsLocation = @ID AND CommsIPAddress = @IP ", DbConnection)
+                DbCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, CommsObj.ID))
+                DbCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@IP", DAL.DbDataType.NVarChar, 50, ipItem.IP))
+                DbConnection.Open()
+                Using Reader = DbCommand.ExecuteReader()
+                    If Reader.Read() Then
+                        ipItem.Master_ID = Reader("ID")
+                        ipItem.MasterSerial = Reader("SerialNumber")
+                        ipItem.Site_ID = Reader("Site_ID")
+                    End If
+                End Using
+            End Using
+        End Using
+        If ipItem.Master_ID = Guid.Empty Then
+            ErrorManagement.LogWarning(String.Format("No reverse panel at {0}", ipItem.IP))
+            socket.Close()
+            Return
+        End If
+
+        SharedValues.Socket = socket
+        Encryption.InitEncryption(SharedValues.ThreadEncryptVector, CommsObj.ID)
+        socket.Send(SharedValues.ThreadEncryptVector)
+        ipItem.IPencHandle = SharedValues.encHandle
+        ipItem.EncryptVector = SharedValues.ThreadEncryptVector
+        ipItem.DecryptVector = SharedValues.ThreadDecryptVector
+
+        ' A panel that dials in again replaces its old connection.
+        CommsObj.ConnectedIPs.RemoveAll(Function(x) x.IP = ipItem.IP)
+        CommsObj.ConnectedIPs.Add(ipItem)
+        ErrorManagement.LogInfo(String.Format("Reverse panel {0} connected from {1}", ipItem.MasterSerial, ipItem.IP))
     End Sub
 
     ''' <summary>
@@ -373,14 +462,14 @@ Public Class MainLoop
     Private Shared Sub LoadACUList(ByRef CommsObj As Comms, ByRef Panels As List(Of Panel), Optional IP As String = Nothing)
         Dim CommandText As String = String.Empty
         Select Case CommsObj.Type
-            Case CommsType.Reverse
             Case CommsType.VirtualElevator
                 CommandText = String.Format("SELECT Panel.ID, Panel.Type, ECU.SubType, Panel.SerialNumber, Panel.Password, Panel.OldPassword, Panel.CommsBaudRate, Panel.CommsType, Panel.CommsPort, Panel.CommsIPAddress, DeviceStatus.Status, DeviceStatus.CommsErrorCount, Panel.Name, Panel.RegionalTimeZone, Panel.ExtendedMemory, Panel.FirmwareVersion, ECU.Kiosk, ECU.Floor_Number, ECU.Sides, ECU.GroupNumber, Site.ID AS Site_ID, Site.CustomID, Site.Name AS Site_Name, Panel.Number FROM Panel WITH (NOLOCK) INNER JOIN DeviceStatus WITH (NOLOCK) ON  DeviceStatus.Device_ID = Panel.ID INNER JOIN Site WITH (NOLOCK) ON Site.ID = Panel.Site_ID INNER JOIN ECU ON ECU.Panel_ID = Panel.ID WHERE Panel.Deleted = 0 AND Panel.CommsType = 1 AND Site.PollingSuspended = 0 AND Site.Deleted = 0 AND (Panel.Type = 13 OR Panel.Type = 14) AND {0} AND CommsIPAddress = @IP AND Panel.CommsLocation = @ID ",
                                                             If(SharedValues.NICCheckInactive, "DeviceStatus.Status <> 1", "(DeviceStatus.Status = 0 OR DeviceStatus.Status = 3)"))
             Case Else
                 If IP IsNot Nothing Then
-                    CommandText = String.Format("SELECT Panel.ID, Panel.Type, Panel.SerialNumber, Panel.Password, Panel.OldPassword, Panel.CommsBaudRate, Panel.CommsType, Panel.CommsPort, Panel.CommsIPAddress, DeviceStatus.Status, DeviceStatus.CommsErrorCount, Panel.Name, Panel.RegionalTimeZone, Panel.ExtendedMemory, Panel.FirmwareVersion, Site.ID AS Site_ID, Site.CustomID, Site.Name AS Site_Name, Panel.Number FROM Panel WITH (NOLOCK) INNER JOIN DeviceStatus WITH (NOLOCK) ON  DeviceStatus.Device_ID = Panel.ID INNER JOIN Site WITH (NOLOCK) ON Site.ID = Panel.Site_ID WHERE Panel.Deleted = 0 AND Panel.CommsType = 1 AND Site.PollingSuspended = 0 AND Site.Deleted = 0 AND (Panel.Type BETWEEN 0 AND 5 OR Panel.Type = 10 OR Panel.Type = 12 OR Panel.Type = 18) AND Panel.CommsLocation = @ID AND CommsIPAddress = @IP AND {0} ",
-                                                                If(SharedValues.NICCheckInactive, "DeviceStatus.Status <> 1", "(DeviceStatus.Status = 0 OR DeviceStatus.Status = 3)"))
+                    CommandText = String.Format("SELECT Panel.ID, Panel.Type, Panel.SerialNumber, Panel.Password, Panel.OldPassword, Panel.CommsBaudRate, Panel.CommsType, Panel.CommsPort, Panel.CommsIPAddress, DeviceStatus.Status, DeviceStatus.CommsErrorCount, Panel.Name, Panel.RegionalTimeZone, Panel.ExtendedMemory, Panel.FirmwareVersion, Site.ID AS Site_ID, Site.CustomID, Site.Name AS Site_Name, Panel.Number FROM Panel WITH (NOLOCK) INNER JOIN DeviceStatus WITH (NOLOCK) ON  DeviceStatus.Device_ID = Panel.ID INNER JOIN Site WITH (NOLOCK) ON Site.ID = Panel.Site_ID WHERE Panel.Deleted = 0 AND Panel.CommsType = {1} AND Site.PollingSuspended = 0 AND Site.Deleted = 0 AND (Panel.Type BETWEEN 0 AND 5 OR Panel.Type = 10 OR Panel.Type = 12 OR Panel.Type = 18) AND Panel.CommsLocation = @ID AND CommsIPAddress = @IP AND {0} ",
+                                                                If(SharedValues.NICCheckInactive, "DeviceStatus.Status <> 1", "(DeviceStatus.Status = 0 OR DeviceStatus.Status = 3)"),
+                                                                If(CommsObj.Type = CommsType.Reverse, 2, 1))
                 Else
                     CommandText = String.Format("SELECT Panel.ID, Panel.Type, Panel.SerialNumber, Panel.Password, Panel.OldPassword, Panel.CommsBaudRate, Panel.CommsType, Panel.CommsPort, Panel.CommsIPAddress, DeviceStatus.Status, DeviceStatus.CommsErrorCount, Panel.Name, Panel.RegionalTimeZone, Panel.ExtendedMemory, Panel.FirmwareVersion, Site.ID AS Site_ID, Site.CustomID, Site.Name AS Site_Name, Panel.Number FROM Panel WITH (NOLOCK) INNER JOIN DeviceStatus WITH (NOLOCK) ON  DeviceStatus.Device_ID = Panel.ID INNER JOIN Site WITH (NOLOCK) ON Site.ID = Panel.Site_ID WHERE Panel.Deleted = 0 AND Panel.CommsType = 0 AND Site.PollingSuspended = 0 AND Site.Deleted = 0 AND (Panel.Type BETWEEN 0 AND 5 OR Panel.Type = 10 OR Panel.Type = 12) AND {0} AND Panel.CommsLocation = @ID ",
                                                         If(SharedValues.SerialCheckInactive, "DeviceStatus.Status <> 1", "(DeviceStatus.Status = 0 OR DeviceStatus.Status = 3)"))
@@ -472,7 +561,9 @@ Public Class MainLoop
                                 currentPanel.PortSpeed = 0
                             End If
 
-                            currentPanel.ConnectionType = 1
+                            ' CommsType 0 is serial (COM) and 1 network (NIC); a reverse panel (2)
+                            ' talks on the connection it made.
+                            currentPanel.ConnectionType = DbReader("CommsType")
                             currentPanel.Port = DbReader("CommsPort")
 
                             If Not IsDBNull(DbReader("CommsIPAddress")) Then

@@ -23,13 +23,14 @@ sealed class Panel
         password = config.Password;
         recordLength = config.RecordLength;
         extendedMemory = config.ExtendedMemory;
+        // The empty card list first, so that configured memory (e.g. card records in bank 4) stays.
+        LayOutCards();
         if (config.Firmware != null) Write(0, 0xFFE9, config.Firmware.Select(c => (byte)c).ToArray());
         if (config.Model != null) Write(0, 0x80F0, Convert.FromHexString(config.Model));
         foreach (var memory in config.Memory ?? new())
             Write(memory.Bank, Config.Number(memory.Address), memory.Text != null ? memory.Text.Select(c => (byte)c).ToArray() : Convert.FromHexString(memory.Hex));
         foreach (var record in config.Transactions ?? new()) transactions.Add(record.ToRecord(recordLength, Now));
         foreach (var record in config.Alarms ?? new()) alarms.Add(record.ToRecord(recordLength, Now));
-        LayOutCards();
     }
 
     DateTime Now => DateTime.Now + clockOffset;

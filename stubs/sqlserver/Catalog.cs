@@ -76,6 +76,8 @@ sealed partial class Session
                 break;
             case TruncateTableStatement truncate:
                 NonQuery($"DELETE FROM {new Translator(this, scope, truncate).TableName(truncate.TableName, out _)}", new());
+                if (TableExists("sqlite_sequence"))
+                    Sqlite.Execute(Connection, "DELETE FROM sqlite_sequence WHERE name = @t", ("@t", truncate.TableName.BaseIdentifier.Value));
                 break;
             case AlterTableAddTableElementStatement alter:
             {
@@ -121,9 +123,11 @@ sealed partial class Session
                 break;
             case CreateDatabaseStatement create:
             {
-                string File(IEnumerable<FileDeclaration> files) => files?.SelectMany(f => f.Options).OfType<FileNameFileDeclarationOption>()
-                    .Select(o => (string)Evaluate(o.OSFileName, scope)).FirstOrDefault();
-                Server.CreateDatabase(create.DatabaseName.Value, File(create.FileGroups.SelectMany(g => g.FileDeclarations)), File(create.LogOn));
+                var data = create.FileGroups.SelectMany(g => g.FileDeclarations).SelectMany(f => f.Options).ToList();
+                var log = create.LogOn?.SelectMany(f => f.Options).ToList() ?? new();
+                string File(List<FileDeclarationOption> options) => options.OfType<FileNameFileDeclarationOption>().Select(o => (string)Evaluate(o.OSFileName, scope)).FirstOrDefault();
+                string Logical(List<FileDeclarationOption> options) => options.OfType<NameFileDeclarationOption>().Select(o => Name(o.LogicalFileName, scope)).FirstOrDefault();
+                Server.CreateDatabase(create.DatabaseName.Value, File(data), File(log), Logical(data), Logical(log));
                 break;
             }
             case DropDatabaseStatement drop:
@@ -499,8 +503,16 @@ sealed partial class Session
                     "ORDINAL_POSITION INT, COLUMN_DEFAULT NVARCHAR(4000), IS_NULLABLE NVARCHAR(3), DATA_TYPE NVARCHAR(128)",
                     UserTables().SelectMany(t => Sqlite.Query(Connection, $"PRAGMA table_info({Translator.Quote(t.Name)})").Select(c => new object[]
                     {
-                        Database, "dbo", t.Name, Convert.ToInt32(c[0]) + 1, (string)c[1], c[4], Convert.ToInt64(c[3]) == 1 ? "NO" : "YES",
+                        Database, "dbo", t.Name, Convert.ToInt32(c[0]) + 1, (string)c[1], c[4], Convert.ToInt64(c[3]) == 1 || Convert.ToInt64(c[5]) > 0 ? "NO" : "YES",
                         ((c[2] as string) ?? "").Split(' ', '(')[0].ToLowerInvariant().Replace("integer", "int"),
+                    })).ToList());
+                break;
+            case "sys.columns": case "dbo.syscolumns":
+                view = ("object_id INT, id INT, name NVARCHAR(128) COLLATE NOCASE, column_id INT, colid INT, is_nullable BIT, is_identity BIT",
+                    UserTables().SelectMany(t => Sqlite.Query(Connection, $"PRAGMA table_info({Translator.Quote(t.Name)})").Select(c => new object[]
+                    {
+                        ObjectId(t.Name), ObjectId(t.Name), (string)c[1], Convert.ToInt32(c[0]) + 1, Convert.ToInt32(c[0]) + 1, Convert.ToInt64(c[3]) == 1 || Convert.ToInt64(c[5]) > 0 ? 0 : 1,
+                        ((string)c[1]).Equals(IdentityColumn(t.Name), StringComparison.OrdinalIgnoreCase) ? 1 : 0,
                     })).ToList());
                 break;
             case "sys.objects": case "sys.tables": case "sys.procedures": case "dbo.sysobjects":
@@ -539,11 +551,8 @@ sealed partial class Session
         return "temp.__bulk";
     }
 
-    static List<(int Id, int Type, string Name, string Path)> Files(DatabaseInfo database) => new()
-    {
-        (1, 0, database.Name, database.DataFile),
-        (2, 1, database.Name + "_log", database.LogFile),
-    };
+    static List<(int Id, int Type, string Name, string Path)> Files(DatabaseInfo database) =>
+        new List<(int, int, string, string)> { (1, 0, database.DataName, database.DataFile), (2, 1, database.LogName, database.LogFile) }.Where(f => f.Item4 != null).ToList();
 
     List<(string Name, ProcedureStatementBody Body)> Procedures() =>
         !TableExists("__procedures") ? new() : Sqlite.Query(Connection, "SELECT name, definition FROM __procedures ORDER BY name")

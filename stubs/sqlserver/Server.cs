@@ -36,7 +36,7 @@ static class Program
 }
 
 /// <summary>A database as the catalog knows it.</summary>
-sealed record DatabaseInfo(int Id, string Name, string DataFile, string LogFile, int State, string UserAccess, string Recovery, string Created);
+sealed record DatabaseInfo(int Id, string Name, string DataFile, string LogFile, int State, string UserAccess, string Recovery, string Created, string DataName, string LogName);
 
 sealed class Server
 {
@@ -53,7 +53,7 @@ sealed class Server
         using var master = Open(MasterFile);
         Sqlite.Execute(master, "CREATE TABLE IF NOT EXISTS __databases (id INTEGER PRIMARY KEY, name NVARCHAR(128) COLLATE NOCASE UNIQUE, " +
             "datafile NVARCHAR(260), logfile NVARCHAR(260), state INT DEFAULT 0, user_access NVARCHAR(20) DEFAULT 'MULTI_USER', " +
-            "recovery NVARCHAR(20) DEFAULT 'FULL', created NVARCHAR(30))");
+            "recovery NVARCHAR(20) DEFAULT 'FULL', created NVARCHAR(30), dataname NVARCHAR(128), logname NVARCHAR(128))");
         if (Find("master") == null) Register("master", MasterFile, null);
         if (Find("msdb") == null)
         {
@@ -88,16 +88,17 @@ sealed class Server
     }
 
     public List<DatabaseInfo> Databases() => Master(c =>
-        Sqlite.Query(c, "SELECT id, name, datafile, logfile, state, user_access, recovery, created FROM __databases ORDER BY id").Select(r =>
-            new DatabaseInfo(Convert.ToInt32(r[0]), (string)r[1], (string)r[2], r[3] as string, Convert.ToInt32(r[4]), (string)r[5], (string)r[6], r[7] as string)).ToList());
+        Sqlite.Query(c, "SELECT id, name, datafile, logfile, state, user_access, recovery, created, dataname, logname FROM __databases ORDER BY id").Select(r =>
+            new DatabaseInfo(Convert.ToInt32(r[0]), (string)r[1], (string)r[2], r[3] as string, Convert.ToInt32(r[4]), (string)r[5], (string)r[6], r[7] as string,
+                r[8] as string ?? (string)r[1], r[9] as string ?? r[1] + "_log")).ToList());
 
     public DatabaseInfo Find(string name) => Databases().FirstOrDefault(d => d.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
 
     public DatabaseInfo Get(string name) => Find(name) ?? throw new SqlError(911, $"Database '{name}' does not exist. Make sure that the name is entered correctly.");
 
-    void Register(string name, string dataFile, string logFile) => Master(c => Sqlite.Execute(c,
-        "INSERT INTO __databases (name, datafile, logfile, created) VALUES (@n, @d, @l, @c)",
-        ("@n", name), ("@d", dataFile), ("@l", logFile), ("@c", Values.FormatDate(DateTime.Now))));
+    void Register(string name, string dataFile, string logFile, string dataName = null, string logName = null) => Master(c => Sqlite.Execute(c,
+        "INSERT INTO __databases (name, datafile, logfile, created, dataname, logname) VALUES (@n, @d, @l, @c, @dn, @ln)",
+        ("@n", name), ("@d", dataFile), ("@l", logFile), ("@c", Values.FormatDate(DateTime.Now)), ("@dn", dataName), ("@ln", logName)));
 
     void Unregister(string name) => Master(c => Sqlite.Execute(c, "DELETE FROM __databases WHERE name = @n", ("@n", name)));
 
@@ -116,7 +117,7 @@ sealed class Server
         return Path.GetFullPath(Path.IsPathRooted(unix) ? unix : Path.Combine(DataFolder, unix));
     }
 
-    public void CreateDatabase(string name, string dataFile, string logFile)
+    public void CreateDatabase(string name, string dataFile, string logFile, string dataName = null, string logName = null)
     {
         if (Find(name) != null) throw new SqlError(1801, $"Database '{name}' already exists. Choose a different database name.");
         dataFile = MapPath(dataFile) ?? Path.Combine(FilesFolder, name + ".mdf");
@@ -129,7 +130,7 @@ sealed class Server
         }
         using (Open(dataFile)) { }
         File.WriteAllBytes(logFile, Array.Empty<byte>());
-        Register(name, dataFile, logFile);
+        Register(name, dataFile, logFile, dataName, logName);
     }
 
     /// <summary>Throws unless no other session uses the database.</summary>
@@ -150,6 +151,8 @@ sealed class Server
         var database = Get(name);
         if (name.Equals("master", StringComparison.OrdinalIgnoreCase) || name.Equals("msdb", StringComparison.OrdinalIgnoreCase))
             throw new SqlError(3708, $"Cannot drop the database '{name}' because it is a system database.");
+        if (self.Database.Equals(name, StringComparison.OrdinalIgnoreCase))
+            throw new SqlError(3702, $"Cannot drop database \"{name}\" because it is currently in use.");
         RequireExclusive(name, self, 3702, $"Cannot drop database \"{name}\" because it is currently in use.");
         self.CloseDatabase(name);
         Unregister(name);
@@ -262,6 +265,11 @@ static class Sqlite
     {
         using var command = Command(connection, sql, parameters);
         using var reader = command.ExecuteReader();
+        return ReadAll(reader);
+    }
+
+    public static List<object[]> ReadAll(SqliteDataReader reader)
+    {
         var rows = new List<object[]>();
         while (reader.Read())
         {

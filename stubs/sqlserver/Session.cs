@@ -70,6 +70,7 @@ sealed partial class Session : IDisposable
     public string Status { get; private set; } = "sleeping";
     public TdsWriter Output;
     public string ErrorProcedure;
+    public SqlError FunctionError;
 
     readonly string loginDatabase;
     SqliteConnection connection;
@@ -169,7 +170,7 @@ sealed partial class Session : IDisposable
 
     public void BeginTransaction()
     {
-        if (transactionCount++ == 0) Sqlite.Execute(Connection, "BEGIN");
+        if (transactionCount++ == 0) Sqlite.Execute(Connection, "BEGIN IMMEDIATE");
     }
 
     public void CommitTransaction()
@@ -194,7 +195,7 @@ sealed partial class Session : IDisposable
         if (Parsed.TryGetValue(sql, out var cached)) return cached;
         var parser = new TSql160Parser(true);
         var script = (TSqlScript)parser.Parse(new StringReader(sql), out var errors);
-        if (errors.Count > 0) throw new SqlError(102, errors[0].Message.Replace("Incorrect syntax near", "Incorrect syntax near") + $" (line {errors[0].Line})", 15);
+        if (errors.Count > 0) throw new SqlError(102, $"{errors[0].Message} (line {errors[0].Line})", 15);
         if (Parsed.Count > 5000) Parsed.Clear();
         Parsed[sql] = script;
         return script;
@@ -398,13 +399,8 @@ sealed partial class Session : IDisposable
         return Convert.ToInt64(Scalar($"SELECT CASE WHEN {translator.Emit(predicate)} THEN 1 ELSE 0 END", translator.Parameters)) == 1;
     }
 
-    SqliteCommand Command(string sql, Dictionary<string, object> parameters)
-    {
-        var command = Connection.CreateCommand();
-        command.CommandText = sql;
-        foreach (var (name, value) in parameters) command.Parameters.AddWithValue(name, value ?? DBNull.Value);
-        return command;
-    }
+    SqliteCommand Command(string sql, Dictionary<string, object> parameters) =>
+        Sqlite.Command(Connection, sql, parameters.Select(p => (p.Key, p.Value)).ToArray());
 
     /// <summary>Runs SQLite SQL, turning SQLite's errors into the SQL Server errors clients expect.</summary>
     T Sql<T>(Func<T> action)
@@ -412,6 +408,12 @@ sealed partial class Session : IDisposable
         try { return action(); }
         catch (SqliteException e)
         {
+            if (FunctionError != null)
+            {
+                var error = FunctionError;
+                FunctionError = null;
+                throw error;
+            }
             string message = e.Message.Replace("SQLite Error " + e.SqliteErrorCode + ": ", "").Trim('\'', ' ', '.');
             var missingTable = System.Text.RegularExpressions.Regex.Match(message, "no such table: (?:\\w+\\.)?(.+)");
             var missingColumn = System.Text.RegularExpressions.Regex.Match(message, "no such column: (.+)");
@@ -442,14 +444,7 @@ sealed partial class Session : IDisposable
     {
         using var command = Command(sql, parameters);
         using var reader = command.ExecuteReader();
-        var rows = new List<object[]>();
-        while (reader.Read())
-        {
-            var row = new object[reader.FieldCount];
-            reader.GetValues(row);
-            rows.Add(row);
-        }
-        return rows;
+        return Sqlite.ReadAll(reader);
     });
 
     /// <summary>Runs a query and types its columns: a hint from the T-SQL, else the column's declared type, else its values.</summary>
@@ -466,13 +461,7 @@ sealed partial class Session : IDisposable
             if (row["BaseTableName"] is string table && row["BaseColumnName"] is string column)
                 declared[i] = Values.FromDeclared(DeclaredType(row["BaseCatalogName"] as string, table, column));
         }
-        var rows = new List<object[]>();
-        while (reader.Read())
-        {
-            var values = new object[count];
-            reader.GetValues(values);
-            rows.Add(values);
-        }
+        var rows = Sqlite.ReadAll(reader);
         var columns = new List<ResultColumn>();
         for (int i = 0; i < count; i++)
         {
@@ -671,11 +660,14 @@ sealed partial class Session : IDisposable
                 count = NonQuery($"INSERT INTO {table} DEFAULT VALUES", translator.Parameters);
                 break;
             case ValuesInsertSource values:
-                string rows = string.Join(", ", values.RowValues.Select(r => "(" + string.Join(", ", r.ColumnValues.Select(translator.Emit)) + ")"));
+                string rows = string.Join(", ", values.RowValues.Select(r =>
+                    "(" + string.Join(", ", r.ColumnValues.Select((v, i) => Stored(table, columns.ElementAtOrDefault(i), translator.Emit(v)))) + ")"));
                 count = NonQuery($"INSERT INTO {table} {columnList} VALUES {rows}", translator.Parameters);
                 break;
             case SelectInsertSource select:
-                count = NonQuery($"INSERT INTO {table} {columnList} {translator.Emit(select.Select)}", translator.Parameters);
+                string source = string.Join(", ", columns.Select((c, i) => Stored(table, c, "c" + i)));
+                count = NonQuery($"WITH __source({string.Join(", ", columns.Select((_, i) => "c" + i))}) AS ({translator.Emit(select.Select)}) " +
+                    $"INSERT INTO {table} {columnList} SELECT {source} FROM __source", translator.Parameters);
                 break;
             case ExecuteInsertSource execute:
             {
@@ -687,7 +679,7 @@ sealed partial class Session : IDisposable
                 foreach (var row in results.SelectMany(r => r.Rows))
                 {
                     var parameters = row.Select((v, i) => ("@p" + i, Values.ToStorage(v))).ToDictionary(p => p.Item1, p => p.Item2);
-                    count += NonQuery($"INSERT INTO {table} {columnList} VALUES ({string.Join(", ", parameters.Keys)})", parameters);
+                    count += NonQuery($"INSERT INTO {table} {columnList} VALUES ({string.Join(", ", parameters.Keys.Select((p, i) => Stored(table, columns.ElementAtOrDefault(i), p)))})", parameters);
                 }
                 break;
             }
@@ -699,6 +691,16 @@ sealed partial class Session : IDisposable
     }
 
     List<ResultSet> capture;
+
+    /// <summary>A value written to a column, converted to the column's type as SQL Server converts it on write.</summary>
+    string Stored(string table, string column, string value)
+    {
+        if (column == null) return value;
+        int dot = table.StartsWith("temp.") ? 4 : table.IndexOf("].[", StringComparison.Ordinal) + 1;
+        string schema = dot <= 0 ? null : table[..dot].Trim('[', ']'), name = (dot <= 0 ? table : table[(dot + 1)..]).Trim('[', ']');
+        var type = Values.StoredType(DeclaredType(schema, name, column));
+        return type == null ? value : $"TSQL_STORE('{type}', {value})";
+    }
 
     /// <summary>PRAGMA table_info for a translated table name (maybe temp.[x] or [db].[x]).</summary>
     static string TableInfo(string table)
@@ -728,7 +730,8 @@ sealed partial class Session : IDisposable
         int count;
         if (update.FromClause == null && update.TopRowFilter == null && sets.All(s => s.Variable == null))
         {
-            string assignments = string.Join(", ", sets.Select(s => $"{Translator.Quote(s.Column.MultiPartIdentifier.Identifiers.Last().Value)} = {Value(s)}"));
+            string assignments = string.Join(", ", sets.Select(s =>
+                $"{Translator.Quote(s.Column.MultiPartIdentifier.Identifiers.Last().Value)} = {Stored(table, s.Column.MultiPartIdentifier.Identifiers.Last().Value, Value(s))}"));
             count = NonQuery($"UPDATE {table} SET {assignments}{Where(update.WhereClause, translator)}", translator.Parameters);
         }
         else
@@ -748,7 +751,8 @@ sealed partial class Session : IDisposable
                     if (sets[i].Variable != null) scope.Assign(sets[i].Variable.Name, row[i + 1]);
                     if (sets[i].Column == null) continue;
                     parameters["@value" + i] = row[i + 1];
-                    assignments.Add($"{Translator.Quote(sets[i].Column.MultiPartIdentifier.Identifiers.Last().Value)} = @value{i}");
+                    string column = sets[i].Column.MultiPartIdentifier.Identifiers.Last().Value;
+                    assignments.Add($"{Translator.Quote(column)} = {Stored(table, column, "@value" + i)}");
                 }
                 if (assignments.Count > 0) NonQuery($"UPDATE {table} SET {string.Join(", ", assignments)} WHERE rowid = @rowid", parameters);
             }

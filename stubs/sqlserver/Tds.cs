@@ -343,6 +343,7 @@ sealed class TdsConnection
         catch (IOException) { }
         catch (ObjectDisposedException) { }
         catch (SocketException) { }
+        catch (Exception e) { Console.Error.WriteLine($"connection {Session?.Spid}: {e}"); }
         finally
         {
             Session?.Dispose();
@@ -411,7 +412,7 @@ sealed class TdsConnection
 
     static int SkipHeaders(byte[] p) => BinaryPrimitives.ReadInt32LittleEndian(p);
 
-    void Respond(Action<TdsWriter> run, int finalToken)
+    void Respond(Action<TdsWriter> run, int finalToken, Func<string> request)
     {
         var writer = new TdsWriter();
         bool failed = false;
@@ -419,15 +420,12 @@ sealed class TdsConnection
         {
             Session.Output = writer;
             try { run(writer); }
-            catch (SqlError e)
-            {
-                failed = true;
-                writer.Message(true, e.Number, e.State, e.Class, e.Message, Session.ErrorProcedure ?? "", 1);
-            }
             catch (Exception e)
             {
                 failed = true;
-                writer.Message(true, 50000, 1, 16, e.Message, Session.ErrorProcedure ?? "", 1);
+                var error = e as SqlError ?? new SqlError(50000, e.Message);
+                writer.Message(true, error.Number, error.State, error.Class, error.Message, Session.ErrorProcedure ?? "", 1);
+                Console.WriteLine($"spid {Session.Spid} error {error.Number}: {error.Message}\n    in: {request()}");
             }
             finally
             {
@@ -441,7 +439,7 @@ sealed class TdsConnection
     {
         int start = SkipHeaders(p);
         string sql = Encoding.Unicode.GetString(p, start, p.Length - start);
-        Respond(_ => Session.ExecuteBatch(sql), 0xFD);
+        Respond(_ => Session.ExecuteBatch(sql), 0xFD, () => sql);
     }
 
     void TransactionRequest(byte[] p)
@@ -468,20 +466,20 @@ sealed class TdsConnection
                 default:
                     throw new SqlError(50000, $"Transaction manager request {request} is not supported.");
             }
-        }, 0xFD);
+        }, 0xFD, () => $"transaction request {request}");
     }
 
     void Rpc(byte[] p)
     {
-        var reader = new RpcReader(p, SkipHeaders(p));
         var calls = new List<RpcCall>();
-        while (!reader.AtEnd)
-        {
-            calls.Add(reader.ReadCall());
-            if (!reader.AtEnd && (reader.Peek == 0xFF || reader.Peek == 0x80)) reader.Skip(1);
-        }
         Respond(writer =>
         {
+            var reader = new RpcReader(p, SkipHeaders(p));
+            while (!reader.AtEnd)
+            {
+                calls.Add(reader.ReadCall());
+                if (!reader.AtEnd && (reader.Peek == 0xFF || reader.Peek == 0x80)) reader.Skip(1);
+            }
             foreach (var call in calls)
             {
                 int status = Session.ExecuteRpc(call);
@@ -493,7 +491,7 @@ sealed class TdsConnection
                 }
                 writer.Done(0xFE, 0x01, 0xE0, 0);
             }
-        }, 0xFE);
+        }, 0xFE, () => string.Join("; ", calls.Select(c => c.Procedure == "sp_executesql" && c.Parameters.Count > 0 ? c.Parameters[0].Value?.ToString() : c.Procedure)));
     }
 }
 

@@ -42,7 +42,7 @@ sealed class Translator
                     or LeftFunctionCall or RightFunctionCall or IIfCall or ParameterlessCall or GlobalVariableExpression => true,
                 FunctionCall call => DatePartFunctions.Contains(call.FunctionName.Value) || SessionFunctions.Contains(call.FunctionName.Value)
                     || call.FunctionName.Value.Equals("ISNULL", StringComparison.OrdinalIgnoreCase),
-                BinaryExpression binary => binary.BinaryExpressionType == BinaryExpressionType.Add
+                BinaryExpression binary => binary.BinaryExpressionType == BinaryExpressionType.Divide || binary.BinaryExpressionType == BinaryExpressionType.Add
                     && binary.FirstExpression is not (IntegerLiteral or NumericLiteral) && binary.SecondExpression is not (IntegerLiteral or NumericLiteral),
                 _ => false,
             };
@@ -154,8 +154,8 @@ sealed class Translator
                 return call.ParameterlessCallType == ParameterlessCallType.CurrentTimestamp ? "GETDATE()" : Literal(session.User);
             case GlobalVariableExpression global:
                 return Literal(session.GlobalVariable(global.Name, scope));
-            case BinaryExpression add:
-                return $"TSQL_ADD({Emit(add.FirstExpression)}, {Emit(add.SecondExpression)})";
+            case BinaryExpression binary:
+                return $"{(binary.BinaryExpressionType == BinaryExpressionType.Add ? "TSQL_ADD" : "TSQL_DIVIDE")}({Emit(binary.FirstExpression)}, {Emit(binary.SecondExpression)})";
             case FunctionCall call when DatePartFunctions.Contains(call.FunctionName.Value):
                 var part = call.Parameters[0] switch
                 {

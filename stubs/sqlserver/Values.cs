@@ -191,6 +191,19 @@ static class Values
         _ => "MMM d yyyy h:mmtt",
     }, CultureInfo.InvariantCulture);
 
+    /// <summary>The T-SQL type a value written to a column of this declared type is converted to; null where none is needed.</summary>
+    public static string StoredType(string declared)
+    {
+        if (string.IsNullOrEmpty(declared)) return null;
+        string upper = declared.ToUpperInvariant();
+        if (upper == "INTEGER") return "bigint";
+        if (upper.StartsWith("UNIQUEIDENTIFIER")) return "uniqueidentifier";
+        if (upper.StartsWith("DATE TEXT")) return "date";
+        if (upper.StartsWith("DATE") || upper.StartsWith("SMALLDATETIME")) return "datetime";
+        if (upper.StartsWith("DECIMAL")) return declared;
+        return upper is "BIT" or "INT" or "BIGINT" or "SMALLINT" or "TINYINT" or "FLOAT" ? upper.ToLowerInvariant() : null;
+    }
+
     /// <summary>The wire type of a SQLite declared column type.</summary>
     public static TypeInfo FromDeclared(string declared)
     {
@@ -291,7 +304,15 @@ static class Values
     public static void RegisterFunctions(SqliteConnection connection, Session session)
     {
         void Function(string name, Func<object[], object> body) =>
-            connection.CreateFunction(name, (object[] args) => body(args.Select(a => a ?? DBNull.Value).ToArray()), isDeterministic: false);
+            connection.CreateFunction(name, (object[] args) =>
+            {
+                try { return body(args.Select(a => a ?? DBNull.Value).ToArray()); }
+                catch (SqlError error)
+                {
+                    session.FunctionError = error;
+                    throw;
+                }
+            }, isDeterministic: false);
 
         Function("GETDATE", _ => FormatDate(DateTime.Now));
         Function("GETUTCDATE", _ => FormatDate(DateTime.UtcNow));
@@ -334,6 +355,13 @@ static class Values
             catch (SqlError) { return DBNull.Value; }
         });
         Function("TSQL_ADD", a => Add(a[0], a[1]));
+        Function("TSQL_DIVIDE", a =>
+        {
+            if (IsNull(a[0]) || IsNull(a[1])) return DBNull.Value;
+            if (ToDouble(a[1], "float") == 0) throw new SqlError(8134, "Divide by zero error encountered.");
+            return a[0] is long x && a[1] is long y ? (object)(x / y) : ToDouble(a[0], "float") / ToDouble(a[1], "float");
+        });
+        Function("TSQL_STORE", a => Convert(a[1], SqlTypeName.Parse((string)a[0])));
         Function("SERVERPROPERTY", a => session.ServerProperty(Text(a[0])));
         Function("DB_NAME", a => a.Length == 0 || IsNull(a[0]) ? session.Database
             : (object)session.Server.Databases().FirstOrDefault(d => d.Id == ToInteger(a[0], "int"))?.Name ?? DBNull.Value);

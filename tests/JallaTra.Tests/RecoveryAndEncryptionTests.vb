@@ -1,0 +1,340 @@
+Imports System.Collections.Generic
+Imports System.Configuration
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Linq
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Threading
+Imports JallaTra
+
+' Disaster recovery (C7), SDAC and reverse encryption (C11) and serial comms (C12) against the SQL Server
+' stand-in (SQLSERVER_PORT, default 14330, schema loaded) and the panel stand-in, which each test starts.
+Public Class RecoveryAndEncryptionTests
+    Implements IDisposable
+
+    Private Const Key As String = "00112233445566778899AABBCCDDEEFF"
+    Private Shared ReadOnly Root As String = FindRoot()
+    Private ReadOnly started As New List(Of Process)
+    Private ReadOnly panelLog As New Text.StringBuilder()
+    Private ReadOnly originalConnection As String
+    Private ReadOnly comms As Comms
+    Private ReadOnly site As Guid = Guid.NewGuid()
+
+    Public Sub New()
+        Dim settings As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("Valvivio")
+        originalConnection = settings.ConnectionString
+        SetConnectionString($"Data Source=127.0.0.1,{If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "14330")};Initial Catalog=Aurora;Integrated Security=False;User ID=sa;Password=AccessControl1")
+        ' As a Process thread starts.
+        SharedValues.Encryption = False
+        SharedValues.Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        comms = New Comms(Enums.CommsType.Regular)
+        Execute("UPDATE CommunicationServers SET EncryptionKey = @p1 WHERE ID = @p0", comms.ID, Key)
+        Execute("INSERT INTO Site (ID, Name) VALUES (@p0, 'Test site')", site)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each standIn In started
+            If Not standIn.HasExited Then standIn.Kill()
+        Next
+        Execute("UPDATE Panel SET Deleted = 1 WHERE Site_ID = @p0", site)
+        Execute("UPDATE CommunicationServers SET EncryptionKey = NULL WHERE ID = @p0", comms.ID)
+        comms.StopTimers()
+        SetField(GetType(MainLoop), "CommsObj", Nothing)
+        CType(GetType(MainLoop).GetField("ReverseListener", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), TcpListener)?.Stop()
+        SetField(GetType(MainLoop), "ReverseListener", Nothing)
+        SharedValues.Encryption = False
+        SetConnectionString(originalConnection)
+    End Sub
+
+    ' C7: action 62 reads a CA200's configuration back from the stand-in's memory (dr-example.json).
+    <Fact>
+    Public Sub DisasterRecovery_RebuildsPanelRowsFromPanelMemory()
+        Dim port As Integer = StartPanel("--config", Path.Combine(Root, "stubs/panel/dr-example.json"))
+        Dim panel As Guid = AddPanel(Enums.PanelType.CA200, "2000001", 1, port, 3)
+        Dim antiPassback As Guid = Guid.NewGuid()
+        Execute("INSERT INTO AntiPassback (ID) VALUES (@p1) INSERT INTO ACU (Panel_ID, AntiPassback_ID) VALUES (@p0, @p1)", panel, antiPassback)
+        For number As Integer = 1 To 8
+            Execute("INSERT INTO Input (Panel_ID, Number, Name) VALUES (@p0, @p1, 'Input')", panel, number)
+            If number <= 4 Then Execute("INSERT INTO AuxiliaryOutput (Panel_ID, Number, Name) VALUES (@p0, @p1, 'Output')", panel, number)
+            If number <= 2 Then Execute("INSERT INTO Present3 (ID) VALUES (@p2) INSERT INTO Reader (ID, Panel_ID, Number, Present3_ID) VALUES (@p3, @p0, @p1, @p2) INSERT INTO Door (ID, Panel_ID, Number, Name) VALUES (@p4, @p0, @p1, 'Door') INSERT INTO DoorReaders (Door_ID, Reader_ID) VALUES (@p4, @p3)",
+                                        panel, number, Guid.NewGuid(), Guid.NewGuid(), Guid.NewGuid())
+        Next
+        For number As Integer = 1 To 2
+            Execute("INSERT INTO [Group] (ID, Number, Name) VALUES (@p1, @p2, 'Group') INSERT INTO SiteGroups (Site_ID, Group_ID) VALUES (@p0, @p1)", site, Guid.NewGuid(), number)
+        Next
+        Dim zone As Guid = Guid.NewGuid()
+        Execute("INSERT INTO [TimeZone] (ID, Name) VALUES (@p1, 'Office hours') INSERT INTO SiteTimeZones (Site_ID, TimeZone_ID, TimeZoneNumber) VALUES (@p0, @p1, 1) UPDATE Site SET DefaultTimeZone_ID = @p1 WHERE ID = @p0", site, zone)
+        Execute("INSERT INTO ServerPackage (Site_ID, Panel_ID, RequestedAction, MemoryAmount) VALUES (@p0, @p1, 62, 6)", site, panel)
+
+        PackageProcessing.ProcessPackage(comms, LoadPanels(), "127.0.0.1", site)
+
+        Assert.Equal("Warehouse", Scalar("SELECT Name FROM Panel WHERE ID = @p0", panel))
+        Assert.Equal("Loading dock|5|300|Side entrance|10|30", String.Join("|", Rows("SELECT Name, RelayUnlockTime, DoorHeldOpenTime FROM Door WHERE Panel_ID = @p0 ORDER BY Number", panel)))
+        Assert.Equal("Dock contact|Side contact|Fire panel", String.Join("|", Rows("SELECT TOP 3 Name FROM Input WHERE Panel_ID = @p0 ORDER BY Number", panel)))
+        Assert.Equal("Siren|Strobe|Dock light|Buzzer", String.Join("|", Rows("SELECT Name FROM AuxiliaryOutput WHERE Panel_ID = @p0 ORDER BY Number", panel)))
+        Assert.Equal("3|15", String.Join("|", Rows("SELECT AntiPassbackMode, AntiPassbackTimedMinutes FROM AntiPassback WHERE ID = @p0", antiPassback)))
+        Assert.Equal(CDate("1900-01-01 17:00"), Scalar("SELECT FridayStop FROM Schedule WHERE TimeZone_ID = @p0", zone))
+        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM SiteHolidays WHERE Site_ID = @p0", site))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM Credential WHERE HexNumber = '00000000000A1B2C' AND Deleted = 0"))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @p0 AND DescriptionFormat = 'Disaster Recovery Process Finished'", site))
+        Assert.Equal(0, Scalar("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @p0 AND Type = 11", site))
+    End Sub
+
+    ' C11: an SDAC panel sends the vector and then talks encrypted; the stand-in decrypts, answers, and
+    ' the service decrypts the status reply.
+    <Fact>
+    Public Sub SdacPanel_PolledEncrypted()
+        Dim port As Integer = StartPanel("--panel", "1800001", "--encrypted", "--key", Key)
+        Dim panel As Guid = AddPanel(Enums.PanelType.SDAC, "1800001", 1, port, 0)
+        Dim panels As List(Of Panel) = LoadPanels()
+
+        Tranactions.GetTrans(panels)
+
+        Assert.True(panels.Single().GotStatusResponse, panelLog.ToString())
+        Assert.Contains("1800001 status 0x78 -> alarms F transactions F", panelLog.ToString())
+        Assert.NotEqual(DBNull.Value, Scalar("SELECT LastPolled FROM DeviceStatus WHERE Device_ID = @p0", panel))
+    End Sub
+
+    ' C11: in Reverse mode the service listens on ListenPort, takes the stand-in's call, sends the vector
+    ' and polls the panel encrypted on that connection.
+    <Fact>
+    Public Sub ReverseMode_AcceptsThePanelsConnection()
+        Dim listenPort As Integer = FreePort()
+        Execute("UPDATE CommunicationServers SET ListenPort = @p1 WHERE ID = @p0", comms.ID, listenPort)
+        Dim panel As Guid = AddPanel(Enums.PanelType.CA4000, "1000009", 2, 0, 0)
+        StartPanel("--panel", "1000009", "--encrypted", "--key", Key, "--connect", $"127.0.0.1:{listenPort}")
+
+        RunService(Enums.CommsType.Reverse, Function() Not IsDBNull(Scalar("SELECT LastPolled FROM DeviceStatus WHERE Device_ID = @p0", panel)))
+
+        Assert.Contains("1000009 status 0x90 -> alarms F transactions F", panelLog.ToString())
+    End Sub
+
+    ' C12: a serial panel (CommsType 0, port 7) is polled through a pseudo-terminal that socat joins to
+    ' the stand-in; App.config names port n /tmp/jallatra-tests-tty{n}.
+    <Fact>
+    Public Sub SerialPanel_PolledThroughPseudoTerminal()
+        Dim port As Integer = StartPanel("--panel", "1000007")
+        Start("socat", $"pty,raw,echo=0,link=/tmp/jallatra-tests-tty7 tcp:127.0.0.1:{port}")
+        Dim panel As Guid = AddPanel(Enums.PanelType.CA4000, "1000007", 0, 7, 0)
+        SetField(GetType(MainLoop), "AlreadyDoingSerial", False)
+
+        Try
+            RunService(Enums.CommsType.Regular, Function() Not IsDBNull(Scalar("SELECT LastPolled FROM DeviceStatus WHERE Device_ID = @p0", panel)))
+        Finally
+            SharedValues.valvivioSerialPort.PortOpen = False
+        End Try
+        Assert.Contains("1000007 status 0x90 -> alarms F transactions F", panelLog.ToString())
+    End Sub
+
+    ' The cipher behind the Declares works in place on any length, keeps its state between calls, and
+    ' keeps encrypting and decrypting apart, so two ends seeded with one vector understand each other.
+    <Theory>
+    <InlineData(Key, 1)>
+    <InlineData(Key & Key, 7)>
+    Public Sub Cipher_RoundTripsInChunksThroughTheDeclares(keyText As String, chunk As Integer)
+        Dim initVector As Byte() = Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray()
+        Dim service As Integer, panel As Integer
+        Assert.Equal(1, SharedValues.VB_Init(3, initVector(0), keyText, keyText.Length * 4, 2, service))
+        Assert.Equal(1, SharedValues.VB_Init(3, initVector(0), keyText, keyText.Length * 4, 2, panel))
+        Dim plain As Byte() = StatusFrame("1000001").Concat(Text.Encoding.ASCII.GetBytes("odd length")).ToArray()
+        Dim data As Byte() = CType(plain.Clone(), Byte())
+
+        For offset As Integer = 0 To data.Length - 1 Step chunk
+            Dim count As Integer = Math.Min(chunk, data.Length - offset)
+            SharedValues.VB_Encrypt(service, initVector(0), data(offset), data(offset), count)
+        Next
+        Assert.NotEqual(plain, data)
+        SharedValues.VB_Decrypt(panel, initVector(0), data(0), data(0), data.Length)
+
+        Assert.Equal(plain, data)
+    End Sub
+
+    ' The vector comes from one random draw for both directions; without a key there is no handle
+    ' ("to stop encryption in case key administration breaks").
+    <Theory>
+    <InlineData(Key, 1)>
+    <InlineData(Nothing, 0)>
+    Public Sub InitEncryption_SeedsBothVectorsOrStopsWithoutKey(keyText As String, expected As Integer)
+        Execute("UPDATE CommunicationServers SET EncryptionKey = @p1 WHERE ID = @p0", comms.ID, If(keyText, CObj(DBNull.Value)))
+        SharedValues.encHandle = 0
+
+        Assert.Equal(expected, Encryption.InitEncryption(SharedValues.ThreadEncryptVector, comms.ID))
+        Assert.Equal(SharedValues.ThreadEncryptVector, SharedValues.ThreadDecryptVector)
+        Assert.Equal(expected = 1, SharedValues.encHandle <> 0)
+        Assert.Equal(expected = 1, SharedValues.ThreadEncryptVector.Any(Function(b) b <> 0))
+    End Sub
+
+    ' Reverse handshake: a panel that dials in first gets the 16-byte vector in clear, then requests
+    ' encrypted under it; a call from an address with no reverse panel is hung up on. The caller
+    ' dials from 127.0.5.1, an address of its own.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub ReverseHandshake_SendsVectorInClearThenEncryptedFrames(panelAtAddress As Boolean)
+        Dim listenPort As Integer = FreePort()
+        Execute("UPDATE CommunicationServers SET ListenPort = @p1 WHERE ID = @p0", comms.ID, listenPort)
+        If panelAtAddress Then AddPanel(Enums.PanelType.CA4000, "1000010", 2, 0, 0, "127.0.5.1")
+        Dim received As New List(Of Byte)
+        Dim caller As New Thread(Sub()
+                                     Using client As New TcpClient(New IPEndPoint(IPAddress.Parse("127.0.5.1"), 0))
+                                         Thread.Sleep(1000)
+                                         client.Connect("127.0.0.1", listenPort)
+                                         client.ReceiveTimeout = 8000
+                                         Dim buffer(255) As Byte
+                                         Try
+                                             Dim count As Integer = client.GetStream().Read(buffer, 0, buffer.Length)
+                                             While count > 0 AndAlso received.Count < 28
+                                                 received.AddRange(buffer.Take(count))
+                                                 count = client.GetStream().Read(buffer, 0, buffer.Length)
+                                             End While
+                                         Catch ex As IOException
+                                         End Try
+                                     End Using
+                                 End Sub)
+        caller.Start()
+
+        RunService(Enums.CommsType.Reverse, Function() Not caller.IsAlive)
+
+        If Not panelAtAddress Then
+            Assert.Empty(received)
+            Return
+        End If
+        Dim initVector As Byte() = received.Take(16).ToArray()
+        Dim frame As Byte() = received.Skip(16).Take(12).ToArray()
+        Dim handle As Integer
+        SharedValues.VB_Init(3, initVector(0), Key, Key.Length * 4, 2, handle)
+        SharedValues.VB_Decrypt(handle, initVector(0), frame(0), frame(0), frame.Length)
+        Assert.Equal(StatusFrame("1000010"), frame)
+    End Sub
+
+    ''' <summary>
+    ''' The start of a status request: DLE STX, serial number, CHECK_STATUS, DLE ETX.
+    ''' </summary>
+    Private Shared Function StatusFrame(serial As String) As Byte()
+        Return New Byte() {16, 2}.Concat(Text.Encoding.ASCII.GetBytes(serial)).Concat({CByte(&H90), CByte(16), CByte(3)}).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Runs the service's main loop until done returns True (at most 40 seconds), then stops it.
+    ''' </summary>
+    Private Sub RunService(commsType As Enums.CommsType, done As Func(Of Boolean))
+        Dim loopThread As New Thread(Sub() MainLoop.StartComms(175, commsType)) With {.IsBackground = True}
+        loopThread.Start()
+        Dim waited As New Stopwatch()
+        waited.Start()
+        While Not done() AndAlso waited.ElapsedMilliseconds < 40000
+            Thread.Sleep(250)
+        End While
+        MainLoop.StopComms()
+        loopThread.Join(15000)
+    End Sub
+
+    Private Function AddPanel(type As Enums.PanelType, serial As String, commsType As Integer, port As Integer, status As Integer, Optional ip As String = "127.0.0.1") As Guid
+        Dim panel As Guid = Guid.NewGuid()
+        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, CommsType, CommsLocation, CommsIPAddress, CommsPort, CommsBaudRate) VALUES (@p0, @p1, @p2, @p3, '1234', 'Test panel', @p4, @p5, @p8, @p6, 0) INSERT INTO DeviceStatus (Device_ID, Status) VALUES (@p0, @p7)",
+                panel, site, CInt(type), serial, commsType, comms.ID, port, status, ip)
+        Return panel
+    End Function
+
+    ''' <summary>
+    ''' This test's panels among those a Process thread loads for 127.0.0.1 (MainLoop.LoadACUList).
+    ''' </summary>
+    Private Function LoadPanels() As List(Of Panel)
+        Dim panels As New List(Of Panel)
+        GetType(MainLoop).GetMethod("LoadACUList", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, New Object() {comms, panels, "127.0.0.1"})
+        Return panels.Where(Function(p) p.Site_ID = site).ToList()
+    End Function
+
+    Private Function StartPanel(ParamArray arguments As String()) As Integer
+        Dim port As Integer = FreePort()
+        Dim listening As New ManualResetEventSlim()
+        Dim standIn As Process = Start("dotnet", String.Join(" ", {Path.Combine(Root, "stubs/panel/bin/Debug/net10.0/PanelStandIn.dll"), "--port", port.ToString()}.Concat(arguments)))
+        AddHandler standIn.OutputDataReceived, Sub(sender, e)
+                                                   SyncLock panelLog
+                                                       panelLog.AppendLine(e.Data)
+                                                   End SyncLock
+                                                   If e.Data IsNot Nothing AndAlso (e.Data.Contains("listening on") OrElse e.Data.Contains("panels ")) Then listening.Set()
+                                               End Sub
+        standIn.BeginOutputReadLine()
+        Assert.True(listening.Wait(20000), "the panel stand-in did not start")
+        Thread.Sleep(300)
+        Return port
+    End Function
+
+    Private Function Start(fileName As String, arguments As String) As Process
+        Dim standIn As Process = Process.Start(New ProcessStartInfo(fileName, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True})
+        started.Add(standIn)
+        Thread.Sleep(200)
+        Return standIn
+    End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Return port
+    End Function
+
+    Private Shared Sub Execute(sql As String, ParamArray values As Object())
+        Using connection = DAL.Common.GetNewConnection(), command = DAL.Common.GetNewCommand(sql, connection)
+            AddValues(command, values)
+            connection.Open()
+            command.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Private Shared Function Scalar(sql As String, ParamArray values As Object()) As Object
+        Return Rows(sql, values).FirstOrDefault()
+    End Function
+
+    ''' <summary>
+    ''' Every value of every row, in order.
+    ''' </summary>
+    Private Shared Function Rows(sql As String, ParamArray values As Object()) As List(Of Object)
+        Dim result As New List(Of Object)
+        Using connection = DAL.Common.GetNewConnection(), command = DAL.Common.GetNewCommand(sql, connection)
+            AddValues(command, values)
+            connection.Open()
+            Using reader = command.ExecuteReader()
+                While reader.Read()
+                    For i As Integer = 0 To reader.FieldCount - 1
+                        result.Add(reader(i))
+                    Next
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
+    Private Shared Sub AddValues(command As Common.DbCommand, values As Object())
+        For i As Integer = 0 To values.Length - 1
+            Dim parameter = command.CreateParameter()
+            parameter.ParameterName = "@p" & i
+            parameter.Value = values(i)
+            command.Parameters.Add(parameter)
+        Next
+    End Sub
+
+    Private Shared Sub SetConnectionString(connectionString As String)
+        Dim settings As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("Valvivio")
+        Dim readOnlyField As FieldInfo = GetType(ConfigurationElement).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).First(Function(f) f.FieldType Is GetType(Boolean) AndAlso f.Name.ToLowerInvariant().Contains("readonly"))
+        readOnlyField.SetValue(settings, False)
+        settings.ConnectionString = connectionString
+    End Sub
+
+    Private Shared Sub SetField(owner As Type, name As String, value As Object)
+        owner.GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, value)
+    End Sub
+
+    Private Shared Function FindRoot() As String
+        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(folder, "AccessControl.sln"))
+            folder = Path.GetDirectoryName(folder.TrimEnd(Path.DirectorySeparatorChar))
+        End While
+        Return folder
+    End Function
+
+End Class
