@@ -210,3 +210,33 @@ SELECT '5e2c1c3a-7c1f-4f0e-9a53-2a0d6f1b7e01', RoleName FROM (
 GO
 INSERT INTO ValvivioPrincipalSites (Principal_ID, Site_ID) SELECT '5e2c1c3a-7c1f-4f0e-9a53-2a0d6f1b7e01', ID FROM Site WHERE Deleted = 0
 GO
+
+-- =============================================================================================
+-- Door, E-Plex lock and floor control (status pages and lockdown)
+-- =============================================================================================
+
+-- Commands for E-Plex locks, which only their gateway reaches (stubs/eplex stands in for it): the
+-- web queues them, the gateway carries them out and writes the lock's DeviceStatus, LockDownStatus
+-- and an Alarm row back. Command: 0 lock, 1 unlock, 2 pulse, 3 sync (Value 1: full sync), 4 clock
+-- sync, 5 lockdown (Value: the LockDownStatus asked for). Status: 1 new, 10 done. Dates are UTC.
+CREATE TABLE EPlexCommand (
+    ID uniqueidentifier NOT NULL PRIMARY KEY,
+    EPlexDoor_ID uniqueidentifier NOT NULL,
+    Command int NOT NULL,
+    Value int NULL,
+    Principal_ID uniqueidentifier NULL,
+    Status int NOT NULL DEFAULT 1,
+    DateCreated datetime NOT NULL DEFAULT GETUTCDATE(),
+    DateCompleted datetime NULL
+)
+GO
+
+-- ---------------------------------------------------------------------------------------------
+-- People, credentials and visits (web jobs W4-W9)
+-- ---------------------------------------------------------------------------------------------
+
+-- The person types a new installation offers: every person has one (the first is the default).
+INSERT INTO PersonType (ID, Name, IsVisitor) VALUES ('7d1b3a52-0c4e-4b8e-9f61-3c2a9e5b0a01', 'Employee', 0)
+GO
+INSERT INTO PersonType (ID, Name, IsVisitor) VALUES ('7d1b3a52-0c4e-4b8e-9f61-3c2a9e5b0a02', 'Visitor', 1)
+GO

@@ -10,7 +10,23 @@ Public Class Credential
     Public Property Person As Person
     Public Property Type As Enums.CredentialType
     Public Property CardFormat As CardFormat
+    Private _cardNumber As String
+
+    ''' <summary>
+    ''' The card number; one that another credential (not deleted) already has is refused.
+    ''' </summary>
     Public Property CardNumber As String
+        Get
+            Return _cardNumber
+        End Get
+        Set(value As String)
+            If Not String.IsNullOrEmpty(value) AndAlso value <> _cardNumber AndAlso
+               CInt(DAL.ExecuteScalar("SELECT COUNT(*) FROM Credential WHERE Number = @Number AND Deleted = 0 AND ID <> @ID", "@Number", value, "@ID", ID)) > 0 Then
+                Throw New ComponentModel.DataAnnotations.ValidationException(Utils.GetResource("CardNumberInUse"))
+            End If
+            _cardNumber = value
+        End Set
+    End Property
     Public Property PINNumber As Integer
     Public Property Description As String
     Public Property IsActive As Boolean = True
@@ -36,7 +52,7 @@ Public Class Credential
         Dim formatID As Guid = DAL.Field(Of Guid)(row, "CardFormat_ID")
         Return New Credential() With {.ID = DAL.Field(Of Guid)(row, "ID"), .Person = person, .Type = DAL.Field(Of Enums.CredentialType)(row, "Type"),
                                       .CardFormat = ApplicationSettings.CardFormats.FirstOrDefault(Function(f) f.ID = formatID),
-                                      .CardNumber = DAL.Field(Of String)(row, "Number"), .PINNumber = DAL.Field(Of Integer)(row, "PIN"),
+                                      ._cardNumber = DAL.Field(Of String)(row, "Number"), .PINNumber = DAL.Field(Of Integer)(row, "PIN"),
                                       .Description = DAL.Field(Of String)(row, "Description"), .IsActive = DAL.Field(Of Boolean)(row, "IsActive"),
                                       .HasLockdownAccess = DAL.Field(Of Boolean)(row, "HasLockdownAccess"), .RegistrationKey = DAL.Field(Of String)(row, "RegistrationKey"), .IsNew = False}
     End Function
@@ -322,7 +338,11 @@ Public Class MobileBLECredentialFile
         Public Property Exists As Boolean
     End Class
 
+    ''' <summary>
+    ''' Reads an uploaded file. Its encrypted format is not known here, so no file can be read:
+    ''' every one is refused as the callers expect of a file that is not a credential file.
+    ''' </summary>
     Public Shared Function DecryptMobileBLECredentialFile(content As Byte()) As MobileBLECredentialFile
-        Throw New NotImplementedException()
+        Throw New IO.InvalidDataException("The mobile BLE credential file cannot be read.")
     End Function
 End Class

@@ -24,7 +24,12 @@ Public Class TimeZone
     ''' <summary>
     ''' The built-in 24-hour schedule of doors and floors.
     ''' </summary>
-    Public Shared ReadOnly Property AllDay As New TimeZone() With {.ID = New Guid("00000000-0000-0000-0000-000000000001"), .Name = "All Day", .IsNew = False, ._loaded = True}
+    Public Shared ReadOnly Property AllDay As New TimeZone() With {.ID = New Guid("846e966e-2400-2400-2400-2400846e966e"), .Name = "All Day", .IsNew = False, ._loaded = True}
+
+    ''' <summary>
+    ''' The ID the comms service reads as "no access" (a group access level of Not Applicable).
+    ''' </summary>
+    Friend Shared ReadOnly NoAccessID As New Guid("846e966e-0000-0000-0000-0000846e966e")
 
     ''' <summary>
     ''' The built-in always-on schedule of E-Plex locks.
@@ -36,8 +41,11 @@ Public Class TimeZone
                                     .Type = DAL.Field(Of Enums.ScheduleTypes)(row, "Type"), .WasDeleted = DAL.Field(Of Boolean)(row, "Deleted"), .IsNew = False}
     End Function
 
+    ''' <summary>
+    ''' The built-in choices (Not Applicable, All Day, Always) and every stored schedule.
+    ''' </summary>
     Friend Shared Function LoadAll() As IEnumerable(Of TimeZone)
-        Return From row As DataRow In DAL.FillDataTable("SELECT ID, Name, Type, Deleted FROM [TimeZone] WHERE Deleted = 0 ORDER BY Name").Rows Select FromRow(row)
+        Return {NotApplicable, AllDay, Always}.Concat(From row As DataRow In DAL.FillDataTable("SELECT ID, Name, Type, Deleted FROM [TimeZone] WHERE Deleted = 0 ORDER BY Name").Rows Select FromRow(row))
     End Function
 
     Public ReadOnly Property TimeZoneTimePeriods As List(Of TimePeriod)
@@ -96,7 +104,8 @@ Public Class TimeZone
                     If isDefaultOff Then _defaultOffTimes.Add(period) Else _timeZoneTimePeriods.Add(period)
                 Next
                 For holiday As Integer = 1 To 3
-                    Dim period As TimePeriod = PeriodFromRow(row, $"Holiday{holiday}", 0)
+                    ' A default holiday off time carries its holiday (0 to 2) as its day.
+                    Dim period As TimePeriod = PeriodFromRow(row, $"Holiday{holiday}", If(isDefaultOff, holiday - 1, 0))
                     If period Is Nothing Then Continue For
                     If isDefaultOff Then _defaultHolidayOffTimes.Add(period) Else _holidayTimePeriods(holiday - 1).Add(period)
                 Next
@@ -127,7 +136,7 @@ Public Class TimeZone
                                      "@ID", ID, "@Name", Name, "@Type", CInt(Type)})
         statements.Add(New Object() {"DELETE FROM Schedule WHERE TimeZone_ID = @ID", "@ID", ID})
         AppendScheduleRows(statements, False, TimeZoneTimePeriods, HolidayTimePeriods)
-        AppendScheduleRows(statements, True, DefaultOffTimes, {DefaultHolidayOffTimes.ToList(), New List(Of TimePeriod), New List(Of TimePeriod)})
+        AppendScheduleRows(statements, True, DefaultOffTimes, From holiday In {0, 1, 2} Select DefaultHolidayOffTimes.Where(Function(p) p.Day = holiday).ToList())
     End Sub
 
     Private Sub AppendScheduleRows(statements As List(Of Object()), isDefaultOff As Boolean, weekly As IEnumerable(Of TimePeriod), holidays As IEnumerable(Of List(Of TimePeriod)))
@@ -159,8 +168,29 @@ Public Class TimeZone
         Next
     End Sub
 
+    ''' <summary>
+    ''' Adds a weekly period. It must start and end on one day and end after it starts; unless
+    ''' ignoreOverlap, it may not overlap another period. With merge, periods it overlaps are
+    ''' taken into it (it then spans them all).
+    ''' </summary>
     Public Sub AddTimePeriod(period As TimePeriod, Optional ignoreOverlap As Boolean = False, Optional merge As Boolean = False)
+        ValidatePeriod(period)
+        Dim overlapping As List(Of TimePeriod) = TimeZoneTimePeriods.Where(Function(p) p.StartTime < period.EndTime AndAlso period.StartTime < p.EndTime).ToList()
+        If overlapping.Count > 0 AndAlso Not ignoreOverlap Then Throw New ComponentModel.DataAnnotations.ValidationException(Utils.GetResource("TimePeriodOverlap"))
+        If merge Then
+            For Each other As TimePeriod In overlapping
+                If other.StartTime < period.StartTime Then period.StartTime = other.StartTime
+                If other.EndTime > period.EndTime Then period.EndTime = other.EndTime
+                TimeZoneTimePeriods.Remove(other)
+            Next
+        End If
         TimeZoneTimePeriods.Add(period)
+    End Sub
+
+    Private Shared Sub ValidatePeriod(period As TimePeriod)
+        If period.StartTime.Days <> period.EndTime.Days OrElse period.StartTime.Days < 0 OrElse period.StartTime.Days > 6 OrElse period.EndTime <= period.StartTime Then
+            Throw New ComponentModel.DataAnnotations.ValidationException(Utils.GetResource("TimePeriodInvalid"))
+        End If
     End Sub
 
     Public Sub RemoveTimePeriod(period As TimePeriod)
@@ -168,10 +198,13 @@ Public Class TimeZone
     End Sub
 
     ''' <summary>
-    ''' Adds a period to holiday 1 to 3.
+    ''' Adds a period to holiday index 0 to 2 (holidays 1 to 3); it may not overlap another
+    ''' period of that holiday.
     ''' </summary>
-    Public Sub AddHolidayTimePeriod(period As TimePeriod, holidayNumber As Integer)
-        HolidayTimePeriods(holidayNumber - 1).Add(period)
+    Public Sub AddHolidayTimePeriod(period As TimePeriod, holidayIndex As Integer)
+        ValidatePeriod(period)
+        If HolidayTimePeriods(holidayIndex).Any(Function(p) p.StartTime < period.EndTime AndAlso period.StartTime < p.EndTime) Then Throw New ComponentModel.DataAnnotations.ValidationException(Utils.GetResource("TimePeriodOverlap"))
+        HolidayTimePeriods(holidayIndex).Add(period)
     End Sub
 
     Public Sub RemoveHolidayTimePeriod(period As TimePeriod)
@@ -188,12 +221,18 @@ Public Class TimeZone
         RemoveOffTime(DefaultOffTimes, day, time)
     End Sub
 
-    Public Sub AddDefaultHolidayOffTime(day As Integer, time As TimeSpan)
-        DefaultHolidayOffTimes.Add(New TimePeriod(day, time, time, day))
+    ''' <summary>
+    ''' Adds an off time to holiday 1 to 3; its Day is the holiday index (0 to 2), as in time.
+    ''' </summary>
+    Public Sub AddDefaultHolidayOffTime(holidayNumber As Integer, time As TimeSpan)
+        DefaultHolidayOffTimes.Add(New TimePeriod(holidayNumber - 1, time, time, holidayNumber - 1))
     End Sub
 
-    Public Sub RemoveDefaultHolidayOffTime(day As Integer, time As TimeSpan)
-        RemoveOffTime(DefaultHolidayOffTimes, day, time)
+    ''' <summary>
+    ''' Removes an off time of holiday index 0 to 2.
+    ''' </summary>
+    Public Sub RemoveDefaultHolidayOffTime(holidayIndex As Integer, time As TimeSpan)
+        RemoveOffTime(DefaultHolidayOffTimes, holidayIndex, time)
     End Sub
 
     Private Shared Sub RemoveOffTime(offTimes As ObservableCollection(Of TimePeriod), day As Integer, time As TimeSpan)
@@ -240,8 +279,11 @@ Public Class TimeZoneSettingsBySite
     Public Property TimeZone As TimeZone
     Public Property TimeZoneNumber As Integer
 
+    ''' <summary>
+    ''' Discards unsaved changes; a schedule never saved leaves its site's list.
+    ''' </summary>
     Public Sub RejectChanges()
-        TimeZone.RejectChanges()
+        If TimeZone.IsNew Then Site.TimeZones.Remove(Me) Else TimeZone.RejectChanges()
     End Sub
 End Class
 
@@ -268,10 +310,16 @@ Public Class TimeZoneSettingsBySiteList
     End Function
 
     ''' <summary>
-    ''' A new, unsaved schedule of the given type for this site.
+    ''' A new, unsaved schedule of the given type for this site. An E-Plex schedule holds one
+    ''' period a day and starts with the whole of every day (00:00 to 23:59).
     ''' </summary>
     Public Function Create(type As Enums.ScheduleTypes) As TimeZoneSettingsBySite
         Dim settings As New TimeZoneSettingsBySite() With {.Site = _site, .TimeZone = New TimeZone() With {.Type = type}}
+        If type = Enums.ScheduleTypes.EPlex Then
+            For day As Integer = 0 To 6
+                settings.TimeZone.TimeZoneTimePeriods.Add(New TimePeriod(day, New TimeSpan(day, 0, 0, 0), New TimeSpan(day, 23, 59, 0), day))
+            Next
+        End If
         Add(settings)
         Return settings
     End Function
@@ -297,19 +345,26 @@ Public Class TimeZoneSettingsBySiteList
         For Each settings As TimeZoneSettingsBySite In Me
             settings.TimeZone.IsNew = False
         Next
+        ApplicationSettings.TimeZones.Refresh(True)
         ServerPackage.QueueScheduleAndGroupDownload(_site.Panels)
     End Sub
 
     ''' <summary>
-    ''' Deletes a schedule of the site and has the panels' schedules sent again.
+    ''' Deletes a schedule of the site and has the panels' schedules sent again. Once no site
+    ''' uses the schedule, the group access levels on it become "no access".
     ''' </summary>
     Public Sub Delete(settings As TimeZoneSettingsBySite)
-        DAL.ExecuteInTransaction({
+        Dim statements As New List(Of Object()) From {
             New Object() {"DELETE FROM SiteTimeZones WHERE Site_ID = @Site_ID AND TimeZone_ID = @TimeZone_ID", "@Site_ID", _site.ID, "@TimeZone_ID", settings.TimeZone.ID},
-            New Object() {"UPDATE [TimeZone] SET Deleted = 1 WHERE ID = @TimeZone_ID AND NOT EXISTS (SELECT 1 FROM SiteTimeZones WHERE TimeZone_ID = @TimeZone_ID)", "@TimeZone_ID", settings.TimeZone.ID}})
+            New Object() {"UPDATE [TimeZone] SET Deleted = 1 WHERE ID = @TimeZone_ID AND NOT EXISTS (SELECT 1 FROM SiteTimeZones WHERE TimeZone_ID = @TimeZone_ID)", "@TimeZone_ID", settings.TimeZone.ID}}
+        For Each table As String In {"DoorGroupAccessLevel", "ElevatorGroupAccessLevel", "EPlexGroupAccessLevel"}
+            statements.Add(New Object() {$"UPDATE {table} SET TimeZone_ID = @NoAccess WHERE TimeZone_ID = @TimeZone_ID AND NOT EXISTS (SELECT 1 FROM SiteTimeZones WHERE TimeZone_ID = @TimeZone_ID)", "@NoAccess", TimeZone.NoAccessID, "@TimeZone_ID", settings.TimeZone.ID})
+        Next
+        DAL.ExecuteInTransaction(statements)
         settings.TimeZone.WasDeleted = True
         Remove(settings)
-        ServerPackage.QueueScheduleAndGroupDownload(_site.Panels)
+        ApplicationSettings.TimeZones.Refresh(True)
+        ServerPackage.QueueScheduleAndGroupDownload(_site.Panels, afterDelete:=True)
     End Sub
 
 End Class
@@ -323,6 +378,20 @@ Public MustInherit Class GroupAccessLevel
     Public Property Group As Group
     Public Property TimeZone As TimeZone
     Friend Property Device As Device
+
+    ''' <summary>
+    ''' The TimeZone_ID of the row as it was read; Nothing when there was no row.
+    ''' </summary>
+    Friend Property StoredTimeZoneID As Guid?
+
+    ''' <summary>
+    ''' The TimeZone_ID to store: Not Applicable is stored as the comms service's "no access".
+    ''' </summary>
+    Friend ReadOnly Property TimeZoneIDToStore As Guid
+        Get
+            Return If(TimeZone Is Nothing OrElse TimeZone = TimeZone.NotApplicable, TimeZone.NoAccessID, TimeZone.ID)
+        End Get
+    End Property
 End Class
 
 Public Class DoorGroupAccessLevel
@@ -380,22 +449,43 @@ Public Class GroupAccessLevelList(Of T As {GroupAccessLevel, New})
             For Each group As Group In site.Groups
                 Dim groupID As Guid = group.ID
                 Dim row As DataRow = rows.Rows.Cast(Of DataRow)().FirstOrDefault(Function(r) DAL.Field(Of Guid)(r, "Group_ID") = groupID)
-                levels.Add(New T() With {.Device = device, .Group = group, .TimeZone = If(row Is Nothing, TimeZone.NotApplicable, FindTimeZone(DAL.Field(Of Guid?)(row, "TimeZone_ID")))})
+                Dim storedID As Guid? = If(row Is Nothing, Nothing, DAL.Field(Of Guid?)(row, "TimeZone_ID"))
+                levels.Add(New T() With {.Device = device, .Group = group, .TimeZone = FindTimeZone(storedID), .StoredTimeZoneID = If(row Is Nothing, New Guid?(), If(storedID, Guid.Empty))})
             Next
         Next
         Return levels
     End Function
 
+    ''' <summary>
+    ''' Writes the levels whose schedule changed, then has the devices' group tables sent
+    ''' again. When one of their rows changed in the database since it was read, nothing is
+    ''' written: those levels take the database's value as the one read (so saving again
+    ''' overwrites it) and ValvivioConcurrencyException is thrown.
+    ''' </summary>
     Public Sub Save()
+        Dim changed As List(Of T) = Me.Where(Function(l) Not l.StoredTimeZoneID.HasValue OrElse l.StoredTimeZoneID.Value <> l.TimeZoneIDToStore).
+                                       Where(Function(l) l.StoredTimeZoneID.HasValue OrElse l.TimeZoneIDToStore <> TimeZone.NoAccessID).ToList()
+        If changed.Count = 0 Then Return
         Dim statements As New List(Of Object())
-        For Each device As Device In Me.Select(Function(l) l.Device).Distinct()
-            statements.Add(New Object() {$"DELETE FROM {_table} WHERE {_deviceColumn} = @Device_ID", "@Device_ID", device.ID})
-        Next
-        For Each level As T In Me.Where(Function(l) l.TimeZone IsNot Nothing AndAlso l.TimeZone <> TimeZone.NotApplicable)
+        Dim conflicts As New List(Of Tuple(Of T, Guid?))
+        For Each level As T In changed
+            Dim rows As DataTable = DAL.FillDataTable($"SELECT TimeZone_ID FROM {_table} WHERE {_deviceColumn} = @Device_ID AND Group_ID = @Group_ID", "@Device_ID", level.Device.ID, "@Group_ID", level.Group.ID)
+            Dim current As Guid? = If(rows.Rows.Count = 0, New Guid?(), If(DAL.Field(Of Guid?)(rows.Rows(0), "TimeZone_ID"), Guid.Empty))
+            If Not Nullable.Equals(current, level.StoredTimeZoneID) Then conflicts.Add(Tuple.Create(level, current))
+            statements.Add(New Object() {$"DELETE FROM {_table} WHERE {_deviceColumn} = @Device_ID AND Group_ID = @Group_ID", "@Device_ID", level.Device.ID, "@Group_ID", level.Group.ID})
             statements.Add(New Object() {$"INSERT INTO {_table} ({_deviceColumn}, Group_ID, TimeZone_ID) VALUES (@Device_ID, @Group_ID, @TimeZone_ID)",
-                                         "@Device_ID", level.Device.ID, "@Group_ID", level.Group.ID, "@TimeZone_ID", level.TimeZone.ID})
+                                         "@Device_ID", level.Device.ID, "@Group_ID", level.Group.ID, "@TimeZone_ID", level.TimeZoneIDToStore})
         Next
+        If conflicts.Count > 0 Then
+            For Each conflict As Tuple(Of T, Guid?) In conflicts
+                conflict.Item1.StoredTimeZoneID = conflict.Item2
+            Next
+            Throw New ValvivioConcurrencyException(Utils.GetResource("RecordChanged"))
+        End If
         DAL.ExecuteInTransaction(statements)
+        For Each level As T In changed
+            level.StoredTimeZoneID = level.TimeZoneIDToStore
+        Next
         _afterSave()
     End Sub
 End Class
@@ -405,7 +495,7 @@ Friend Module ScheduleLookup
     ''' The schedule with that ID: a stored one, All Day, Always, or Not Applicable for none.
     ''' </summary>
     Friend Function FindTimeZone(timeZoneID As Guid?) As TimeZone
-        If Not timeZoneID.HasValue OrElse timeZoneID.Value = Guid.Empty Then Return TimeZone.NotApplicable
+        If Not timeZoneID.HasValue OrElse timeZoneID.Value = Guid.Empty OrElse timeZoneID.Value = TimeZone.NoAccessID Then Return TimeZone.NotApplicable
         If timeZoneID.Value = TimeZone.AllDay.ID Then Return TimeZone.AllDay
         If timeZoneID.Value = TimeZone.Always.ID Then Return TimeZone.Always
         Return If(ApplicationSettings.TimeZones.FirstOrDefault(Function(t) t.ID = timeZoneID.Value), TimeZone.NotApplicable)

@@ -57,7 +57,7 @@ Public Class Site
     ''' </summary>
     Public ReadOnly Property DoorGroupAccessLevels As New GroupAccessLevelList(Of DoorGroupAccessLevel)(Me, "DoorGroupAccessLevel", "Reader_ID",
         Function() Panels.OfType(Of ACU)().SelectMany(Function(a) a.Readers).Cast(Of Device)(),
-        Sub() ServerPackage.QueueScheduleAndGroupDownload(Panels))
+        Sub() ServerPackage.QueueGroupDownload(Panels))
 
     Public Sub RefreshDoorGroupAccessLevels(force As Boolean)
         DoorGroupAccessLevels.Refresh(force)
@@ -76,7 +76,7 @@ Public Class Site
     ''' </summary>
     Public ReadOnly Property ElevatorGroupAccessLevels As New GroupAccessLevelList(Of ElevatorGroupAccessLevel)(Me, "ElevatorGroupAccessLevel", "Floor_ID",
         Function() Banks.SelectMany(Function(b) b.Floors).Cast(Of Device)(),
-        Sub() ServerPackage.QueueScheduleAndGroupDownload(Panels))
+        Sub() ServerPackage.QueueGroupDownload(Panels))
 
     Public Sub RefreshElevatorGroupAccessLevels()
         ElevatorGroupAccessLevels.Refresh(True)
@@ -164,15 +164,19 @@ Public Class ACU
 
     Public ReadOnly Property Readers As New BusinessObjectList(Of Reader)(Function() Reader.LoadForPanel(Me))
 
-    Public Sub DoorArmedStatusAll(armed As Boolean)
-        Throw New NotImplementedException()
+    ''' <summary>
+    ''' Unlocks (True) or locks all eight doors of the panel.
+    ''' </summary>
+    Public Sub DoorArmedStatusAll(unlocked As Boolean)
+        ServerPackage.QueueDoorStates(Me, If(unlocked, ServerPackage.DoorUnlockAll, ServerPackage.DoorLockAll), 1, 8,
+                                      If(unlocked, ServerPackage.DoorUnlockedState, ServerPackage.DoorLockedState))
     End Sub
 
     ''' <summary>
     ''' Asks the comms service to read the doors' status from the panel into DeviceStatus.
     ''' </summary>
     Public Sub RefreshDoorStatus()
-        ServerPackage.Queue(Me, ServerPackage.DoorStatus, memoryLocation:="769", memoryBank:=0, memoryAmount:=8)
+        ServerPackage.Queue(Me, ServerPackage.DoorStatus, memoryLocation:=CStr(ServerPackage.DoorStatesAddress), memoryBank:=0, memoryAmount:=8)
     End Sub
 End Class
 
@@ -185,7 +189,7 @@ Public MustInherit Class TogglableDevice
 
     Public Property ArmedStatus As Enums.DeviceStatus
 
-    Public Sub RefreshStatus()
+    Public Overridable Sub RefreshStatus()
         ArmedStatus = CType(CInt(If(DAL.ExecuteScalar("SELECT ArmedStatus FROM DeviceStatus WHERE Device_ID = @Device_ID", "@Device_ID", ID), 0)), Enums.DeviceStatus)
     End Sub
 End Class
@@ -207,15 +211,18 @@ Public Class Door
     End Function
 
     Public Sub Lock()
-        Throw New NotImplementedException()
+        ServerPackage.QueueDoorStates(Panel, ServerPackage.DoorLock, Number, 1, ServerPackage.DoorLockedState)
     End Sub
 
     Public Sub Unlock()
-        Throw New NotImplementedException()
+        ServerPackage.QueueDoorStates(Panel, ServerPackage.DoorUnlock, Number, 1, ServerPackage.DoorUnlockedState)
     End Sub
 
+    ''' <summary>
+    ''' Releases the door for its relay unlock time.
+    ''' </summary>
     Public Sub Pulse()
-        Throw New NotImplementedException()
+        ServerPackage.QueueDoorStates(Panel, ServerPackage.DoorPulse, Number, 1, ServerPackage.DoorPulsedState)
     End Sub
 
     ''' <summary>
@@ -223,10 +230,17 @@ Public Class Door
     ''' </summary>
     Public Sub TimedUnlock(minutes As Integer)
         ServerPackage.QueueTimedUnlock(Panel, ServerPackage.DoorTimersAddress, 8, Number, minutes)
+        Panel.RefreshDoorStatus()
     End Sub
 
+    ''' <summary>
+    ''' Gives the door the state its schedule has now at its panel (TimeZoneStatus, as the comms
+    ''' service last read it): unlocked while the schedule is on, else (or without a schedule)
+    ''' locked.
+    ''' </summary>
     Public Sub RevertToTimeZoneAssigned()
-        Throw New NotImplementedException()
+        Dim scheduleOn As Object = DAL.ExecuteScalar("SELECT s.Status FROM Door d INNER JOIN TimeZoneStatus s ON s.TimeZone_ID = d.TimeZone_ID AND s.Panel_ID = d.Panel_ID WHERE d.ID = @ID", "@ID", ID)
+        If CInt(If(scheduleOn, 0)) = 1 Then Unlock() Else Lock()
     End Sub
 End Class
 
@@ -269,8 +283,13 @@ Public Class DoorGroup
         Schedules.Refresh(force)
     End Sub
 
-    Public Sub EPlexArmedStatusAll(armed As Boolean)
-        Throw New NotImplementedException()
+    ''' <summary>
+    ''' Unlocks (True) or locks every lock of the group that a gateway reaches.
+    ''' </summary>
+    Public Sub EPlexArmedStatusAll(unlocked As Boolean)
+        For Each door As EPlexDoor In AssignedDoors.Where(Function(d) d.HasGateway)
+            If unlocked Then door.Unlock() Else door.Lock()
+        Next
     End Sub
 End Class
 
@@ -310,30 +329,75 @@ Public Class EPlexDoor
                                             .ArmedStatus = DAL.Field(Of Enums.DeviceStatus)(row, "ArmedStatus"), .Parent = group, .IsNew = False}
     End Function
 
+    ''' <summary>
+    ''' The armed status (DeviceStatus) and lockdown state (EPlexDoor) the gateway last wrote.
+    ''' </summary>
+    Public Overrides Sub RefreshStatus()
+        MyBase.RefreshStatus()
+        LockDownStatus = CType(CInt(If(DAL.ExecuteScalar("SELECT LockDownStatus FROM EPlexDoor WHERE ID = @ID", "@ID", ID), 0)), Enums.LockDownStatus)
+    End Sub
+
+    ''' <summary>
+    ''' Asks the gateway to take the locks to the lockdown state; until it has, they stand at the
+    ''' state asked for (LockingDown).
+    ''' </summary>
     Public Shared Sub ChangeLockDownState(principal As IPrincipal, doors As EPlexDoor(), status As Enums.LockDownStatus)
-        Throw New NotImplementedException()
+        For Each door As EPlexDoor In doors
+            DAL.ExecuteNonQuery("UPDATE EPlexDoor SET LockDownStatus = @LockDownStatus WHERE ID = @ID", "@LockDownStatus", CInt(status), "@ID", door.ID)
+            door.LockDownStatus = status
+            door.QueueCommand(EPlexCommand.LockDown, CInt(status), principal)
+        Next
     End Sub
 
     Public Sub Lock()
-        Throw New NotImplementedException()
+        QueueCommand(EPlexCommand.Lock)
     End Sub
 
     Public Sub Unlock()
-        Throw New NotImplementedException()
+        QueueCommand(EPlexCommand.Unlock)
     End Sub
 
+    ''' <summary>
+    ''' Opens the lock for its unlock time.
+    ''' </summary>
     Public Sub Pulse()
-        Throw New NotImplementedException()
+        QueueCommand(EPlexCommand.Pulse)
     End Sub
 
+    ''' <summary>
+    ''' Sends the lock its credential list: all of it (full) or what changed since the last sync.
+    ''' </summary>
     Public Sub Sync(fullSync As Boolean)
-        Throw New NotImplementedException()
+        QueueCommand(EPlexCommand.Sync, If(fullSync, 1, 0))
     End Sub
 
     Public Sub SyncClock()
-        Throw New NotImplementedException()
+        QueueCommand(EPlexCommand.SyncClock)
+    End Sub
+
+    ''' <summary>
+    ''' Queues a command for the lock's gateway (EPlexCommand), which carries it out and writes the
+    ''' lock's state and transaction back.
+    ''' </summary>
+    Private Sub QueueCommand(command As EPlexCommand, Optional value As Integer? = Nothing, Optional principal As IPrincipal = Nothing)
+        Dim requestedBy As ValvivioPrincipal = TryCast(If(principal, Threading.Thread.CurrentPrincipal), ValvivioPrincipal)
+        DAL.ExecuteNonQuery("INSERT INTO EPlexCommand (ID, EPlexDoor_ID, Command, Value, Principal_ID) VALUES (@ID, @EPlexDoor_ID, @Command, @Value, @Principal_ID)",
+                            "@ID", Guid.NewGuid(), "@EPlexDoor_ID", ID, "@Command", CInt(command), "@Value", If(value.HasValue, CObj(value.Value), Nothing),
+                            "@Principal_ID", If(requestedBy Is Nothing, Nothing, CObj(requestedBy.ID)))
     End Sub
 End Class
+
+''' <summary>
+''' What an E-Plex gateway is asked to do with a lock (EPlexCommand.Command).
+''' </summary>
+Public Enum EPlexCommand
+    Lock = 0
+    Unlock = 1
+    Pulse = 2
+    Sync = 3
+    SyncClock = 4
+    LockDown = 5
+End Enum
 
 ''' <summary>
 ''' An elevator bank: its floors and the ECUs that drive them.
@@ -360,12 +424,14 @@ Public Class Floor
     Public Sub Secure()
         For Each unit As ECU In DirectCast(Parent, Bank).ECUs
             ServerPackage.QueueFloorControl(unit, Number, True)
+            unit.GetFloorsStatus()
         Next
     End Sub
 
     Public Sub Unsecure()
         For Each unit As ECU In DirectCast(Parent, Bank).ECUs
             ServerPackage.QueueFloorControl(unit, Number, False)
+            unit.GetFloorsStatus()
         Next
     End Sub
 
@@ -375,6 +441,7 @@ Public Class Floor
     Public Sub TimedUnlock(minutes As Integer)
         For Each unit As ECU In DirectCast(Parent, Bank).ECUs
             ServerPackage.QueueTimedUnlock(unit, ServerPackage.FloorTimersAddress, 40, Number, minutes)
+            unit.GetFloorsStatus()
         Next
     End Sub
 End Class
@@ -400,13 +467,14 @@ Public Class ECU
         For Each floor As Floor In Bank.Floors
             ServerPackage.QueueFloorControl(Me, floor.Number, secure)
         Next
+        GetFloorsStatus()
     End Sub
 
     ''' <summary>
     ''' Asks the comms service to read the floors' status from the unit into DeviceStatus.
     ''' </summary>
     Public Sub GetFloorsStatus()
-        ServerPackage.Queue(Me, ServerPackage.AuxiliaryOutputStatus, memoryLocation:="918", memoryBank:=0, memoryAmount:=5)
+        ServerPackage.Queue(Me, ServerPackage.AuxiliaryOutputStatus, memoryLocation:=CStr(ServerPackage.FloorStatesAddress), memoryBank:=0, memoryAmount:=5)
     End Sub
 End Class
 

@@ -17,12 +17,14 @@ Public Class Transaction
     Public Property Location As String
 
     ''' <summary>
-    ''' Alarm rows with the door or floor they concern (found by panel and device number).
+    ''' Alarm rows with the door or floor they concern (found by panel and device number), or the
+    ''' E-Plex lock (its ID in AccessType_ID).
     ''' </summary>
     Private Const SelectTransactions As String =
         "SELECT a.*, COALESCE(" &
         "(SELECT TOP 1 d.ID FROM Door d WHERE d.Panel_ID = a.Panel_ID AND d.Number = a.Device_Number), " &
-        "(SELECT TOP 1 f.ID FROM ECU e INNER JOIN BankFloors bf ON bf.Bank_ID = e.Bank_ID INNER JOIN [Floor] f ON f.ID = bf.Floor_ID WHERE e.Panel_ID = a.Panel_ID AND f.Number = a.Device_Number)" &
+        "(SELECT TOP 1 f.ID FROM ECU e INNER JOIN BankFloors bf ON bf.Bank_ID = e.Bank_ID INNER JOIN [Floor] f ON f.ID = bf.Floor_ID WHERE e.Panel_ID = a.Panel_ID AND f.Number = a.Device_Number), " &
+        "(SELECT TOP 1 l.ID FROM EPlexDoor l WHERE l.ID = a.AccessType_ID)" &
         ") AS Device_ID FROM Alarm a "
 
     Friend Shared Function FromRow(row As DataRow) As Transaction
@@ -165,17 +167,33 @@ Public Class TransactionReport
 
     Public Sub Validate(errors As List(Of ValvivioValidationError))
         If DateSettings = Enums.DateSettings.DateRange AndAlso ToDate < FromDate Then errors.Add(New ValvivioValidationError(Me, Utils.GetResource("DateRangeInvalid"), NameOf(FromDate), NameOf(ToDate)))
+        If DateSettings = Enums.DateSettings.NumberOfDays AndAlso NumberOfDays < 1 Then errors.Add(New ValvivioValidationError(Me, Utils.GetResource("NumberOfDaysInvalid"), NameOf(NumberOfDays)))
     End Sub
 
+    Private ReadOnly Property ReportTimeZone As TimeZoneInfo
+        Get
+            Return If(RegionalTimeZone, TimeZoneInfo.Local)
+        End Get
+    End Property
+
     ''' <summary>
-    ''' The first and last moment the report covers, from the date settings.
+    ''' The first and last moment the report covers, from the date settings, as wall-clock times
+    ''' of the regional time zone (today is the zone's today), to the second.
     ''' </summary>
     Private Function ReportPeriod() As Tuple(Of Date, Date)
+        Dim zoneToday As Date = TimeZoneInfo.ConvertTimeFromUtc(Date.UtcNow, ReportTimeZone).Date
         Select Case DateSettings
-            Case Enums.DateSettings.Today : Return Tuple.Create(Today, Today.AddDays(1).AddTicks(-1))
-            Case Enums.DateSettings.NumberOfDays : Return Tuple.Create(Today.AddDays(-Math.Max(NumberOfDays - 1, 0)), Today.AddDays(1).AddTicks(-1))
+            Case Enums.DateSettings.Today : Return Tuple.Create(zoneToday, zoneToday.AddDays(1).AddSeconds(-1))
+            Case Enums.DateSettings.NumberOfDays : Return Tuple.Create(zoneToday.AddDays(-Math.Max(NumberOfDays - 1, 0)), zoneToday.AddDays(1).AddSeconds(-1))
             Case Else : Return Tuple.Create(FromDate, ToDate)
         End Select
+    End Function
+
+    ''' <summary>
+    ''' A wall-clock time of the regional time zone as UTC, the time the comms service stores.
+    ''' </summary>
+    Private Function ToUtc(regionalTime As Date) As Date
+        Return TimeZoneInfo.ConvertTimeToUtc(Date.SpecifyKind(regionalTime, DateTimeKind.Unspecified), ReportTimeZone)
     End Function
 
     ''' <summary>
@@ -184,8 +202,8 @@ Public Class TransactionReport
     ''' </summary>
     Public Function RunReport(format As Enums.ReportFormat, includeHeader As Boolean, includeFooter As Boolean) As DataSet
         Dim period As Tuple(Of Date, Date) = ReportPeriod()
-        Dim where As New Text.StringBuilder("WHERE a.DateTime >= @From AND a.DateTime <= @To")
-        Dim parameters As New List(Of Object) From {"@From", period.Item1, "@To", period.Item2}
+        Dim where As New Text.StringBuilder("WHERE a.DateTime >= @From AND a.DateTime < @To")
+        Dim parameters As New List(Of Object) From {"@From", ToUtc(period.Item1), "@To", ToUtc(period.Item2).AddSeconds(1)}
         AppendInFilter(where, parameters, "a.Site_ID", SiteFilters.Where(Function(f) f.Filter_ID <> Guid.Empty).Select(Function(f) f.Filter_ID))
         AppendInFilter(where, parameters, "a.Person_ID", PeopleFilters.Select(Function(f) f.Filter_ID))
         If Not AllTransactions Then AppendInFilter(where, parameters, "a.TransType", TransactionFilters.Where(Function(f) f.TransactionType.HasValue).Select(Function(f) CInt(f.TransactionType.Value)))
@@ -212,7 +230,7 @@ Public Class TransactionReport
         Dim panelNames As Dictionary(Of Guid, String) = NameLookup("SELECT ID, Name FROM Panel")
         For Each item As Transaction In transactions
             Dim row As DataRow = table.NewRow()
-            row("Date") = If(RegionalTimeZone Is Nothing, item.Date, TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(item.Date, DateTimeKind.Utc), RegionalTimeZone))
+            row("Date") = TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(item.Date, DateTimeKind.Utc), ReportTimeZone)
             row("Transaction") = [Enum].GetName(GetType(Enums.TransactionType), item.Type)
             row("Location") = item.Location
             If IncludeSite Then row("Site") = If(siteNames.ContainsKey(item.Site_ID), siteNames(item.Site_ID), "")
@@ -253,25 +271,123 @@ Public Class TransactionReport
         Return DAL.FillDataTable(sql).Rows.Cast(Of DataRow)().ToDictionary(Function(r) DAL.Field(Of Guid)(r, "ID"), Function(r) DAL.Field(Of String)(r, "Name"))
     End Function
 
-    Public Function RunPDFReport(landscape As Boolean) As IO.MemoryStream
-        Throw New NotImplementedException()
+    ''' <summary>
+    ''' The report as a PDF (PDFsharp): the title when asked for, the report settings when
+    ''' included, then the columns and rows of RunReport, on as many pages as they need.
+    ''' </summary>
+    Public Function RunPDFReport(includeHeader As Boolean) As IO.MemoryStream
+        Dim table As DataTable = RunReport(Enums.ReportFormat.PDF, includeHeader, False).Tables("Transactions")
+        ReportFontResolver.Register()
+        Dim font As New PdfSharp.Drawing.XFont(ReportFontResolver.FamilyName, 8)
+        Dim boldFont As New PdfSharp.Drawing.XFont(ReportFontResolver.FamilyName, 8, PdfSharp.Drawing.XFontStyleEx.Bold)
+        Const Margin As Double = 30, LineHeight As Double = 12
+        Dim document As New PdfSharp.Pdf.PdfDocument()
+        Dim graphics As PdfSharp.Drawing.XGraphics = Nothing
+        Dim columnWidth As Double = 0
+        Dim y As Double = 0
+        Dim writeLine As Action(Of IEnumerable(Of String), PdfSharp.Drawing.XFont) =
+            Sub(cells, lineFont)
+                Dim x As Double = Margin
+                For Each cell As String In cells
+                    graphics.DrawString(FitText(graphics, cell, lineFont, columnWidth - 4), lineFont, PdfSharp.Drawing.XBrushes.Black, New PdfSharp.Drawing.XRect(x, y, columnWidth, LineHeight), PdfSharp.Drawing.XStringFormats.TopLeft)
+                    x += columnWidth
+                Next
+                y += LineHeight
+            End Sub
+        Dim columnNames As List(Of String) = table.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToList()
+        Dim newPage As Action =
+            Sub()
+                If graphics IsNot Nothing Then graphics.Dispose()
+                Dim page As PdfSharp.Pdf.PdfPage = document.AddPage()
+                page.Orientation = PdfSharp.PageOrientation.Landscape
+                graphics = PdfSharp.Drawing.XGraphics.FromPdfPage(page)
+                columnWidth = (page.Width.Point - 2 * Margin) / Math.Max(columnNames.Count, 1)
+                y = Margin
+                If document.PageCount = 1 Then
+                    If includeHeader Then writeLine({Utils.GetResource("TransactionReport")}, boldFont)
+                    If IncludeReportSettings Then writeLine({ReportSettings}, font)
+                End If
+                writeLine(columnNames, boldFont)
+            End Sub
+        newPage()
+        For Each row As DataRow In table.Rows
+            If y + LineHeight > graphics.PageSize.Height - Margin Then newPage()
+            writeLine(row.ItemArray.Select(Function(value) ReportText(value)), font)
+        Next
+        graphics.Dispose()
+        Dim stream As New IO.MemoryStream()
+        document.Save(stream, False)
+        stream.Position = 0
+        Return stream
     End Function
 
     ''' <summary>
-    ''' The report as CSV (UTF-8), with the report settings first when asked for.
+    ''' The text cut (with "...") to fit the width.
+    ''' </summary>
+    Private Shared Function FitText(graphics As PdfSharp.Drawing.XGraphics, text As String, font As PdfSharp.Drawing.XFont, width As Double) As String
+        If graphics.MeasureString(text, font).Width <= width Then Return text
+        Dim length As Integer = text.Length
+        Do While length > 0 AndAlso graphics.MeasureString(text.Substring(0, length) & "...", font).Width > width
+            length -= 1
+        Loop
+        Return text.Substring(0, length) & "..."
+    End Function
+
+    ''' <summary>
+    ''' A value of the report table as text: dates as yyyy-MM-dd HH:mm:ss.
+    ''' </summary>
+    Private Shared Function ReportText(value As Object) As String
+        Return If(TypeOf value Is Date, CDate(value).ToString("yyyy-MM-dd HH:mm:ss"), Convert.ToString(value))
+    End Function
+
+    ''' <summary>
+    ''' The report as CSV (UTF-8): the title when asked for, the report settings when included,
+    ''' the column names, then one line per transaction.
     ''' </summary>
     Public Function RunCsvReport(includeHeader As Boolean) As IO.MemoryStream
         Dim table As DataTable = RunReport(Enums.ReportFormat.Csv, includeHeader, False).Tables("Transactions")
         Dim csv As New Text.StringBuilder()
+        If includeHeader Then csv.AppendLine(CsvField(Utils.GetResource("TransactionReport")))
         If IncludeReportSettings Then csv.AppendLine(CsvField(ReportSettings))
-        If includeHeader Then csv.AppendLine(String.Join(",", table.Columns.Cast(Of DataColumn)().Select(Function(c) CsvField(c.ColumnName))))
+        csv.AppendLine(String.Join(",", table.Columns.Cast(Of DataColumn)().Select(Function(c) CsvField(c.ColumnName))))
         For Each row As DataRow In table.Rows
-            csv.AppendLine(String.Join(",", row.ItemArray.Select(Function(v) CsvField(If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm:ss"), Convert.ToString(v))))))
+            csv.AppendLine(String.Join(",", row.ItemArray.Select(Function(v) CsvField(ReportText(v)))))
         Next
         Return New IO.MemoryStream(Text.Encoding.UTF8.GetBytes(csv.ToString()))
     End Function
 
     Private Shared Function CsvField(value As String) As String
         Return """" & If(value, "").Replace("""", """""") & """"
+    End Function
+End Class
+
+''' <summary>
+''' Gives PDFsharp the font of the PDF report: Arial where Windows has it, else Liberation Sans
+''' (same metrics) or DejaVu Sans from the system font folders.
+''' </summary>
+Friend Class ReportFontResolver
+    Implements PdfSharp.Fonts.IFontResolver
+
+    Friend Const FamilyName As String = "Report"
+    Private Shared ReadOnly RegularFiles As String() = {"arial.ttf", "LiberationSans-Regular.ttf", "DejaVuSans.ttf"}
+    Private Shared ReadOnly BoldFiles As String() = {"arialbd.ttf", "LiberationSans-Bold.ttf", "DejaVuSans-Bold.ttf"}
+
+    Friend Shared Sub Register()
+        If PdfSharp.Fonts.GlobalFontSettings.FontResolver Is Nothing Then PdfSharp.Fonts.GlobalFontSettings.FontResolver = New ReportFontResolver()
+    End Sub
+
+    Public Function ResolveTypeface(familyName As String, bold As Boolean, italic As Boolean) As PdfSharp.Fonts.FontResolverInfo Implements PdfSharp.Fonts.IFontResolver.ResolveTypeface
+        Return New PdfSharp.Fonts.FontResolverInfo(If(bold, "Bold", "Regular"))
+    End Function
+
+    Public Function GetFont(faceName As String) As Byte() Implements PdfSharp.Fonts.IFontResolver.GetFont
+        Dim folders As String() = {Environment.GetFolderPath(Environment.SpecialFolder.Fonts), "/usr/share/fonts"}
+        For Each fileName As String In If(faceName = "Bold", BoldFiles, RegularFiles)
+            For Each folder As String In folders.Where(Function(f) f <> "" AndAlso IO.Directory.Exists(f))
+                Dim found As String = IO.Directory.EnumerateFiles(folder, fileName, IO.SearchOption.AllDirectories).FirstOrDefault()
+                If found IsNot Nothing Then Return IO.File.ReadAllBytes(found)
+            Next
+        Next
+        Throw New IO.FileNotFoundException("No font for the PDF report: install fonts-liberation or fonts-dejavu.", RegularFiles(1))
     End Function
 End Class

@@ -78,6 +78,7 @@ Public Class MvcApplication
         ModelBinders.Binders.Add(GetType(TransactionReportViewModel), New TransactionReportViewModelModelBinder())
         ModelBinders.Binders.Add(GetType(DoorGroupAccessControlViewModel), New DoorGroupAccessControlViewModelModelBinder())
         ModelBinders.Binders.Add(GetType(ElevatorGroupAccessControlViewModel), New ElevatorGroupAccessControlViewModelModelBinder())
+        ModelBinders.Binders.Add(GetType(EPlexGroupAccessControlViewModel), New EplexGroupAccessControlViewModelModelBinder())
         ModelBinders.Binders.Add(GetType(VisitViewModel), New VisitViewModelModelBinder())
         ModelBinders.Binders.Add(GetType(TimeZoneSettingsBySiteViewModel), New TimeZoneViewModelModelBinder())
         ModelBinders.Binders.Add(GetType(UserPreferencesViewModel), New UserPreferencesViewModelModelBinder())

@@ -49,7 +49,7 @@ Public Class HomeController
     End Function
 
     <AccessDeniedToLoginAuthorize(Roles:="IsWebEnabled")>
-    <ValvivioAuthorize(Roles:="Run-Reports")>
+    <ValvivioAuthorize(Roles:="CanRunReports")>
     Function Reports() As ActionResult
         If TypeOf User Is ValvivioPrincipal AndAlso User.Identity.IsAuthenticated Then
             Return View()

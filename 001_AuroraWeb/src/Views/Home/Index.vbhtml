@@ -21,7 +21,7 @@ End Code
     @If User.IsInRole("View-OnlineTransactions") Then
         @<li>@Html.ActionLink("Online transactions", "OnlineTransactions", "Status")</li>
     End If
-    @If User.IsInRole("Run-Reports") Then
+    @If User.IsInRole("CanRunReports") Then
         @<li>@Html.ActionLink("Reports", "Reports", "Home")</li>
     End If
     @If User.IsInRole("View-TimeZones") Then
