@@ -12,3 +12,13 @@ function auroraLoad(method, url, body, target) {
     };
     request.send(body);
 }
+
+// Reloads a status part every few seconds (the page's refresh timer; 0 = never) by posting its form
+// as AJAX; the status actions answer an AJAX post with the partial view.
+function auroraRefresh(formId, targetId, seconds) {
+    if (!(seconds > 0)) return;
+    setInterval(function () {
+        var form = document.getElementById(formId);
+        auroraLoad("POST", form.action, new URLSearchParams(new FormData(form)).toString(), document.getElementById(targetId));
+    }, seconds * 1000);
+}
