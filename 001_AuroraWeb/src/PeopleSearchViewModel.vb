@@ -96,7 +96,7 @@ Public Class PeopleSearchViewModel
         Get
             ' Gives first index, last index and total. For example, 25 results on page 2 with size
             ' 10 give 11, 20 and 25. The first index is 0 when nothing is taken.
-            Return String.Format(AuroraWebExtensions.RetrieveResource("PersonPagingMetaData"), If(Me.NumPeopleTaken > 0, Me.NumPeopleSkipped + 1, 0), Me.NumPeopleSkipped + Me.NumPeopleTaken, Me.SearchResultsCount)
+            Return String.Format(AuroraWebExtensions.RetrieveResource("PersonPagingMetaData"), If(Me.NumPeopleTaken > 0, Me.NumPeopleSkipped + 1, 0), Me.NumPeopleSkipped + If(Me.People Is Nothing, 0, Me.People.Count), Me.SearchResultsCount)
         End Get
     End Property
 

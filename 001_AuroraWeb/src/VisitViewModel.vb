@@ -342,7 +342,7 @@ Public Class VisitViewModel
             ' being applied and reported.
             Try
                 'test departure date
-                If _visit.Departure <> DepartureDate Then
+                If Not Nullable.Equals(_visit.Departure, DepartureDate) Then
                     _visit.Departure = DepartureDate
                 End If
             Catch ex As ValidationException

@@ -1406,7 +1406,7 @@ Public Class PeopleController
                     End If
                 End If
                 'default return on error
-                Return RedirectToAction("Details", "Person", New With {.personID = personID})
+                Return RedirectToAction("Details", "People", New With {.id = personID})
             Catch ex As SecurityException
                 Return RedirectToAction("Search", "People", New With {.errorMessage = ex.Message})
             End Try
@@ -1532,7 +1532,7 @@ Public Class PeopleController
                         Return RedirectToAction("Details", New With {.id = personID})
                     End If
                 Else
-                    Return RedirectToAction("Details", New With {.personID = personID, .errorMessage = RetrieveResource("CredentialNoLongerExists")})
+                    Return RedirectToAction("Details", New With {.id = personID, .errorMessage = RetrieveResource("CredentialNoLongerExists")})
                 End If
             Catch ex As SecurityException
                 Return RedirectToAction("Search", "People", New With {.errorMessage = ex.Message})
@@ -1564,7 +1564,7 @@ Public Class PeopleController
                 viewModel.CredentialType = credentialType
 
                 If credentialType <> CredentialType.MobileBLE Then
-                    Return RedirectToAction("AddCredential", "People", New With {.id = personID, .credentialType = credentialType, .credentialNumber = String.Empty})
+                    Return RedirectToAction("AddCredential", "People", New With {.personID = personID, .credentialType = credentialType, .credentialNumber = String.Empty, .customCardFormatID = System.Guid.Empty})
                 End If
 
                 If viewModel.Person Is Nothing Then
@@ -1810,7 +1810,7 @@ Public Class PeopleController
                 viewModel.Visit.Refresh(False)
                 Return View(viewModel)
             Else
-                Return RedirectToAction("Details", "Person", New With {.personID = personID, .selectedTab = "#visit-tab"})
+                Return RedirectToAction("Details", "People", New With {.id = personID, .selectedTab = "#visit-tab"})
             End If
         End If
         Return RedirectToAction("LogOn", "Account")
@@ -1880,10 +1880,10 @@ Public Class PeopleController
                     viewModel.VisitID = viewModel.Person.ScheduleVisit().ID
                     Return View(viewModel)
                 Catch ex As SecurityException
-                    RedirectToAction("Details", "Person", New With {.errormessage = ex.Message, .selectedTab = "#visit-tab"})
+                    Return RedirectToAction("Details", "People", New With {.id = personID, .errormessage = ex.Message, .selectedTab = "#visit-tab"})
                 End Try
             End If
-            Return RedirectToAction("Details", "Person", New With {.personID = personID, .selectedTab = "#visit-tab"})
+            Return RedirectToAction("Details", "People", New With {.id = personID, .selectedTab = "#visit-tab"})
         End If
         Return RedirectToAction("LogOn", "Account")
     End Function
@@ -1910,7 +1910,7 @@ Public Class PeopleController
                 viewModel.PersonID = personID
                 viewModel.VisitID = viewModel.Person.ScheduleVisit().ID 'Now, visitViewModel.Visit is set.
             Catch ex As SecurityException
-                RedirectToAction("Details", "Person", New With {.errormessage = ex.Message, .selectedTab = "#visit-tab"})
+                Return RedirectToAction("Details", "People", New With {.id = personID, .errormessage = ex.Message, .selectedTab = "#visit-tab"})
             End Try
 
             TryUpdateModel(viewModel, collection)

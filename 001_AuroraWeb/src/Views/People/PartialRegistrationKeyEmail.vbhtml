@@ -1,0 +1,1 @@
+<div class="registration-key">@ViewData("Message")</div>
