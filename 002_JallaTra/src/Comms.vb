@@ -459,8 +459,24 @@ Friend Class Comms
         End If
     End Sub
 
+    ''' <summary>
+    ''' Every 15 minutes repeats the site's global DOP and COP masks (connected and disconnected, from
+    ''' KONEGLobalMask) that the links send when their heartbeat arrives, through the message queue.
+    ''' </summary>
     Private Sub SendGlobalMasks()
+        Try
+            Dim SiteId As Guid = KONE.GetSite_ID(ID)
+            If Equals(SiteId, Guid.Empty) Then Exit Sub
 
+            For Each Mask As MaskType In {MaskType.DOP, MaskType.COP}
+                AddToKONEMsgQueue(KONE.Global_Mask(SiteId, Mask, State.Connected))
+                AddToKONEMsgQueue(KONE.Global_Mask(SiteId, Mask, State.Disconnected))
+            Next
+        Catch ex As Exception
+            If SharedValues.Debug Then
+                ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
+            End If
+        End Try
     End Sub
 
     ''' <summary>

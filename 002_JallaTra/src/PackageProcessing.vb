@@ -1541,6 +1541,9 @@ Partial Friend Class PackageProcessing
 
                                     End Select
                                 End If
+                                ' Both read the inputs at the package's address into their status, as AI_STATUS does.
+                                cmd_success = Status.PollSIStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer, False)
+                                Status.UpdateInputStatus(ToPanel_ID, Answer)
                             Case Enums.PackageType.AI_STATUS
                                 'Input status
                                 cmd_success = Status.PollSIStatus(ToPanel.Serial, Package_string, MemoryLocation, MemoryAmount, MemoryBank, Answer, False)

@@ -219,7 +219,7 @@ Public Class RecoveryAndEncryptionTests
     ''' <summary>
     ''' Runs the service's main loop until done returns True (at most 40 seconds), then stops it.
     ''' </summary>
-    Private Sub RunService(commsType As Enums.CommsType, done As Func(Of Boolean))
+    Friend Shared Sub RunService(commsType As Enums.CommsType, done As Func(Of Boolean))
         Dim loopThread As New Thread(Sub() MainLoop.StartComms(175, commsType)) With {.IsBackground = True}
         loopThread.Start()
         Dim waited As New Stopwatch()

@@ -64,11 +64,12 @@ Namespace Enums
     End Enum
 
     ''' <summary>
-    ''' KONE DOP configuration message types, sent as a 2-byte value.
+    ''' KONE DOP configuration message types, sent as a 2-byte value. The map request goes in the
+    ''' field where Open_DOPCOP sends 10000; the capture with Open_DOP_CallType shows 10 27 there.
     ''' </summary>
     Friend Enum ACMS_3_DOPConfigurationMsgType As Integer
         ACMS3_DCMT_HAS_COP_CALL_TYPE = 1
-        ACMS3_DOP_SET_BEHAVIOUR_ACCORDING_TO_MAP_REQUEST = 2
+        ACMS3_DOP_SET_BEHAVIOUR_ACCORDING_TO_MAP_REQUEST = 10000
     End Enum
 
     Friend Enum ArmedStatus As Integer
