@@ -12,7 +12,7 @@ if [ -d stubs/sqlserver ]; then
   bash scripts/start-sqlserver.sh "$SQLSERVER_PORT" || exit 1
   STANDIN_PID=$(cat /tmp/accesscontrol-sqlserver.pid)
 fi
-dotnet test AccessControl.sln --no-build -nologo 2>&1 | tee "$LOG"; RC=${PIPESTATUS[0]}
+dotnet test AccessControl.sln --no-build -nologo -m:1 2>&1 | tee "$LOG"; RC=${PIPESTATUS[0]}
 [ -n "$STANDIN_PID" ] && kill "$STANDIN_PID" 2>/dev/null
 passed=$(grep -oE 'Passed: +[0-9]+' "$LOG" | awk '{s+=$2} END {print s+0}')
 failed=$(grep -oE 'Failed: +[0-9]+' "$LOG" | awk '{s+=$2} END {print s+0}')

@@ -313,7 +313,8 @@ sealed partial class Session
                 Server.DropDatabase(Convert.ToString(Argument(arguments, "@dbname", 0)), this, false);
                 return true;
             case "xp_cmdshell":
-                throw new SqlError(15281, "SQL Server blocked access to procedure 'sys.xp_cmdshell' of component 'xp_cmdshell' because this component is turned off as part of the security configuration for this server.");
+                status = CommandShell(Convert.ToString(Argument(arguments, "@command_string", 0)));
+                return true;
             case "sp_add_job": case "sp_add_jobstep": case "sp_add_jobschedule": case "sp_add_jobserver": case "sp_delete_job":
             case "sp_update_job": case "sp_start_job":
                 status = Jobs(name.ToLowerInvariant(), arguments);

@@ -21,7 +21,7 @@ static class Program
                 default: Console.Error.WriteLine($"unknown option {args[i]}"); return 2;
             }
         }
-        var server = new Server(Path.GetFullPath(data));
+        var server = new Server(Path.GetFullPath(data)) { Port = port };
         var listener = new TcpListener(IPAddress.Loopback, port);
         listener.Start();
         Console.WriteLine($"SQL Server stand-in listening on 127.0.0.1:{port}, data in {server.DataFolder}");
@@ -41,6 +41,7 @@ sealed record DatabaseInfo(int Id, string Name, string DataFile, string LogFile,
 sealed class Server
 {
     public string DataFolder { get; }
+    public int Port { get; init; }
     readonly object gate = new();
     readonly List<TdsConnection> connections = new();
     int nextSpid = 51;
@@ -208,13 +209,13 @@ sealed class Server
     public Session OpenSession(TdsConnection connection, string user, string host, string app, string database)
     {
         var info = Find(database) ?? throw new SqlError(4060, $"Cannot open database \"{database}\" requested by the login. The login failed.");
-        int spid;
-        lock (gate)
-        {
-            spid = nextSpid++;
-            connections.Add(connection);
-        }
-        return new Session(this, spid, user, host, app, info.Name);
+        lock (gate) connections.Add(connection);
+        return new Session(this, NewSpid(), user, host, app, info.Name);
+    }
+
+    public int NewSpid()
+    {
+        lock (gate) return nextSpid++;
     }
 
     public void Remove(TdsConnection connection)

@@ -522,14 +522,6 @@ sealed partial class Session : IDisposable
         var translator = new Translator(this, scope, select);
         var specification = FirstQuery(select.QueryExpression);
         string sql = (select.WithCtesAndXmlNamespaces != null ? translator.Emit(select.WithCtesAndXmlNamespaces) + " " : "") + translator.Emit(select.QueryExpression);
-        if (select.Into != null)
-        {
-            string target = translator.TableName(select.Into, out _);
-            string temporary = select.Into.BaseIdentifier.Value.StartsWith('#') ? "TEMP " : "";
-            NonQuery($"CREATE {temporary}TABLE {target.Replace("temp.", "")} AS {sql}", translator.Parameters);
-            Done(scope, SelectCommand, Convert.ToInt64(Scalar($"SELECT COUNT(*) FROM {target}", new())));
-            return;
-        }
         if (specification != null && specification.SelectElements.Any(e => e is SelectSetVariable))
         {
             var rows = Rows(sql, translator.Parameters);
@@ -552,10 +544,60 @@ sealed partial class Session : IDisposable
                 e.ColumnName?.Value ?? (Unwrap(e.Expression) is ColumnReferenceExpression column && column.MultiPartIdentifier != null
                     ? column.MultiPartIdentifier.Identifiers.Last().Value : "")).ToList();
         }
+        if (select.Into != null)
+        {
+            string target = translator.TableName(select.Into, out _);
+            string temporary = select.Into.BaseIdentifier.Value.StartsWith('#') ? "TEMP " : "";
+            NonQuery($"CREATE {temporary}TABLE {target.Replace("temp.", "")} ({string.Join(", ", IntoColumns(sql, translator.Parameters, hints, names))})", new());
+            Done(scope, SelectCommand, NonQuery($"INSERT INTO {target} {sql}", translator.Parameters));
+            return;
+        }
         SendResult(Query(sql, translator.Parameters, hints, names), scope);
     }
 
+    /// <summary>The columns SELECT INTO makes: the result's names, typed as their source columns (else as their hints).</summary>
+    List<string> IntoColumns(string sql, Dictionary<string, object> parameters, IList<TypeInfo> hints, IList<string> names) => Sql(() =>
+    {
+        using var command = Command(sql, parameters);
+        using var reader = command.ExecuteReader();
+        var schema = reader.GetSchemaTable();
+        return Enumerable.Range(0, reader.FieldCount).Select(i =>
+        {
+            var row = schema.Rows[i];
+            var hint = hints != null && i < hints.Count ? hints[i] : null;
+            string type = (row["BaseTableName"] is string table && row["BaseColumnName"] is string column ? DeclaredType(row["BaseCatalogName"] as string, table, column) : null)
+                ?? (hint == null ? "" : hint.Type switch
+                {
+                    SqlType.Decimal => $"DECIMAL({hint.Precision},{hint.Scale})",
+                    SqlType.Guid => "UNIQUEIDENTIFIER TEXT",
+                    SqlType.DateTime => "DATETIME TEXT",
+                    _ => hint.Type.ToString().ToUpperInvariant(),
+                });
+            if (Values.FromDeclared(type)?.Type is SqlType.NVarChar or SqlType.Guid) type += " COLLATE NOCASE";
+            string name = names != null && i < names.Count && !string.IsNullOrEmpty(names[i]) ? names[i] : reader.GetName(i);
+            return $"{Translator.Quote(name)} {type}";
+        }).ToList();
+    });
+
     List<NamedTableReference> hintTables;
+
+    /// <summary>The type of a comparison's operand within its statement, where the stand-in can tell it; else null.</summary>
+    public TypeInfo OperandType(ScalarExpression operand, TSqlFragment statement, Scope scope)
+    {
+        switch (operand)
+        {
+            case NumericLiteral or MoneyLiteral: return new TypeInfo(SqlType.Decimal);
+            case RealLiteral: return TypeInfo.Float;
+            case UnaryExpression unary: return OperandType(unary.Expression, statement, scope);
+            case ParenthesisExpression parenthesis: return OperandType(parenthesis.Expression, statement, scope);
+        }
+        var outer = hintTables;
+        hintTables = new List<NamedTableReference>();
+        statement.Accept(new NamedTables(hintTables));
+        try { return Hint(operand, scope); }
+        catch (Exception e) when (e is SqlError or SqliteException) { return null; }
+        finally { hintTables = outer; }
+    }
 
     static ScalarExpression Unwrap(ScalarExpression expression) =>
         expression is ParenthesisExpression parenthesis ? Unwrap(parenthesis.Expression) : expression;
@@ -594,6 +636,14 @@ sealed partial class Session : IDisposable
             case IntegerLiteral: return TypeInfo.Int;
             case StringLiteral: return TypeInfo.NVarChar;
             case ParenthesisExpression parenthesis: return Hint(parenthesis.Expression, scope);
+            case ScalarSubquery subquery when FirstQuery(subquery.QueryExpression) is { SelectElements: [SelectScalarExpression element] } inner:
+            {
+                var outer = hintTables;
+                hintTables = new List<NamedTableReference>();
+                inner.FromClause?.Accept(new NamedTables(hintTables));
+                try { return Hint(element.Expression, scope); }
+                finally { hintTables = outer; }
+            }
             case SearchedCaseExpression searched: return searched.WhenClauses.Select(w => Hint(w.ThenExpression, scope)).FirstOrDefault(h => h != null);
             case SimpleCaseExpression simple: return simple.WhenClauses.Select(w => Hint(w.ThenExpression, scope)).FirstOrDefault(h => h != null);
             case CoalesceExpression coalesce: return coalesce.Expressions.Select(e => Hint(e, scope)).FirstOrDefault(h => h != null);

@@ -38,7 +38,7 @@ sealed record TypeInfo(SqlType Type, byte Precision = 38, byte Scale = 0, int Le
 sealed record ResultColumn(string Name, TypeInfo Type);
 
 /// <summary>Builds the token stream of one response and sends it in packets.</summary>
-sealed class TdsWriter
+class TdsWriter
 {
     static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
     readonly MemoryStream buffer = new();
@@ -86,7 +86,7 @@ sealed class TdsWriter
         });
     }
 
-    public void Message(bool error, int number, byte state, byte severity, string text, string procedure, int line)
+    public virtual void Message(bool error, int number, byte state, byte severity, string text, string procedure, int line)
     {
         Sized(error ? 0xAA : 0xAB, () =>
         {
@@ -100,7 +100,7 @@ sealed class TdsWriter
         });
     }
 
-    public void Done(int token, int status, int command, long count)
+    public virtual void Done(int token, int status, int command, long count)
     {
         Byte(token);
         lastDonePosition = (int)buffer.Position;
@@ -123,7 +123,7 @@ sealed class TdsWriter
         WriteValue(type, value);
     }
 
-    public void ColumnMetadata(IReadOnlyList<ResultColumn> columns)
+    public virtual void ColumnMetadata(IReadOnlyList<ResultColumn> columns)
     {
         Byte(0x81);
         UShort(columns.Count);
@@ -136,7 +136,7 @@ sealed class TdsWriter
         }
     }
 
-    public void Row(IReadOnlyList<ResultColumn> columns, object[] values)
+    public virtual void Row(IReadOnlyList<ResultColumn> columns, object[] values)
     {
         Byte(0xD1);
         for (int i = 0; i < columns.Count; i++) WriteValue(columns[i].Type, values[i]);
@@ -239,7 +239,7 @@ sealed class TdsWriter
         if (lastDonePosition >= 0 && lastDonePosition + 12 == buffer.Length && !error)
         {
             data[lastDonePosition] &= 0xFE;
-            if (finalToken != 0xFD) data[lastDonePosition - 1] = (byte)finalToken;
+            data[lastDonePosition - 1] = (byte)finalToken;
         }
         else Done(finalToken, error ? 0x02 : 0x00, 0, 0);
         data = buffer.GetBuffer();

@@ -12,6 +12,8 @@ sealed class Translator
     readonly IList<TSqlParserToken> tokens;
     readonly Dictionary<int, List<TSqlFragment>> rewrites = new();
     readonly HashSet<TSqlFragment> active = new();
+    readonly TSqlFragment statement;
+    readonly Dictionary<TSqlFragment, string[]> conversions = new();
     public Dictionary<string, object> Parameters { get; } = new();
 
     static readonly HashSet<string> DatePartFunctions = new(StringComparer.OrdinalIgnoreCase) { "DATEPART", "DATEADD", "DATEDIFF", "DATENAME" };
@@ -25,6 +27,7 @@ sealed class Translator
     {
         this.session = session;
         this.scope = scope;
+        this.statement = statement;
         tokens = statement.ScriptTokenStream;
         statement.Accept(new RewriteFinder(this));
     }
@@ -42,6 +45,8 @@ sealed class Translator
                     or LeftFunctionCall or RightFunctionCall or IIfCall or ParameterlessCall or GlobalVariableExpression => true,
                 FunctionCall call => DatePartFunctions.Contains(call.FunctionName.Value) || SessionFunctions.Contains(call.FunctionName.Value)
                     || call.FunctionName.Value.Equals("ISNULL", StringComparison.OrdinalIgnoreCase),
+                BooleanComparisonExpression comparison => owner.FindConversions(comparison, comparison.FirstExpression, comparison.SecondExpression),
+                BooleanTernaryExpression between => owner.FindConversions(between, between.FirstExpression, between.SecondExpression, between.ThirdExpression),
                 BinaryExpression binary => binary.BinaryExpressionType == BinaryExpressionType.Divide || binary.BinaryExpressionType == BinaryExpressionType.Add
                     && binary.FirstExpression is not (IntegerLiteral or NumericLiteral) && binary.SecondExpression is not (IntegerLiteral or NumericLiteral),
                 _ => false,
@@ -50,6 +55,40 @@ sealed class Translator
             if (!owner.rewrites.TryGetValue(node.FirstTokenIndex, out var list)) owner.rewrites[node.FirstTokenIndex] = list = new();
             list.Add(node);
         }
+    }
+
+    /// <summary>Notes which operands of a comparison (the first against each other one) convert as SQL Server's data-type
+    /// precedence converts them where SQLite would compare otherwise: text against a number or a datetime becomes one.</summary>
+    bool FindConversions(TSqlFragment comparison, params ScalarExpression[] operands)
+    {
+        var types = operands.Select(o => session.OperandType(o, statement, scope)).ToArray();
+        var targets = operands.Select((_, i) => i == 0 ? types.Skip(1).Select(t => ConversionTarget(types[0], t)).FirstOrDefault(t => t != null)
+            : ConversionTarget(types[i], types[0])).ToArray();
+        if (targets.All(t => t == null)) return false;
+        conversions[comparison] = targets;
+        return true;
+    }
+
+    static string ConversionTarget(TypeInfo operand, TypeInfo other) => operand?.Type != SqlType.NVarChar ? null : other?.Type switch
+    {
+        SqlType.Int or SqlType.BigInt or SqlType.SmallInt or SqlType.TinyInt => other.Type.ToString().ToLowerInvariant(),
+        SqlType.Decimal => "decimal(38,15)",
+        SqlType.Float => "float",
+        SqlType.DateTime => "datetime",
+        _ => null,
+    };
+
+    /// <summary>A comparison with its operands converted as FindConversions noted.</summary>
+    string Comparison(TSqlFragment comparison, params ScalarExpression[] operands)
+    {
+        var targets = conversions[comparison];
+        var text = new System.Text.StringBuilder(EmitTokens(comparison.FirstTokenIndex, operands[0].FirstTokenIndex - 1));
+        for (int i = 0; i < operands.Length; i++)
+        {
+            text.Append(targets[i] == null ? Emit(operands[i]) : $"TSQL_CONVERT('{targets[i]}', {Emit(operands[i])}, NULL)");
+            text.Append(EmitTokens(operands[i].LastTokenIndex + 1, (i + 1 < operands.Length ? operands[i + 1].FirstTokenIndex : comparison.LastTokenIndex + 1) - 1));
+        }
+        return text.ToString();
     }
 
     /// <summary>The SQLite text of a fragment of the statement.</summary>
@@ -154,6 +193,10 @@ sealed class Translator
                 return call.ParameterlessCallType == ParameterlessCallType.CurrentTimestamp ? "GETDATE()" : Literal(session.User);
             case GlobalVariableExpression global:
                 return Literal(session.GlobalVariable(global.Name, scope));
+            case BooleanComparisonExpression comparison:
+                return Comparison(comparison, comparison.FirstExpression, comparison.SecondExpression);
+            case BooleanTernaryExpression between:
+                return Comparison(between, between.FirstExpression, between.SecondExpression, between.ThirdExpression);
             case BinaryExpression binary:
                 return $"{(binary.BinaryExpressionType == BinaryExpressionType.Add ? "TSQL_ADD" : "TSQL_DIVIDE")}({Emit(binary.FirstExpression)}, {Emit(binary.SecondExpression)})";
             case FunctionCall call when DatePartFunctions.Contains(call.FunctionName.Value):

@@ -146,14 +146,22 @@ namespace ServerTools.Tests
         }
 
         [Fact]
-        public void SchemaVersionIsReadAndAnUpdateTheServerCannotRunIsReported()
+        public void UpdateScriptRunsOnTheDatabaseAndAFailingOneIsReported()
         {
-            CSqlDbManager manager = Manager();
-            string script = Path.Combine(Path.GetTempPath(), "ServerToolsUpdate.sql");
+            CSqlDbManager manager = ManagerWithNewDatabase("ServerToolsUpdate");
+            string script = Path.Combine(Path.GetTempPath(), "ServerToolsUpdate.sql"), output = script + ".out";
             string error = null;
-            // spUpdateDatabase runs the script through xp_cmdshell, which the server keeps turned off
-            Assert.False(manager.UpdateDatabase(script, script + ".out", Ticket, ref error));
-            Assert.Equal("UpdateDatabase failed: the update script " + script + " was not properly executed.", error);
+            File.WriteAllText(script, "CREATE TABLE DBVERSION (DBVERSION nvarchar(50), DATEVERSION datetime DEFAULT GETDATE())\nGO\n" +
+                "INSERT INTO DBVERSION (DBVERSION) VALUES (N'1.1')\nUPDATE Visitor SET Name = N'After' WHERE VisitorID = 1\nGO\n");
+            Assert.True(manager.UpdateDatabase("ServerToolsUpdate", script, output, Ticket, ref error));
+            Assert.Equal(string.Empty, error);
+            Assert.Equal("1.1", Services("ServerToolsUpdate").GetDbVersion("DBVERSION", "DBVERSION"));
+            Assert.Equal("After", VisitorName("ServerToolsUpdate"));
+
+            File.WriteAllText(script, "UPDATE NoSuchTable SET Name = N'x'\nGO\n");
+            Assert.True(manager.UpdateDatabase("ServerToolsUpdate", script, output, Ticket, ref error));
+            Assert.Equal("The update script " + script + " failed; see " + output + ".", error);
+            Assert.Contains("Invalid object name 'NoSuchTable'.", File.ReadAllText(output));
 
             Assert.Equal("1.0", manager.GetDbVersion("DBVERSION", "DBVERSION", Ticket));
             Assert.Equal("1.0", manager.GetDbVersion("DBVERSION", "DBVERSION", "DATEVERSION", Ticket));
