@@ -74,7 +74,7 @@ Public Class PanelJobTests
     End Sub
 
     ' C2: an answered poll stamps LastPolled; a silent panel raises 99 at the 10th missed poll, 98
-    ' and Status 2 at the 20th, and 97 when it answers again; each also goes to the output module.
+    ' and Status 2 at the 20th, and 97 when it answers again.
     <Fact>
     Public Sub StatusPolling_MarksSilentPanelOfflineAndBackOnline()
         Dim panel As Guid = AddPanel("1200002")

@@ -15,7 +15,6 @@ Public Class RecoveryAndEncryptionTests
     Implements IDisposable
 
     Private Const Key As String = "00112233445566778899AABBCCDDEEFF"
-    Private Shared ReadOnly Root As String = FindRoot()
     Private ReadOnly started As New List(Of Process)
     Private ReadOnly panelLog As New Text.StringBuilder()
     Private ReadOnly originalConnection As String
@@ -25,7 +24,7 @@ Public Class RecoveryAndEncryptionTests
     Public Sub New()
         Dim settings As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("Valvivio")
         originalConnection = settings.ConnectionString
-        SetConnectionString($"Data Source=127.0.0.1,{If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "14330")};Initial Catalog=Aurora;Integrated Security=False;User ID=sa;Password=AccessControl1")
+        SetConnectionString(StandInConnection)
         ' As a Process thread starts.
         SharedValues.Encryption = False
         SharedValues.Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
@@ -68,7 +67,7 @@ Public Class RecoveryAndEncryptionTests
         Execute("INSERT INTO [TimeZone] (ID, Name) VALUES (@p1, 'Office hours') INSERT INTO SiteTimeZones (Site_ID, TimeZone_ID, TimeZoneNumber) VALUES (@p0, @p1, 1) UPDATE Site SET DefaultTimeZone_ID = @p1 WHERE ID = @p0", site, zone)
         Execute("INSERT INTO ServerPackage (Site_ID, Panel_ID, RequestedAction, MemoryAmount) VALUES (@p0, @p1, 62, 6)", site, panel)
 
-        PackageProcessing.ProcessPackage(comms, LoadPanels(), "127.0.0.1", site)
+        PackageProcessing.ProcessPackage(comms, LoadPanels(comms, site), "127.0.0.1", site)
 
         Assert.Equal("Warehouse", Scalar("SELECT Name FROM Panel WHERE ID = @p0", panel))
         Assert.Equal("Loading dock|5|300|Side entrance|10|30", String.Join("|", Rows("SELECT Name, RelayUnlockTime, DoorHeldOpenTime FROM Door WHERE Panel_ID = @p0 ORDER BY Number", panel)))
@@ -88,7 +87,7 @@ Public Class RecoveryAndEncryptionTests
     Public Sub SdacPanel_PolledEncrypted()
         Dim port As Integer = StartPanel("--panel", "1800001", "--encrypted", "--key", Key)
         Dim panel As Guid = AddPanel(Enums.PanelType.SDAC, "1800001", 1, port, 0)
-        Dim panels As List(Of Panel) = LoadPanels()
+        Dim panels As List(Of Panel) = LoadPanels(comms, site)
 
         Tranactions.GetTrans(panels)
 
@@ -238,15 +237,6 @@ Public Class RecoveryAndEncryptionTests
         Return panel
     End Function
 
-    ''' <summary>
-    ''' This test's panels among those a Process thread loads for 127.0.0.1 (MainLoop.LoadACUList).
-    ''' </summary>
-    Private Function LoadPanels() As List(Of Panel)
-        Dim panels As New List(Of Panel)
-        GetType(MainLoop).GetMethod("LoadACUList", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, New Object() {comms, panels, "127.0.0.1"})
-        Return panels.Where(Function(p) p.Site_ID = site).ToList()
-    End Function
-
     Private Function StartPanel(ParamArray arguments As String()) As Integer
         Dim port As Integer = FreePort()
         Dim listening As New ManualResetEventSlim()
@@ -268,73 +258,6 @@ Public Class RecoveryAndEncryptionTests
         started.Add(standIn)
         Thread.Sleep(200)
         Return standIn
-    End Function
-
-    Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Return port
-    End Function
-
-    Private Shared Sub Execute(sql As String, ParamArray values As Object())
-        Using connection = DAL.Common.GetNewConnection(), command = DAL.Common.GetNewCommand(sql, connection)
-            AddValues(command, values)
-            connection.Open()
-            command.ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Private Shared Function Scalar(sql As String, ParamArray values As Object()) As Object
-        Return Rows(sql, values).FirstOrDefault()
-    End Function
-
-    ''' <summary>
-    ''' Every value of every row, in order.
-    ''' </summary>
-    Private Shared Function Rows(sql As String, ParamArray values As Object()) As List(Of Object)
-        Dim result As New List(Of Object)
-        Using connection = DAL.Common.GetNewConnection(), command = DAL.Common.GetNewCommand(sql, connection)
-            AddValues(command, values)
-            connection.Open()
-            Using reader = command.ExecuteReader()
-                While reader.Read()
-                    For i As Integer = 0 To reader.FieldCount - 1
-                        result.Add(reader(i))
-                    Next
-                End While
-            End Using
-        End Using
-        Return result
-    End Function
-
-    Private Shared Sub AddValues(command As Common.DbCommand, values As Object())
-        For i As Integer = 0 To values.Length - 1
-            Dim parameter = command.CreateParameter()
-            parameter.ParameterName = "@p" & i
-            parameter.Value = values(i)
-            command.Parameters.Add(parameter)
-        Next
-    End Sub
-
-    Private Shared Sub SetConnectionString(connectionString As String)
-        Dim settings As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("Valvivio")
-        Dim readOnlyField As FieldInfo = GetType(ConfigurationElement).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).First(Function(f) f.FieldType Is GetType(Boolean) AndAlso f.Name.ToLowerInvariant().Contains("readonly"))
-        readOnlyField.SetValue(settings, False)
-        settings.ConnectionString = connectionString
-    End Sub
-
-    Private Shared Sub SetField(owner As Type, name As String, value As Object)
-        owner.GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, value)
-    End Sub
-
-    Private Shared Function FindRoot() As String
-        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not File.Exists(Path.Combine(folder, "AccessControl.sln"))
-            folder = Path.GetDirectoryName(folder.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Return folder
     End Function
 
 End Class
