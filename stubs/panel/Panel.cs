@@ -90,6 +90,14 @@ sealed class Panel
                 case 0x9C:
                     Write(0, 0x945, new[] { body[1] });
                     return (Answer(op, true), $"lockdown {(body[1] >= 0x80 ? "on" : "off")} (0x945 = {body[1]:X2}) -> ACK");
+                case 0x9A:
+                    // Floor control: floor n is bit (n-1) of the floor relay bytes at 0x396 that the floor
+                    // status read returns; 128 unsecures the floor (bit set), 0 secures it.
+                    int floorIndex = body[1] - 1;
+                    byte[] relays = Read(0, 0x396 + floorIndex / 8, 1);
+                    relays[0] = (byte)(body[2] >= 0x80 ? relays[0] | (1 << floorIndex % 8) : relays[0] & ~(1 << floorIndex % 8));
+                    Write(0, 0x396 + floorIndex / 8, relays);
+                    return (Answer(op, true), $"floor {body[1]} {(body[2] >= 0x80 ? "unsecured" : "secured")} -> ACK");
                 case 0x9B:
                     int active = cards.Count(c => (c[17] & 1) != 0), inactive = cards.Count - active;
                     var counts = BitConverter.GetBytes(active).Take(extendedMemory ? 3 : 2).Concat(BitConverter.GetBytes(inactive).Take(extendedMemory ? 3 : 2)).ToArray();
