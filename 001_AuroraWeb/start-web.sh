@@ -32,7 +32,7 @@ stop_web() {
 
 start_database() {
     # ---- DATABASE: the SQL Server stand-in (stubs/sqlserver) with the schema (database/) ----
-    # The site reads database Valvivio on 127.0.0.1,14330 as sa (Web.config, connectionStrings "Valvivio").
+    # The site reads database Aurora on 127.0.0.1,14330 as sa (Web.config, connectionStrings "Valvivio").
     # Nothing is started when a server already answers there. Without a database the site shows its
     # error page (Home/ErrorOccurred).
     if (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null; then

@@ -205,7 +205,17 @@ sealed partial class Session : IDisposable
     {
         Status = "runnable";
         try { ExecuteText(sql, new Scope()); }
-        finally { Status = "sleeping"; }
+        finally { Sleep(); }
+    }
+
+    /// <summary>Between requests a session holds only its current database: one it reached by a
+    /// three-part name is let go (outside a transaction), so it is not "in use" by this session.</summary>
+    void Sleep()
+    {
+        Status = "sleeping";
+        if (transactionCount > 0 || connection == null) return;
+        foreach (var name in attached) Sqlite.Execute(connection, $"DETACH DATABASE {Translator.Quote(name)}");
+        attached.Clear();
     }
 
     void ExecuteText(string sql, Scope scope)
@@ -225,7 +235,7 @@ sealed partial class Session : IDisposable
                 if (call.Parameters[i].Output) call.Parameters[i].Value = Values.ToClr(arguments[i].Value, call.Parameters[i].Type);
             return status;
         }
-        finally { Status = "sleeping"; }
+        finally { Sleep(); }
     }
 
     // ---- statements ---------------------------------------------------------------------------
