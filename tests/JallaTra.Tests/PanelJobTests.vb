@@ -1,13 +1,3 @@
-Imports System.Configuration
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Linq
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Reflection
-Imports System.Threading
-Imports JallaTra
-
 ' Jobs C1-C6 and C10 through the service's own classes, against the SQL Server stand-in
 ' (SQLSERVER_PORT, schema loaded) and one panel stand-in for the class.
 Public Class PanelJobTests

@@ -1,14 +1,3 @@
-Imports System.Collections.Generic
-Imports System.Configuration
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Linq
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Reflection
-Imports System.Threading
-Imports JallaTra
-
 ' Disaster recovery (C7), SDAC and reverse encryption (C11) and serial comms (C12) against the SQL Server
 ' stand-in (SQLSERVER_PORT, default 14330, schema loaded) and the panel stand-in, which each test starts.
 Public Class RecoveryAndEncryptionTests

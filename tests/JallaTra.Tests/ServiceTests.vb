@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports System.Threading
-Imports JallaTra
-
 Public Class ServiceTests
 
     ' C13 (and C1 up to the database): the service logs its start for the comms type, keeps

@@ -1,13 +1,4 @@
-Imports System.Configuration
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Linq
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Reflection
 Imports System.Text
-Imports System.Threading
-Imports JallaTra
 
 ''' <summary>
 ''' What the tests that run the service against the stand-ins share: the SQL Server stand-in
