@@ -233,9 +233,8 @@ Public Class CredentialSettingsBySite
     Friend Shared Function LoadForCredential(credential As Credential) As List(Of CredentialSettingsBySite)
         Dim settings As New List(Of CredentialSettingsBySite)
         If credential.IsNew Then Return settings
-        For Each row As DataRow In DAL.FillDataTable("SELECT cs.*, s.ID AS SiteID, s.Name FROM CredentialSettingsBySite cs INNER JOIN Site s ON s.ID = cs.Site_ID WHERE cs.Credential_ID = @Credential_ID AND cs.Deleted = 0 AND s.Deleted = 0", "@Credential_ID", credential.ID).Rows
+        For Each row As DataRow In DAL.FillDataTable("SELECT cs.*, s.ID, s.Name FROM CredentialSettingsBySite cs INNER JOIN Site s ON s.ID = cs.Site_ID WHERE cs.Credential_ID = @Credential_ID AND cs.Deleted = 0 AND s.Deleted = 0", "@Credential_ID", credential.ID).Rows
             Dim site As Site = Site.FromRow(row)
-            site.ID = DAL.Field(Of Guid)(row, "SiteID")
             Dim temporaryGroupID As Guid? = DAL.Field(Of Guid?)(row, "TemporaryGroup_ID")
             settings.Add(New CredentialSettingsBySite() With {.Credential = credential, .Site = site, .IsNew = False, .IsTemporary = DAL.Field(Of Boolean)(row, "IsTemporary"),
                                                               .LimitedUses = DAL.Field(Of Integer?)(row, "LimitedUses"), .OriginalLimitedUses = DAL.Field(Of Integer)(row, "OriginalLimitedUses"),
