@@ -168,6 +168,13 @@ Public Class Credential
     End Sub
 
     ''' <summary>
+    ''' The statement that marks the credential deleted.
+    ''' </summary>
+    Friend Function DeleteStatement() As Object()
+        Return New Object() {"UPDATE Credential SET Deleted = 1, LastUpdate = @LastUpdate WHERE ID = @Credential_ID", "@LastUpdate", Date.UtcNow, "@Credential_ID", ID}
+    End Function
+
+    ''' <summary>
     ''' Queues the card update ("N" new, "U" changed) or removal ("D") for the panels of the
     ''' credential's sites, and marks their E-Plex locks for a new list.
     ''' </summary>

@@ -181,7 +181,7 @@ Public Class Person
                 credential.AppendSaveStatements(statements)
             Next
             For Each credential As Credential In _credentials.Removed
-                statements.Add(New Object() {"UPDATE Credential SET Deleted = 1, LastUpdate = @LastUpdate WHERE ID = @Credential_ID", "@LastUpdate", Date.UtcNow, "@Credential_ID", credential.ID})
+                statements.Add(credential.DeleteStatement())
             Next
         End If
 
@@ -399,7 +399,7 @@ Public Class PersonList
         Dim statements As New List(Of Object()) From {
             New Object() {"UPDATE Person SET Deleted = 1, IsActive = 0, LastUpdate = @LastUpdate, LastUpdateBy = @LastUpdateBy WHERE ID = @ID", "@LastUpdate", Date.UtcNow, "@LastUpdateBy", Person.CurrentPrincipalID(), "@ID", person.ID}}
         For Each credential As Credential In credentials
-            statements.Add(New Object() {"UPDATE Credential SET Deleted = 1, LastUpdate = @LastUpdate WHERE ID = @Credential_ID", "@LastUpdate", Date.UtcNow, "@Credential_ID", credential.ID})
+            statements.Add(credential.DeleteStatement())
         Next
         DAL.ExecuteInTransaction(statements)
         For Each credential As Credential In credentials
