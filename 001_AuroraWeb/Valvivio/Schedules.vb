@@ -444,11 +444,14 @@ Public Class GroupAccessLevelList(Of T As {GroupAccessLevel, New})
 
     Private Shared Function Load(site As Site, table As String, deviceColumn As String, devices As IEnumerable(Of Device)) As IEnumerable(Of T)
         Dim levels As New List(Of T)
+        ' The rows of the site's groups, read once for all devices.
+        Dim rowsByDevice As ILookup(Of Guid, DataRow) = DAL.FillDataTable($"SELECT l.{deviceColumn}, l.Group_ID, l.TimeZone_ID FROM {table} l INNER JOIN SiteGroups sg ON sg.Group_ID = l.Group_ID WHERE sg.Site_ID = @Site_ID", "@Site_ID", site.ID).
+            Rows.Cast(Of DataRow)().ToLookup(Function(r) DAL.Field(Of Guid)(r, deviceColumn))
         For Each device As Device In devices
-            Dim rows As DataTable = DAL.FillDataTable($"SELECT Group_ID, TimeZone_ID FROM {table} WHERE {deviceColumn} = @Device_ID", "@Device_ID", device.ID)
+            Dim rows As IEnumerable(Of DataRow) = rowsByDevice(device.ID)
             For Each group As Group In site.Groups
                 Dim groupID As Guid = group.ID
-                Dim row As DataRow = rows.Rows.Cast(Of DataRow)().FirstOrDefault(Function(r) DAL.Field(Of Guid)(r, "Group_ID") = groupID)
+                Dim row As DataRow = rows.FirstOrDefault(Function(r) DAL.Field(Of Guid)(r, "Group_ID") = groupID)
                 Dim storedID As Guid? = If(row Is Nothing, Nothing, DAL.Field(Of Guid?)(row, "TimeZone_ID"))
                 levels.Add(New T() With {.Device = device, .Group = group, .TimeZone = FindTimeZone(storedID), .StoredTimeZoneID = If(row Is Nothing, New Guid?(), If(storedID, Guid.Empty))})
             Next
