@@ -228,6 +228,10 @@ Public Class TransactionReport
 
         Dim siteNames As Dictionary(Of Guid, String) = NameLookup("SELECT ID, Name FROM Site")
         Dim panelNames As Dictionary(Of Guid, String) = NameLookup("SELECT ID, Name FROM Panel")
+        ' The optional values of the report's people, read once rather than per transaction.
+        Dim optionalValues As ILookup(Of Guid, DataRow) = If(optionalFields.Count = 0, Nothing,
+            DAL.FillDataTable($"SELECT Person_ID, OptionalField_ID, Value FROM PersonOptionalField WHERE Person_ID IN (SELECT a.Person_ID FROM Alarm a {where})", parameters.ToArray()).
+            Rows.Cast(Of DataRow)().ToLookup(Function(r) DAL.Field(Of Guid)(r, "Person_ID")))
         For Each item As Transaction In transactions
             Dim row As DataRow = table.NewRow()
             row("Date") = TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(item.Date, DateTimeKind.Utc), ReportTimeZone)
@@ -238,7 +242,7 @@ Public Class TransactionReport
             If IncludePerson Then row("Person") = $"{item.GivenName} {item.Surname}".Trim()
             If IncludeCredential Then row("Credential") = item.CredentialNumber
             If optionalFields.Count > 0 AndAlso item.Person_ID <> Guid.Empty Then
-                For Each value As DataRow In DAL.FillDataTable("SELECT OptionalField_ID, Value FROM PersonOptionalField WHERE Person_ID = @Person_ID", "@Person_ID", item.Person_ID).Rows
+                For Each value As DataRow In optionalValues(item.Person_ID)
                     Dim field As OptionalField = optionalFields.FirstOrDefault(Function(f) f.ID = DAL.Field(Of Guid)(value, "OptionalField_ID"))
                     If field IsNot Nothing Then row(field.Name) = DAL.Field(Of String)(value, "Value")
                 Next
