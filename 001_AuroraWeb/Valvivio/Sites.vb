@@ -422,15 +422,19 @@ Public Class Floor
     End Function
 
     Public Sub Secure()
-        For Each unit As ECU In DirectCast(Parent, Bank).ECUs
-            ServerPackage.QueueFloorControl(unit, Number, True)
-            unit.GetFloorsStatus()
-        Next
+        Control(True)
     End Sub
 
     Public Sub Unsecure()
+        Control(False)
+    End Sub
+
+    ''' <summary>
+    ''' Secures (True) or frees the floor through the bank's units.
+    ''' </summary>
+    Private Sub Control(secure As Boolean)
         For Each unit As ECU In DirectCast(Parent, Bank).ECUs
-            ServerPackage.QueueFloorControl(unit, Number, False)
+            ServerPackage.QueueFloorControl(unit, Number, secure)
             unit.GetFloorsStatus()
         Next
     End Sub
