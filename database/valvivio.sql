@@ -203,7 +203,7 @@ SELECT '5e2c1c3a-7c1f-4f0e-9a53-2a0d6f1b7e01', RoleName FROM (
     UNION ALL SELECT 'View-Visits' UNION ALL SELECT 'Add-Visits' UNION ALL SELECT 'Edit-Visits'
     UNION ALL SELECT 'View-Status' UNION ALL SELECT 'View-DoorStatus' UNION ALL SELECT 'View-FloorStatus' UNION ALL SELECT 'View-OnlineTransactions'
     UNION ALL SELECT 'CanArm' UNION ALL SELECT 'CanDisarm' UNION ALL SELECT 'CanPulse'
-    UNION ALL SELECT 'Run-Reports' UNION ALL SELECT 'CanRunReports'
+    UNION ALL SELECT 'CanRunReports'
     UNION ALL SELECT 'View-TimeZones' UNION ALL SELECT 'Add-TimeZones' UNION ALL SELECT 'Edit-TimeZones' UNION ALL SELECT 'Delete-TimeZones'
     UNION ALL SELECT 'View-GroupAccessLevels' UNION ALL SELECT 'Edit-GroupAccessLevels'
 ) AS Roles
