@@ -49,6 +49,13 @@ static cbx_state *find_state(int handle)
     return state;
 }
 
+static void free_state(cbx_state *state)
+{
+    EVP_CIPHER_CTX_free(state->encrypt);
+    EVP_CIPHER_CTX_free(state->decrypt);
+    free(state);
+}
+
 int VB_Init(int mode, unsigned char *init_vector, const char *key, int key_length, int encryption_type, int *handle)
 {
     unsigned char key_bytes[32];
@@ -72,9 +79,7 @@ int VB_Init(int mode, unsigned char *init_vector, const char *key, int key_lengt
     if (state->encrypt == NULL || state->decrypt == NULL
         || !EVP_EncryptInit_ex(state->encrypt, cipher, NULL, key_bytes, init_vector)
         || !EVP_DecryptInit_ex(state->decrypt, cipher, NULL, key_bytes, init_vector)) {
-        EVP_CIPHER_CTX_free(state->encrypt);
-        EVP_CIPHER_CTX_free(state->decrypt);
-        free(state);
+        free_state(state);
         return 0;
     }
 
@@ -82,9 +87,7 @@ int VB_Init(int mode, unsigned char *init_vector, const char *key, int key_lengt
     grown = realloc(states, (state_count + 1) * sizeof *states);
     if (grown == NULL) {
         pthread_mutex_unlock(&states_lock);
-        EVP_CIPHER_CTX_free(state->encrypt);
-        EVP_CIPHER_CTX_free(state->decrypt);
-        free(state);
+        free_state(state);
         return 0;
     }
     states = grown;
@@ -122,8 +125,6 @@ int VB_Cleanup(int handle)
     if (state != NULL) states[handle - 1] = NULL;
     pthread_mutex_unlock(&states_lock);
     if (state == NULL) return 0;
-    EVP_CIPHER_CTX_free(state->encrypt);
-    EVP_CIPHER_CTX_free(state->decrypt);
-    free(state);
+    free_state(state);
     return 1;
 }
