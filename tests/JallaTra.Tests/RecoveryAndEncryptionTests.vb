@@ -228,16 +228,8 @@ Public Class RecoveryAndEncryptionTests
 
     Private Function StartPanel(ParamArray arguments As String()) As Integer
         Dim port As Integer = FreePort()
-        Dim listening As New ManualResetEventSlim()
-        Dim standIn As Process = Start("dotnet", String.Join(" ", {Path.Combine(Root, "stubs/panel/bin/Debug/net10.0/PanelStandIn.dll"), "--port", port.ToString()}.Concat(arguments)))
-        AddHandler standIn.OutputDataReceived, Sub(sender, e)
-                                                   SyncLock panelLog
-                                                       panelLog.AppendLine(e.Data)
-                                                   End SyncLock
-                                                   If e.Data IsNot Nothing AndAlso (e.Data.Contains("listening on") OrElse e.Data.Contains("panels ")) Then listening.Set()
-                                               End Sub
-        standIn.BeginOutputReadLine()
-        Assert.True(listening.Wait(20000), "the panel stand-in did not start")
+        ' The stand-in names its panels first, before it listens or connects.
+        StartStandIn(started, panelLog, "panels ", String.Join(" ", {PanelStandInDll, "--port", port.ToString()}.Concat(arguments)))
         Thread.Sleep(300)
         Return port
     End Function

@@ -9,6 +9,8 @@ Friend Module StandIns
 
     Friend ReadOnly Root As String = FindRoot()
 
+    Friend ReadOnly PanelStandInDll As String = Path.Combine(Root, "stubs/panel/bin/Debug/net10.0/PanelStandIn.dll")
+
     Friend ReadOnly StandInConnection As String = $"Data Source=127.0.0.1,{If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "14330")};Initial Catalog=Aurora;Integrated Security=False;User ID=sa;Password=AccessControl1"
 
     Friend Sub Execute(sql As String, ParamArray values As Object())
@@ -82,6 +84,34 @@ Friend Module StandIns
         Return port
     End Function
 
+    ''' <summary>
+    ''' Starts a stand-in (a dotnet program) into started, keeping what it prints in log, once it has printed ready.
+    ''' </summary>
+    Friend Function StartStandIn(started As List(Of Process), log As StringBuilder, ready As String, arguments As String) As Process
+        Dim standIn As Process = Process.Start(New ProcessStartInfo("dotnet", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True})
+        started.Add(standIn)
+        ' A thread of its own reads what it prints (an asynchronous read would hold a pool thread).
+        Dim reader As New Thread(Sub()
+                                     Dim line As String = standIn.StandardOutput.ReadLine()
+                                     While line IsNot Nothing
+                                         SyncLock log
+                                             log.AppendLine(line)
+                                         End SyncLock
+                                         line = standIn.StandardOutput.ReadLine()
+                                     End While
+                                 End Sub) With {.IsBackground = True}
+        reader.Start()
+        SpinWait.SpinUntil(Function() Printed(log).Contains(ready), 20000)
+        Assert.Contains(ready, Printed(log))
+        Return standIn
+    End Function
+
+    Friend Function Printed(log As StringBuilder) As String
+        SyncLock log
+            Return log.ToString()
+        End SyncLock
+    End Function
+
     Private Function FindRoot() As String
         Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
         While Not File.Exists(Path.Combine(folder, "AccessControl.sln"))
@@ -110,21 +140,12 @@ Public Class PanelStandInProcess
     Public Sub New()
         Dim panels = Enumerable.Range(1, 9).Select(Function(n) $"{{""serial"": ""120000{n}"", ""password"": ""{If(n = 9, "4321", "1234")}"", ""firmware"": ""9.47""}}")
         File.WriteAllText(configFile, $"{{""panels"": [{String.Join(",", panels)}]}}")
-        standIn = Process.Start(New ProcessStartInfo("dotnet", $"{Path.Combine(Root, "stubs/panel/bin/Debug/net10.0/PanelStandIn.dll")} --port {Port} --config {configFile}") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True})
-        AddHandler standIn.OutputDataReceived, Sub(sender, e)
-                                                   SyncLock output
-                                                       output.AppendLine(e.Data)
-                                                   End SyncLock
-                                               End Sub
-        standIn.BeginOutputReadLine()
-        WaitFor("listening on")
+        standIn = StartStandIn(New List(Of Process), output, "listening on", $"{PanelStandInDll} --port {Port} --config {configFile}")
     End Sub
 
     Public ReadOnly Property Log As String
         Get
-            SyncLock output
-                Return output.ToString()
-            End SyncLock
+            Return Printed(output)
         End Get
     End Property
 
@@ -137,7 +158,7 @@ Public Class PanelStandInProcess
         WaitFor(answer, before)
     End Sub
 
-    Private Sub WaitFor(text As String, Optional after As Integer = 0)
+    Private Sub WaitFor(text As String, after As Integer)
         Dim waited As Stopwatch = Stopwatch.StartNew()
         While Log.IndexOf(text, after, StringComparison.Ordinal) < 0
             If waited.ElapsedMilliseconds > 20000 Then Throw New TimeoutException($"the panel stand-in did not say ""{text}"":{Environment.NewLine}{Log}")
