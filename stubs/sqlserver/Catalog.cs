@@ -434,8 +434,8 @@ sealed partial class Session
     public string SystemView(string database, string schema, string table)
     {
         string key = ((schema ?? "dbo") + "." + table).ToLowerInvariant();
-        var databases = Server.Databases();
-        var current = Server.Get(database ?? Database);
+        var databases = new Lazy<List<DatabaseInfo>>(Server.Databases); // the catalog is read only for the views made from it
+        var current = new Lazy<DatabaseInfo>(() => Server.Get(database ?? Database));
         long Pages(string file) => file != null && File.Exists(file) ? Math.Max(1, (new FileInfo(file).Length + (File.Exists(file + "-wal") ? new FileInfo(file + "-wal").Length : 0)) / 8192) : 0;
         (string Columns, List<object[]> Rows) view;
         switch (key)
@@ -443,7 +443,7 @@ sealed partial class Session
             case "sys.databases":
                 view = ("name NVARCHAR(128) COLLATE NOCASE, database_id INT, create_date DATETIME TEXT, state TINYINT, state_desc NVARCHAR(60), " +
                     "user_access TINYINT, user_access_desc NVARCHAR(60), recovery_model TINYINT, recovery_model_desc NVARCHAR(60)",
-                    databases.Select(d => new object[]
+                    databases.Value.Select(d => new object[]
                     {
                         d.Name, d.Id, d.Created, d.State, d.State == 6 ? "OFFLINE" : "ONLINE", d.UserAccess switch { "SINGLE_USER" => 1, "RESTRICTED_USER" => 2, _ => 0 },
                         d.UserAccess, d.Recovery switch { "FULL" => 1, "BULK_LOGGED" => 2, _ => 3 }, d.Recovery,
@@ -452,7 +452,7 @@ sealed partial class Session
             case "dbo.sysdatabases":
                 view = ("name NVARCHAR(128) COLLATE NOCASE, dbid SMALLINT, sid VARBINARY, mode SMALLINT, status INT, status2 INT, crdate DATETIME TEXT, " +
                     "reserved DATETIME TEXT, category INT, cmptlevel TINYINT, filename NVARCHAR(260)",
-                    databases.Select(d => new object[]
+                    databases.Value.Select(d => new object[]
                     {
                         d.Name, d.Id, new byte[] { 1 }, 0, (d.State == 6 ? 512 : 0) | (d.UserAccess == "SINGLE_USER" ? 4096 : 0) | (d.Recovery == "SIMPLE" ? 8 : 0) | 65536,
                         1090520064, d.Created, "1900-01-01 00:00:00.000", 0, 150, d.DataFile,
@@ -460,15 +460,15 @@ sealed partial class Session
                 break;
             case "sys.master_files":
                 view = ("database_id INT, file_id INT, type TINYINT, type_desc NVARCHAR(60), name NVARCHAR(128) COLLATE NOCASE, physical_name NVARCHAR(260), state TINYINT, size INT",
-                    databases.SelectMany(d => Files(d).Select(f => new object[] { d.Id, f.Id, f.Type, f.Type == 0 ? "ROWS" : "LOG", f.Name, f.Path, d.State, Pages(f.Path) })).ToList());
+                    databases.Value.SelectMany(d => Files(d).Select(f => new object[] { d.Id, f.Id, f.Type, f.Type == 0 ? "ROWS" : "LOG", f.Name, f.Path, d.State, Pages(f.Path) })).ToList());
                 break;
             case "dbo.sysfiles":
                 view = ("fileid SMALLINT, groupid SMALLINT, size INT, maxsize INT, growth INT, status INT, perf INT, name NVARCHAR(128) COLLATE NOCASE, filename NVARCHAR(260)",
-                    Files(current).Select(f => new object[] { f.Id, f.Type == 0 ? 1 : 0, Pages(f.Path), -1, 10, f.Type == 0 ? 2 : 66, 0, f.Name, f.Path }).ToList());
+                    Files(current.Value).Select(f => new object[] { f.Id, f.Type == 0 ? 1 : 0, Pages(f.Path), -1, 10, f.Type == 0 ? 2 : 66, 0, f.Name, f.Path }).ToList());
                 break;
             case "sys.database_files":
                 view = ("file_id INT, type TINYINT, type_desc NVARCHAR(60), name NVARCHAR(128) COLLATE NOCASE, physical_name NVARCHAR(260), state TINYINT, size INT",
-                    Files(current).Select(f => new object[] { f.Id, f.Type, f.Type == 0 ? "ROWS" : "LOG", f.Name, f.Path, current.State, Pages(f.Path) }).ToList());
+                    Files(current.Value).Select(f => new object[] { f.Id, f.Type, f.Type == 0 ? "ROWS" : "LOG", f.Name, f.Path, current.Value.State, Pages(f.Path) }).ToList());
                 break;
             case "information_schema.parameters":
                 view = ("SPECIFIC_CATALOG NVARCHAR(128), SPECIFIC_SCHEMA NVARCHAR(128), SPECIFIC_NAME NVARCHAR(128) COLLATE NOCASE, ORDINAL_POSITION INT, " +
@@ -526,6 +526,7 @@ sealed partial class Session
             default:
                 return null;
         }
+        _ = current.Value; // the database a view is asked of must exist
         string name = "__" + key.Replace('.', '_');
         Sqlite.Execute(Connection, $"DROP TABLE IF EXISTS temp.{name}; CREATE TEMP TABLE {name} ({view.Columns})");
         foreach (var row in view.Rows)
