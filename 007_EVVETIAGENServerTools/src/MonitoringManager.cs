@@ -729,12 +729,16 @@ namespace EVVETIA.GEN.Server.Tools
 
         #region Client, object and encoder status
         /// <summary>
-        /// The object the ticket holder looks at: the one its GetFirst/GetNext walk stands on, or itself.
+        /// The object the ticket holder looks at: the one its GetFirst/GetNext walk stands on, or itself (null for a ticket not valid).
         /// </summary>
         private static MonitoredObject CurrentObject(ulong ulSessionTicket)
         {
             int iPosition;
             MonitoredObject obj = null;
+            if (!CheckTicket(ulSessionTicket, true))
+            {
+                return null;
+            }
             if (s_WalkPositions.TryGetValue(ulSessionTicket, out iPosition))
             {
                 if (iPosition < s_Objects.Count)
@@ -753,7 +757,7 @@ namespace EVVETIA.GEN.Server.Tools
         {
             lock (s_Lock)
             {
-                MonitoredObject obj = CheckTicket(ulSessionTicket, true) ? CurrentObject(ulSessionTicket) : null;
+                MonitoredObject obj = CurrentObject(ulSessionTicket);
                 return obj == null ? EVVETIATools.eClientStatus.none : obj.ClientStatus;
             }
         }
@@ -762,7 +766,7 @@ namespace EVVETIA.GEN.Server.Tools
         {
             lock (s_Lock)
             {
-                MonitoredObject obj = CheckTicket(ulSessionTicket, true) ? CurrentObject(ulSessionTicket) : null;
+                MonitoredObject obj = CurrentObject(ulSessionTicket);
                 return obj == null ? EVVETIATools.eObjStatus.none : obj.ObjectStatus;
             }
         }
@@ -771,7 +775,7 @@ namespace EVVETIA.GEN.Server.Tools
         {
             lock (s_Lock)
             {
-                MonitoredObject obj = CheckTicket(ulSessionTicket, true) ? CurrentObject(ulSessionTicket) : null;
+                MonitoredObject obj = CurrentObject(ulSessionTicket);
                 return obj == null ? EVVETIATools.eClientType.none : obj.ClientType;
             }
         }
@@ -780,7 +784,7 @@ namespace EVVETIA.GEN.Server.Tools
         {
             lock (s_Lock)
             {
-                MonitoredObject obj = CheckTicket(ulSessionTicket, true) ? CurrentObject(ulSessionTicket) : null;
+                MonitoredObject obj = CurrentObject(ulSessionTicket);
                 return obj == null ? EVVETIATools.eWinAppType.none : obj.WinAppType;
             }
         }
@@ -789,7 +793,7 @@ namespace EVVETIA.GEN.Server.Tools
         {
             lock (s_Lock)
             {
-                MonitoredObject obj = CheckTicket(ulSessionTicket, true) ? CurrentObject(ulSessionTicket) : null;
+                MonitoredObject obj = CurrentObject(ulSessionTicket);
                 return obj == null ? 0 : obj.ObjectID;
             }
         }
@@ -1027,7 +1031,7 @@ namespace EVVETIA.GEN.Server.Tools
         {
             lock (s_Lock)
             {
-                MonitoredObject obj = CheckTicket(ulSessionTicket, true) ? CurrentObject(ulSessionTicket) : null;
+                MonitoredObject obj = CurrentObject(ulSessionTicket);
                 EVVETIATools.eTransStatus eStatus;
                 if (obj == null || !s_Transactions.TryGetValue(obj.TransID, out eStatus))
                 {
