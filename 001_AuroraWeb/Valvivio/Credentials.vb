@@ -237,6 +237,10 @@ Public Class CredentialSettingsBySite
     Public Property ValidFrom As Date?
     Public Property ValidTo As Date?
 
+    Public Overrides Function ToString() As String
+        Return Site.Name
+    End Function
+
     Friend Shared Function LoadForCredential(credential As Credential) As List(Of CredentialSettingsBySite)
         Dim settings As New List(Of CredentialSettingsBySite)
         If credential.IsNew Then Return settings
@@ -345,10 +349,19 @@ Public Class MobileBLECredentialFile
     End Class
 
     ''' <summary>
-    ''' Reads an uploaded file. Its encrypted format is not known here, so no file can be read:
-    ''' every one is refused as the callers expect of a file that is not a credential file.
+    ''' Reads an uploaded file. Stand-in for the maker's encrypted format, which is not known here:
+    ''' UTF-8 text, one credential a line, "OemInfo,RegistrationKey"; a credential Exists when one
+    ''' of that number is stored and not deleted. A file without such a line is refused.
     ''' </summary>
     Public Shared Function DecryptMobileBLECredentialFile(content As Byte()) As MobileBLECredentialFile
-        Throw New IO.InvalidDataException("The mobile BLE credential file cannot be read.")
+        Dim file As New MobileBLECredentialFile()
+        For Each line As String In New Text.UTF8Encoding(False, True).GetString(content).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            Dim values As String() = line.Split(","c).Select(Function(value) value.Trim()).ToArray()
+            If values.Length <> 2 OrElse values.Any(AddressOf String.IsNullOrEmpty) Then Continue For
+            file.Credentials.Add(New Credential() With {.OemInfo = values(0), .RegistrationKey = values(1),
+                                 .Exists = CInt(DAL.ExecuteScalar("SELECT COUNT(*) FROM Credential WHERE Number = @Number AND Deleted = 0", "@Number", values(0))) > 0})
+        Next
+        If file.Credentials.Count = 0 Then Throw New IO.InvalidDataException("The mobile BLE credential file cannot be read.")
+        Return file
     End Function
 End Class

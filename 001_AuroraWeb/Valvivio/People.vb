@@ -35,6 +35,10 @@ Public Class Person
         End Get
     End Property
 
+    Public Overrides Function ToString() As String
+        Return Name
+    End Function
+
     Friend Shared Function FromRow(row As DataRow) As Person
         Dim typeID As Guid = DAL.Field(Of Guid)(row, "PersonType_ID")
         Return New Person() With {.ID = DAL.Field(Of Guid)(row, "ID"), .GivenName = DAL.Field(Of String)(row, "GivenName"), .MiddleName = DAL.Field(Of String)(row, "MiddleName"),
@@ -409,10 +413,14 @@ Public Class PersonList
     End Sub
 
     ''' <summary>
-    ''' Forgets the people read so far, so the next GetPerson reads them again.
+    ''' Forgets the people read so far, so the next GetPerson reads them again; with force, reads
+    ''' every person the user may see.
     ''' </summary>
     Public Sub Refresh(force As Boolean)
-        If _principal IsNot Nothing Then Clear()
+        If _principal Is Nothing Then Return
+        Clear()
+        If force Then AddRange(From row As DataRow In DAL.FillDataTable("SELECT DISTINCT p.* FROM Person p INNER JOIN PersonSettingsBySite ps ON ps.Person_ID = p.ID INNER JOIN ValvivioPrincipalSites us ON us.Site_ID = ps.Site_ID WHERE us.Principal_ID = @Principal_ID", "@Principal_ID", _principal.ID).Rows
+                               Select Person.FromRow(row))
     End Sub
 End Class
 

@@ -305,12 +305,14 @@ Public Class TransactionReport
                 Dim page As PdfSharp.Pdf.PdfPage = document.AddPage()
                 page.Orientation = PdfSharp.PageOrientation.Landscape
                 graphics = PdfSharp.Drawing.XGraphics.FromPdfPage(page)
-                columnWidth = (page.Width.Point - 2 * Margin) / Math.Max(columnNames.Count, 1)
+                ' The title and the settings line span the page; the columns share it.
+                columnWidth = page.Width.Point - 2 * Margin
                 y = Margin
                 If document.PageCount = 1 Then
                     If includeHeader Then writeLine({Utils.GetResource("TransactionReport")}, boldFont)
                     If IncludeReportSettings Then writeLine({ReportSettings}, font)
                 End If
+                columnWidth /= Math.Max(columnNames.Count, 1)
                 writeLine(columnNames, boldFont)
             End Sub
         newPage()

@@ -128,7 +128,7 @@ Public Class MobileCredentialViewModelModelBinder
                     errors.AppendLine(AuroraWebExtensions.RetrieveResource("MobileBLEFileError"))
                 End If
                 If Not displayError And hpf.ContentLength > 0 Then
-                    Dim fileContent(hpf.ContentLength) As Byte
+                    Dim fileContent(hpf.ContentLength - 1) As Byte
                     'populate file content
                     hpf.InputStream.Read(fileContent, 0, hpf.ContentLength)
                     'set mobile credential properties through an options object:

@@ -752,10 +752,10 @@ Public Class TimeZoneSettingsBySiteViewModel
         End If
         ' These public lists are refilled with only the times that actually changed on the
         ' time zone, so the view can report them.
-        DeletedDefaultOffTimes.Clear()
-        AddedDefaultOffTimes.Clear()
-        AddedHolidayOffTimes.Clear()
-        DeletedHolidayOffTimes.Clear()
+        Me.DeletedDefaultOffTimes.Clear()
+        Me.AddedDefaultOffTimes.Clear()
+        Me.AddedHolidayOffTimes.Clear()
+        Me.DeletedHolidayOffTimes.Clear()
         'remove default off dates or times that are contained in the deletedDefaultOffTimes lists
         For Each item In deletedDefaultOffTimes
             Dim timeItem = item
@@ -764,7 +764,7 @@ Public Class TimeZoneSettingsBySiteViewModel
             Dim timePeriod = (From ex In TimeZone.DefaultOffTimes Where ex.EndTime = timeItem).FirstOrDefault
             If timePeriod IsNot Nothing Then
                 TimeZone.RemoveDefaultOffTime(item.Days, item)
-                DeletedDefaultOffTimes.Add(item)
+                Me.DeletedDefaultOffTimes.Add(item)
             End If
         Next
         'create the time periods for the addedDefaultOffTimes and add them to the TimeZone.DefaultOffTimes collection
@@ -774,7 +774,7 @@ Public Class TimeZoneSettingsBySiteViewModel
             ' A time already present is not added again, so repeating an add has no effect.
             If timePeriod Is Nothing Then
                 TimeZone.AddDefaultOffTime(item.Days, item)
-                AddedDefaultOffTimes.Add(item)
+                Me.AddedDefaultOffTimes.Add(item)
             End If
         Next
         'remove default holiday off times that are contained in the deletedDefaultHolidayOffTimes list

@@ -801,8 +801,10 @@ Public Class TransactionReportViewModel
     Public ReadOnly Property RegionalTimeZoneOptions As IEnumerable(Of TimeZoneInfo)
         Get
             If _regionalTZOptions Is Nothing Then
-                ' The system zone list is read once for each instance.
+                ' The system zone list is read once for each instance; a selected zone it lacks
+                ' (on Mono the list can lack the local zone) is offered first.
                 _regionalTZOptions = New List(Of TimeZoneInfo)(TimeZoneInfo.GetSystemTimeZones)
+                If Not _regionalTZOptions.Any(Function(zone) zone.Id = SelectedRegionalTimeZone) Then _regionalTZOptions.Insert(0, RegionalTimeZone)
             End If
             Return _regionalTZOptions
         End Get

@@ -260,7 +260,7 @@ Public Class PeopleTests
     Public Sub CreatePerson_NamesRequired(givenName As String, surname As String, message As String)
         Dim site As New PeopleSite()
         Dim comment As String = "W5 " & site.UserName
-        Assert.Contains(message, site.Form(site.Browser.Get("/People/CreatePerson"), "/People/CreatePerson").Set("GivenName", givenName).Set("Surname", surname).Set("Comment", comment).Post().Text)
+        Assert.Contains(givenName & surname & " " & message, site.Form(site.Browser.Get("/People/CreatePerson"), "/People/CreatePerson").Set("GivenName", givenName).Set("Surname", surname).Set("Comment", comment).Post().Text)
         Assert.Equal(0, site.Count("Person", "Comment = @Comment", "@Comment", comment))
     End Sub
 
@@ -279,8 +279,9 @@ Public Class PeopleTests
         Dim site As New PeopleSite()
         Dim id As Guid = site.AddPerson(site.UserName)
         Dim url As String = "/People/ManagePersonPhotos/" & id.ToString()
-        site.Form(site.Browser.Get(url), url).PostFile("Photo", "face.png", "image/png", Picture(480, 640))
-        Assert.Equal(1, site.Count("PersonImage", "Person_ID = @ID AND IsDefault = 1", "@ID", id))
+        Dim upload As Byte() = Picture(480, 640)
+        site.Form(site.Browser.Get(url), url).PostFile("Photo", "face.png", "image/png", upload)
+        Assert.Equal(upload, CType(ReportsSchedulesSite.Query("SELECT Image FROM PersonImage WHERE Person_ID = @p0 AND IsDefault = 1", id).Rows(0)(0), Byte()))
         For Each size As Tuple(Of String, Integer, Integer) In {Tuple.Create("FullSizePersonDefaultThumbnail", 480, 640), Tuple.Create("PersonDefaultThumbnail", 240, 320), Tuple.Create("SmallPersonDefaultThumbnail", 50, 67)}
             Dim image As Response = site.Browser.Get($"/People/{size.Item1}?personID={id}")
             Assert.Equal("image/Png", image.Header("Content-Type"))
@@ -365,6 +366,7 @@ Public Class PeopleTests
         Dim prefix As String = Nothing
         Dim page As String = CardForm(site, id, number, prefix).Set(prefix & "IsTemporary", "true").Set(prefix & "ValidFromDate", "06/01/2026").Set(prefix & "ValidToDate", validTo).Post().Text
         Assert.Contains(message, page)
+        Assert.DoesNotContain("Valvivio.", page)
         Assert.Equal(0, site.Count("PersonCredentials", "Person_ID = @ID", "@ID", id))
     End Sub
 
@@ -385,21 +387,30 @@ Public Class PeopleTests
     End Function
 
     ' W8: without the mobile credential key the page sends back; with it, an uploaded file it
-    ' cannot read is refused, and a mobile credential's key is shown and e-mailed to its owner.
+    ' cannot read is refused, one it can read offers its credentials (one in use, disabled), the
+    ' picked one is saved with its registration key, and its key is shown and e-mailed to its owner.
     <Fact>
-    Public Sub MobileCredentials_UploadViewAndEmailKey()
+    Public Sub MobileCredentials_UploadPickSaveViewAndEmailKey()
         Dim site As New PeopleSite()
         Dim id As Guid = site.AddPerson(site.UserName, email:="owner@example.com")
         Dim url As String = $"/People/AddMobileCredential?personID={id}&credentialType=MobileBLE&credentialNumber="
         Assert.Contains("Mobile credentials are not configured.", site.Browser.Get(url).Location)
+        ' The file offers a credential already stored and a new one (numbers as batch cards store them).
+        Dim number As String = CStr(Math.Abs(site.UserID.GetHashCode()) Mod 90000 + 10000), inUse As String = ".7-" & number, picked As String = ".8-" & number
         Dim credentialID As Guid = Guid.NewGuid()
-        site.Execute("INSERT INTO Credential (ID, Number, Type, RegistrationKey) VALUES (@ID, @Number, 12, 'RK-4711')", "@ID", credentialID, "@Number", "M" & site.UserName)
+        site.Execute("INSERT INTO Credential (ID, Number, Type, RegistrationKey) VALUES (@ID, @Number, 12, 'RK-4711')", "@ID", credentialID, "@Number", inUse)
         site.Execute("INSERT INTO PersonCredentials (Person_ID, Credential_ID) VALUES (@Person, @ID)", "@Person", id, "@ID", credentialID)
         Dim mail As String = MailSent(site, Sub()
             Dim refused As String = site.Form(site.Browser.Get(url), "/People/AddMobileCredential").PostFile("File", "phone.kbmc", "application/octet-stream", {1, 2, 3}).Text
             Assert.Contains("The mobile credential file could not be read.", refused)
+            Dim offered As Response = site.Form(site.Browser.Get(url), "/People/AddMobileCredential").PostFile("File", "phone.kbmc", "application/octet-stream", Encoding.UTF8.GetBytes($"{inUse},RK-4711{vbCrLf}{picked},RK-0815{vbCrLf}"))
+            Assert.Contains($"value=""{inUse}"" disabled", offered.Text)
+            ' Posted as a browser posts the form again, the file input left empty; then saved as other credentials are.
+            Dim chosen As Response = site.Form(offered, "/People/AddMobileCredential").Set("CredentialNumber", picked).Add("ProceedWithAddMobileCredential", "true").PostFile("File", "", "application/octet-stream", {})
+            Assert.Equal("/People/Details/" & id.ToString(), site.Form(site.Browser.Get(chosen.Location), "/People/AddCredential").Post().Location)
+            Dim savedID As String = site.Scalar("SELECT ID FROM Credential WHERE Number = @Number AND Type = 12 AND RegistrationKey = 'RK-0815'", "@Number", picked)
             Dim ajax As String() = {"X-Requested-With", "XMLHttpRequest"}
-            Assert.Contains("<strong>RK-4711</strong>", site.Browser.Get($"/People/ViewMobileCredentialKey?personID={id}&credentialID={credentialID}", ajax).Text)
+            Assert.Contains("<strong>RK-0815</strong>", site.Browser.Get($"/People/ViewMobileCredentialKey?personID={id}&credentialID={savedID}", ajax).Text)
             Assert.Contains("The e-mail has been sent.", site.Browser.Get($"/People/SendMobileCredentialKey?personID={id}&credentialID={credentialID}", ajax).Text)
         End Sub)
         Assert.Contains("owner@example.com", mail)
@@ -416,16 +427,23 @@ Public Class PeopleTests
         Dim add As String = "/People/AddVisit?personID=" & hostID.ToString()
         Dim found As Response = site.Form(site.Browser.Get(add), "/People/AddVisit").Set("Name", site.UserName & "-guest").Post()
         Assert.Contains($"value=""{attendeeID}""", found.Text)
-        Dim saved As Response = site.Form(found, "/People/AddVisit").Set("ArrivalDate", Date.Today.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)).Set("ArrivalTime", "9") _
+        ' A visit from 10:15 to 16:45 today (hour and minute selects of each bound).
+        Dim arrival As Date = Date.Today.Add(New TimeSpan(10, 15, 0)), departure As Date = Date.Today.Add(New TimeSpan(16, 45, 0))
+        Dim visit As PostedForm = site.Form(found, "/People/AddVisit")
+        visit.Fields.RemoveAll(Function(f) f.Key = "ArrivalTime" OrElse f.Key = "DepartureTime")
+        Dim today As String = Date.Today.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        Dim saved As Response = visit.Set("ArrivalDate", today).Add("ArrivalTime", "10").Add("ArrivalTime", "15").Set("DepartureDate", today).Add("DepartureTime", "16").Add("DepartureTime", "45") _
             .Add("AttendeeIDs", attendeeID.ToString()).Add("PerformSave", "true").Post()
         Assert.Equal($"/People/Details/{hostID}?selectedTab=#visit-tab", saved.Location)
-        Dim visitID As String = site.Scalar("SELECT ID FROM Visit WHERE Owner_ID = @ID AND Arrival = @Arrival AND Status = 0", "@ID", hostID, "@Arrival", Date.Today.AddHours(9))
+        Dim visitID As String = site.Scalar("SELECT ID FROM Visit WHERE Owner_ID = @ID AND Arrival = @Arrival AND Status = 0", "@ID", hostID, "@Arrival", arrival)
         Assert.Equal(1, site.Count("VisitAttendees", "Visit_ID = @ID AND Person_ID = @Person", "@ID", visitID, "@Person", attendeeID))
         Assert.Contains("<li>Ann " & site.UserName & "-guest</li>", site.Browser.Get($"/People/ViewAttendeesList?personID={hostID}&visitID={visitID}").Text)
 
+        ' Set to arrived on its details page as served, the visit keeps its times.
         Dim details As String = $"/People/VisitDetails?personID={hostID}&visitID={visitID}"
         Dim mail As String = MailSent(site, Sub() site.Form(site.Browser.Get(details), "/People/VisitDetails").Set("StatusValue", "1").Add("PerformSave", "true").Post())
-        Assert.Equal(1, site.Count("Visit", "ID = @ID AND Status = 1", "@ID", visitID))
+        Assert.Equal(1, site.Count("Visit", "ID = @ID AND Status = 1 AND Arrival = @Arrival AND Departure = @Departure", "@ID", visitID, "@Arrival", arrival, "@Departure", departure))
+        Assert.Contains("10:15", mail)
         Assert.Contains("host@example.com", mail)
         Assert.Contains("Subject: Visit Arrived", mail)
     End Sub

@@ -128,21 +128,29 @@ Public Class ReportsTests
     <Fact>
     Public Sub TransactionReportShowsTheSiteTransactionsOnScreenAsPdfAndAsCsv()
         Dim data As New ReportsSchedulesSite()
-        data.AddTransaction(Date.UtcNow.AddHours(-1), 1, "Inside")
+        data.AddTransaction(Date.UtcNow.AddMinutes(-1), 1, "Inside")
         data.AddTransaction(Date.UtcNow.AddDays(-3), 1, "Outside")
         Using site = WebHost.Start()
             site.SignInAs(data.UserName)
             Dim form As Response = site.Get("/Reports/TransactionReport?siteID=" & data.SiteID.ToString())
             Assert.True(form.Status = 200, form.Text)
             Assert.Contains("Front door", form.Text)
+            ' The form as served (today, the local time zone preselected) reports today's transaction.
+            Assert.Contains("Ann Inside", New PostedForm(site, "/Reports/RunCSVReport", form.Text).Post().Text)
             Dim fields As String() = data.ReportFields("DateSettings", "NumberOfDays", "LastNumberOfDaysText", "2")
             Dim screen As Response = site.Post("/Reports/RunReport", fields)
             Assert.True(screen.Status = 200, screen.Text)
             Assert.True(screen.Text.Contains("Ann Inside"), screen.Text)
             Assert.DoesNotContain("Outside", screen.Text)
-            Dim pdf As Response = site.Post("/Reports/RunPDFReport", fields)
+            Dim pdf As Response = site.Post("/Reports/RunPDFReport", data.ReportFields("DateSettings", "NumberOfDays", "LastNumberOfDaysText", "2", "IncludeReportSettings", "true"))
             Assert.Equal("application/pdf", pdf.Header("Content-Type").Split(";"c)(0))
             Assert.StartsWith("%PDF", pdf.Text)
+            ' The page's text (its deflated content stream, past the zlib header) has the settings line whole.
+            Dim raw As String = Text.Encoding.GetEncoding(28591).GetString(pdf.Body)
+            Dim start As Integer = raw.IndexOf("stream" & vbLf, raw.IndexOf("/FlateDecode")) + 9
+            Using page As New IO.StreamReader(New IO.Compression.DeflateStream(New IO.MemoryStream(pdf.Body, start, pdf.Body.Length - start), IO.Compression.CompressionMode.Decompress))
+                Assert.Matches("\(\d\d/\d\d/\d{4} 12:00 AM - \d\d/\d\d/\d{4} 11:59 PM\) Tj", page.ReadToEnd())
+            End Using
             Dim csv As String() = site.Post("/Reports/RunCSVReport", fields).Text.Trim().Split({vbCrLf, vbLf}, StringSplitOptions.None)
             Assert.Equal("""Date"",""Transaction"",""Location"",""Site"",""Panel"",""Person"",""Credential""", csv(0))
             Assert.Equal(2, csv.Length)
@@ -185,6 +193,23 @@ Public Class SchedulesTests
         ' Saves send the door schedules (56) to the access panel and the elevator ones (57) to the
         ' lift panel, each followed by its group table (39); the delete sends 74 and 75.
         Assert.Equal({"A39", "A56", "A74", "E39", "E57", "E75"}, data.QueuedActions())
+    End Sub
+
+    ' A default off time added on the schedule page is stored and shown; deleting it removes it.
+    <Fact>
+    Public Sub DefaultOffTimeIsAddedAndDeleted()
+        Dim data As New ReportsSchedulesSite()
+        Using site = WebHost.Start()
+            site.SignInAs(data.UserName)
+            Dim url As String = $"/Schedules/Details/{data.ScheduleID}?siteID={data.SiteID}"
+            Dim stored As Func(Of Integer) = Function() CInt(ReportsSchedulesSite.Query("SELECT COUNT(*) FROM Schedule WHERE TimeZone_ID = @p0 AND IsDefaultOffSchedule = 1 AND FridayStop = '1900-01-01 23:45'", data.ScheduleID).Rows(0)(0))
+            Call New PostedForm(site, url, site.Get(url).Text).Set("defaultOffDays", "5").Set("defaultOffTimeHour", "23").Set("defaultOffTimeMinute", "45").Set("PerformSave", "true").Post()
+            Assert.Equal(1, stored())
+            Assert.Contains("delete Friday 23:45", site.Get(url).Text)
+            Call New PostedForm(site, url, site.Get(url).Text).Add("DeletedDefaultOffTimes", "5:23:45:0").Set("PerformSave", "true").Post()
+            Assert.Equal(0, stored())
+            Assert.DoesNotContain("delete Friday 23:45", site.Get(url).Text)
+        End Using
     End Sub
 End Class
 

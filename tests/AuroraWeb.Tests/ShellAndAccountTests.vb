@@ -107,7 +107,8 @@ Public Class ShellAndAccountTests
             Assert.Contains($"id=""workingSiteIDs_{south}"" value=""{south}"" checked", working)
             Assert.DoesNotContain($"id=""workingSiteIDs_{north}"" value=""{north}"" checked", working)
 
-            Assert.Equal("/Home/Index", site.Get("/Account/ChangeTheme?returnUrl=/Home/Index&themeName=lightbluecoloursdictionary").Location)
+            Dim themeLink As String = Text.RegularExpressions.Regex.Match(site.Get("/Home/Index").Text, "href=""([^""]*)"">Light blue</a>").Groups(1).Value
+            Assert.Equal("/Home/Index", site.Get(Web.HttpUtility.HtmlDecode(themeLink)).Location)
             Assert.Contains("<body class=""LightBlueColoursDictionary"">", site.Get("/Home/Index").Text)
 
             Assert.Equal("/Home/About", site.Get("/Account/SwitchLanguage?culture=es&returnUrl=/Home/About").Location)

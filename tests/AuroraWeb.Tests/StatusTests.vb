@@ -167,8 +167,14 @@ Public Class StatusTests
                                            {"Content-Type", "application/x-www-form-urlencoded", "X-Requested-With", "XMLHttpRequest"}).Text
             Assert.True(live.Contains("Ann After") AndAlso Not live.Contains("Before"), live)
             Dim id As Guid = CType(ReportsSchedulesSite.Query("SELECT ID FROM Alarm WHERE Site_ID = @p0 AND Surname = 'After'", status.Data.SiteID).Rows(0)(0), Guid)
+            ' The transaction's person, on the user's site, was not opened before: the details link to them.
+            Dim personID As Guid = Guid.NewGuid()
+            ReportsSchedulesSite.Execute("INSERT INTO Person (ID, GivenName, Surname, PersonType_ID) VALUES (@p0, 'Ann', 'After', @p1)", personID, PeopleSite.EmployeeTypeID)
+            ReportsSchedulesSite.Execute("INSERT INTO PersonSettingsBySite (Person_ID, Site_ID, IntrusionUserNumber) VALUES (@p0, @p1, 0)", personID, status.Data.SiteID)
+            ReportsSchedulesSite.Execute("UPDATE Alarm SET Person_ID = @p0 WHERE ID = @p1", personID, id)
             Dim details As String = site.Get("/Status/ViewTransactionDetails?transID=" & id.ToString()).Text
             Assert.True(details.Contains("AccessDenied") AndAlso details.Contains("Front door"), details)
+            Assert.Contains($"href=""/People/Details/{personID}""", details)
         End Using
     End Sub
 

@@ -1105,7 +1105,7 @@ Public Class PeopleController
                         Dim filePath As String = System.IO.Path.Combine(Server.MapPath("~/TempImages"), name)
                         postedFile.SaveAs(filePath)
                         ' Read in the image file as a stream
-                        Dim bytes As Byte() = New Byte(postedFile.ContentLength) {}
+                        Dim bytes As Byte() = New Byte(postedFile.ContentLength - 1) {}
                         postedFile.InputStream.Read(bytes, 0, postedFile.ContentLength)
 
                         'Add image to photo list if it exists, or add to bag for adding after new Person record is saved to db.

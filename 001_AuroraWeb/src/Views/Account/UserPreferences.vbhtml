@@ -68,9 +68,3 @@ End Using
     Next
     @<input type="submit" value="Change working sites" />
 End Using
-
-<h3>Theme</h3>
-<p>
-    @Html.ActionLink("Default", "ChangeTheme", "Account", New With {.themeName = "DefaultColoursDictionary", .returnUrl = Request.RawUrl}, Nothing) |
-    @Html.ActionLink("Light blue", "ChangeTheme", "Account", New With {.themeName = "LightBlueColoursDictionary", .returnUrl = Request.RawUrl}, Nothing)
-</p>

@@ -8,8 +8,14 @@
         Dim value As Date? = If(bound = "Arrival", Model.ArrivalDate, Model.DepartureDate)
         @<div class="field"><label>@bound (MM/dd/yyyy, hour, minute)</label>
             @Html.TextBox(bound & "Date", If(value.HasValue, value.Value.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture), ""))
-            @Html.DropDownList(bound & "Time", New SelectList(Enumerable.Range(0, 24), If(value.HasValue, value.Value.Hour, 0)))
-            @Html.DropDownList(bound & "Time", New SelectList(Enumerable.Range(0, 60), If(value.HasValue, value.Value.Minute, 0)))
+            @* Plain selects: DropDownList would select by the model's TimeSpan of the same name. *@
+            @For Each part As Integer() In {New Integer() {24, If(value.HasValue, value.Value.Hour, 0)}, New Integer() {60, If(value.HasValue, value.Value.Minute, 0)}}
+                @<select name="@(bound)Time">
+                    @For Each number As Integer In Enumerable.Range(0, part(0))
+                        @<option @(If(number = part(1), "selected", ""))>@number</option>
+                    Next
+                </select>
+            Next
             @Html.ValidationMessage(bound & "Date")</div>
     Next
     <div class="field">

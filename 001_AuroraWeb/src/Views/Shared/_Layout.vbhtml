@@ -33,6 +33,10 @@ End Code
                 @Html.ActionLink(language, "SwitchLanguage", "Account", New With {.culture = language, .returnUrl = Request.RawUrl}, Nothing) @:&nbsp;
             Next
             | @Html.ActionLink(If(isMobile, "Full view", "Mobile view"), "SwitchView", "Account", New With {.returnUrl = Request.RawUrl}, Nothing)
+            @If signedInPrincipal IsNot Nothing AndAlso signedInPrincipal.Identity.IsAuthenticated Then
+                @:| @Html.ActionLink("Default", "ChangeTheme", "Account", New With {.themeName = "DefaultColoursDictionary", .returnUrl = Request.RawUrl}, Nothing)
+                @:| @Html.ActionLink("Light blue", "ChangeTheme", "Account", New With {.themeName = "LightBlueColoursDictionary", .returnUrl = Request.RawUrl}, Nothing)
+            End If
         </div>
     </div>
     <div id="main">
