@@ -592,10 +592,12 @@ CREATE TABLE Credential (
 )
 GO
 
+-- CredentialNumber: the card's number in the panel's 17-byte record (three bytes) and its
+-- transactions; a row inserted without one (the web's save, disaster recovery) is given the next.
 CREATE TABLE CredentialSettingsBySite (
     Credential_ID UNIQUEIDENTIFIER NOT NULL,
     Site_ID UNIQUEIDENTIFIER NOT NULL,
-    CredentialNumber INT NULL,
+    CredentialNumber INT IDENTITY(1, 1) NOT NULL,
     ValidFrom DATETIME NULL,
     ValidTo DATETIME NULL,
     LimitedUses INT NULL,
