@@ -125,12 +125,13 @@ Public Class Credential
     End Function
 
     ''' <summary>
-    ''' Card number of a batch card: "batch-number".
+    ''' Card number of a batch card: ".batch-number", with the one leading character that disaster
+    ''' recovery writes and the credential's view model reads past.
     ''' </summary>
     Public Shared Function ConstructCardNumber(type As Enums.CredentialType, cardFormat As CardFormat, batchNumber As String, batchCardNumber As String) As String
         If String.IsNullOrEmpty(batchCardNumber) Then Throw New ArgumentException(Utils.GetResource("RequiredCardNumber"), NameOf(batchCardNumber))
         If String.IsNullOrEmpty(batchNumber) Then Return batchCardNumber
-        Return $"{batchNumber}-{batchCardNumber}"
+        Return $".{batchNumber}-{batchCardNumber}"
     End Function
 
     Public Function Validate(errors As List(Of ValvivioValidationError)) As Boolean

@@ -642,7 +642,8 @@ Public Class CredentialWebViewModel
                         ' Assigning the number runs the credential's own validation. The error
                         ' goes to the batch fields or to the card number field by type, and only
                         ' if that field has no error yet, so an earlier Mobile BLE error is kept.
-                        _credential.CardNumber = CardNumber
+                        ' A batch card is stored as built, with the leading "." the getter drops.
+                        _credential.CardNumber = If(String.IsNullOrEmpty(BatchNumber), CardNumber, _cardNumber)
 
                     Catch ex As ValidationException
 
