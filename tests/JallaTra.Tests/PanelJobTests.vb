@@ -145,6 +145,26 @@ Public Class PanelJobTests
         Assert.Contains($"1200004 card 00000000{CardHex}0010E1", standIn.Log)
     End Sub
 
+    ' W7 with C4: a batch card saved through the web's business layer (Valvivio) is downloaded in
+    ' 17-byte mode, its number packed as the panel holds it (Aurora: batch 12 hex from bit 20).
+    <Fact>
+    Public Sub CommandQueue_DownloadsCardSavedOnTheWeb()
+        AddPanel("1200003")
+        Dim owner As New Valvivio.Person() With {.GivenName = "Grace", .Surname = "Hopper"}
+        Dim card As Valvivio.Credential = owner.Credentials.Create(Valvivio.Enums.CredentialType.Aurora, Nothing)
+        card.CardNumber = Valvivio.Credential.ConstructCardNumber(card.Type, Nothing, "12", "3456")
+        card.AddToSite(New Valvivio.Site() With {.ID = site})
+        owner.Save()
+        Dim package As Guid = Scalar("SELECT ID FROM ServerPackage WHERE MemoryLocation = @p0", card.ID.ToString())
+        GetType(Comms).GetField("_in17ByteMode", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(comms, True)
+
+        PackageProcessing.ProcessPackage(comms, LoadPanels(comms, site), "127.0.0.1", site)
+
+        Assert.Equal(10, PackageStatus(package))
+        standIn.Send("dump", "1200003 queued:")
+        Assert.Contains("1200003 card " & "1200D80".PadLeft(34, "0"c), standIn.Log)
+    End Sub
+
     ' A package ends done (10) when the panel took it, goes back to 1 when a card download could
     ' not be sent, and fails (20) otherwise, e.g. a door command older than a minute; each failure
     ' is logged (system transaction 7). A package left in progress (30) is picked up again, and an
