@@ -367,8 +367,9 @@ Public Class MobileBLECredentialFile
 
     ''' <summary>
     ''' Reads an uploaded file. Stand-in for the maker's encrypted format, which is not known here:
-    ''' UTF-8 text, one credential a line, "OemInfo,RegistrationKey"; a credential Exists when one
-    ''' of that number is stored and not deleted. A file without such a line is refused.
+    ''' UTF-8 text, one credential a line, "OemInfo,RegistrationKey" (OemInfo "batch-number"); a
+    ''' credential Exists when one of that number is stored (as ".batch-number") and not deleted.
+    ''' A file without such a line is refused.
     ''' </summary>
     Public Shared Function DecryptMobileBLECredentialFile(content As Byte()) As MobileBLECredentialFile
         Dim file As New MobileBLECredentialFile()
@@ -376,7 +377,7 @@ Public Class MobileBLECredentialFile
             Dim values As String() = line.Split(","c).Select(Function(value) value.Trim()).ToArray()
             If values.Length <> 2 OrElse values.Any(AddressOf String.IsNullOrEmpty) Then Continue For
             file.Credentials.Add(New Credential() With {.OemInfo = values(0), .RegistrationKey = values(1),
-                                 .Exists = CInt(DAL.ExecuteScalar("SELECT COUNT(*) FROM Credential WHERE Number = @Number AND Deleted = 0", "@Number", values(0))) > 0})
+                                 .Exists = CInt(DAL.ExecuteScalar("SELECT COUNT(*) FROM Credential WHERE Number IN (@Number, @Stored) AND Deleted = 0", "@Number", values(0), "@Stored", "." & values(0))) > 0})
         Next
         If file.Credentials.Count = 0 Then Throw New IO.InvalidDataException("The mobile BLE credential file cannot be read.")
         Return file

@@ -395,10 +395,10 @@ Public Class PeopleTests
         Dim id As Guid = site.AddPerson(site.UserName, email:="owner@example.com")
         Dim url As String = $"/People/AddMobileCredential?personID={id}&credentialType=MobileBLE&credentialNumber="
         Assert.Contains("Mobile credentials are not configured.", site.Browser.Get(url).Location)
-        ' The file offers a credential already stored and a new one (numbers as batch cards store them).
-        Dim number As String = CStr(Math.Abs(site.UserID.GetHashCode()) Mod 90000 + 10000), inUse As String = ".7-" & number, picked As String = ".8-" & number
+        ' The file offers a credential already stored and a new one (batch-number; stored with a leading ".").
+        Dim number As String = CStr(Math.Abs(site.UserID.GetHashCode()) Mod 90000 + 10000), inUse As String = "7-" & number, picked As String = "8-" & number
         Dim credentialID As Guid = Guid.NewGuid()
-        site.Execute("INSERT INTO Credential (ID, Number, Type, RegistrationKey) VALUES (@ID, @Number, 12, 'RK-4711')", "@ID", credentialID, "@Number", inUse)
+        site.Execute("INSERT INTO Credential (ID, Number, Type, RegistrationKey) VALUES (@ID, @Number, 12, 'RK-4711')", "@ID", credentialID, "@Number", "." & inUse)
         site.Execute("INSERT INTO PersonCredentials (Person_ID, Credential_ID) VALUES (@Person, @ID)", "@Person", id, "@ID", credentialID)
         Dim mail As String = MailSent(site, Sub()
             Dim refused As String = site.Form(site.Browser.Get(url), "/People/AddMobileCredential").PostFile("File", "phone.kbmc", "application/octet-stream", {1, 2, 3}).Text
@@ -408,7 +408,7 @@ Public Class PeopleTests
             ' Posted as a browser posts the form again, the file input left empty; then saved as other credentials are.
             Dim chosen As Response = site.Form(offered, "/People/AddMobileCredential").Set("CredentialNumber", picked).Add("ProceedWithAddMobileCredential", "true").PostFile("File", "", "application/octet-stream", {})
             Assert.Equal("/People/Details/" & id.ToString(), site.Form(site.Browser.Get(chosen.Location), "/People/AddCredential").Post().Location)
-            Dim savedID As String = site.Scalar("SELECT ID FROM Credential WHERE Number = @Number AND Type = 12 AND RegistrationKey = 'RK-0815'", "@Number", picked)
+            Dim savedID As String = site.Scalar("SELECT ID FROM Credential WHERE Number = @Number AND Type = 12 AND RegistrationKey = 'RK-0815'", "@Number", "." & picked)
             Dim ajax As String() = {"X-Requested-With", "XMLHttpRequest"}
             Assert.Contains("<strong>RK-0815</strong>", site.Browser.Get($"/People/ViewMobileCredentialKey?personID={id}&credentialID={savedID}", ajax).Text)
             Assert.Contains("The e-mail has been sent.", site.Browser.Get($"/People/SendMobileCredentialKey?personID={id}&credentialID={credentialID}", ajax).Text)

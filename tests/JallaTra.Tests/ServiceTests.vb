@@ -16,6 +16,8 @@ Public Class ServiceTests
                 waited += 250
             End While
             MainLoop.StopComms()
+            ' Without a Comms object the loop would retry in 60 s, on whatever database a later test points at.
+            comms.Abort()
         Finally
             Console.SetOut(original)
         End Try

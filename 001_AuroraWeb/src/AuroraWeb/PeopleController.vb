@@ -1167,7 +1167,8 @@ Public Class PeopleController
                             Return RedirectToAction("Details", "People", New With {.id = personID, .errorMessage = RetrieveResource("NoMobileBLEConfiguration")})
                         End If
                         Try
-                            c.CardNumber = credentialNumber
+                            ' Stored as a batch number is, with the leading "." the credential's form reads past.
+                            c.CardNumber = "." & credentialNumber
                         Catch ex As Exception
                             'This simply means that this Credential Number has already been taken by another person.
                             'At this point in adding a credential, we cannot add validation to the CardNumber field, as it is not set in the UI.
