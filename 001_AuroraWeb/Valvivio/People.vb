@@ -419,8 +419,7 @@ Public Class PersonList
     Public Sub Refresh(force As Boolean)
         If _principal Is Nothing Then Return
         Clear()
-        If force Then AddRange(From row As DataRow In DAL.FillDataTable("SELECT DISTINCT p.* FROM Person p INNER JOIN PersonSettingsBySite ps ON ps.Person_ID = p.ID INNER JOIN ValvivioPrincipalSites us ON us.Site_ID = ps.Site_ID WHERE us.Principal_ID = @Principal_ID", "@Principal_ID", _principal.ID).Rows
-                               Select Person.FromRow(row))
+        If force Then AddRange(GetPeople(New PersonSearchCriteria() With {.IncludeDeletedPeople = True}))
     End Sub
 End Class
 
