@@ -61,9 +61,9 @@ BEGIN
 END
 GO
 
--- Grace Hopper holds card 4242 (hex 1092) on the tower site, in group 1.
+-- Grace Hopper holds card 4242 (hex 1092, stored in the panel's 16 digits) on the tower site, in group 1.
 INSERT INTO Person (ID, GivenName, Surname, Email) VALUES ('9E250000-0000-4000-8000-000000004242', 'Grace', 'Hopper', 'grace@example.org')
-INSERT INTO Credential (ID, Number, HexNumber, PIN, Type) VALUES ('C4ED0000-0000-4000-8000-000000004242', '4242', '1092', 2424, 0)
+INSERT INTO Credential (ID, Number, HexNumber, PIN, Type) VALUES ('C4ED0000-0000-4000-8000-000000004242', '4242', '0000000000001092', 2424, 0)
 INSERT INTO PersonCredentials (Person_ID, Credential_ID) VALUES ('9E250000-0000-4000-8000-000000004242', 'C4ED0000-0000-4000-8000-000000004242')
 INSERT INTO CredentialSettingsBySite (Credential_ID, Site_ID, CredentialNumber) VALUES ('C4ED0000-0000-4000-8000-000000004242', '5A1E0000-0000-4000-8000-000000000013', 4242)
 INSERT INTO CredentialSiteGroups (Credential_ID, Site_ID, Group_ID) VALUES ('C4ED0000-0000-4000-8000-000000004242', '5A1E0000-0000-4000-8000-000000000013', '6A000000-0000-4000-8000-000000000013')

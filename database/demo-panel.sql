@@ -41,9 +41,9 @@ INSERT INTO DoorReaders (Door_ID, Reader_ID) VALUES ('D0010000-0000-4000-8000-00
 INSERT INTO DeviceStatus (Device_ID, Status) VALUES ('D0010000-0000-4000-8000-000000000001', 0)
 GO
 
--- Ada Lovelace holds card 1234 (hex 4D2, PIN 4321) on the demo site.
+-- Ada Lovelace holds card 1234 (hex 4D2, stored in the panel's 16 digits; PIN 4321) on the demo site.
 INSERT INTO Person (ID, GivenName, Surname, Email, PersonType_ID) VALUES ('9E250000-0000-4000-8000-000000000001', 'Ada', 'Lovelace', 'ada@example.org', '7d1b3a52-0c4e-4b8e-9f61-3c2a9e5b0a01')
-INSERT INTO Credential (ID, Number, HexNumber, PIN, Type) VALUES ('6F1C2A54-3B1D-4E55-9A3E-2F7A0C9D1B11', '1234', '4D2', 4321, 0)
+INSERT INTO Credential (ID, Number, HexNumber, PIN, Type) VALUES ('6F1C2A54-3B1D-4E55-9A3E-2F7A0C9D1B11', '1234', '00000000000004D2', 4321, 0)
 INSERT INTO PersonCredentials (Person_ID, Credential_ID) VALUES ('9E250000-0000-4000-8000-000000000001', '6F1C2A54-3B1D-4E55-9A3E-2F7A0C9D1B11')
 INSERT INTO CredentialSettingsBySite (Credential_ID, Site_ID, CredentialNumber) VALUES ('6F1C2A54-3B1D-4E55-9A3E-2F7A0C9D1B11', '5A1E0000-0000-4000-8000-000000000001', 1)
 GO

@@ -138,7 +138,9 @@ Public Class Credential
     ''' The card as the panel's record holds it, in hex (HexNumber, which the comms service sends):
     ''' a single number in hex (1234 is 4D2), a Biometric number as it is (hex already), a batch
     ''' card packed as disaster recovery reads it back: the batch from bit 20 in hex (Aurora), from
-    ''' bit 19 (iCLASS) or from bit 16, the number below it. Nothing when it is not a number.
+    ''' bit 19 (iCLASS) or from bit 16, the number below it. Nothing when it is not a number. It is
+    ''' stored left-padded to the panel's 16 digits (00000000000004D2), as disaster recovery writes
+    ''' it and the comms service looks a card-only transaction up.
     ''' </summary>
     Private Function PanelHexNumber() As String
         If Type = Enums.CredentialType.Biometric Then Return CardNumber
@@ -148,6 +150,13 @@ Public Class Credential
         If Not Long.TryParse(parts.Last(), number) OrElse Not Long.TryParse(parts(0), If(aurora, Globalization.NumberStyles.HexNumber, Globalization.NumberStyles.Integer), Nothing, batch) Then Return Nothing
         If parts.Length = 1 Then Return Hex(number)
         Return Hex(batch << If(aurora, 20, If(Type = Enums.CredentialType.iCLASS, 19, 16)) Or number)
+    End Function
+
+    ''' <summary>
+    ''' What names the credential to a user: its type, and its number once it has one.
+    ''' </summary>
+    Public Overrides Function ToString() As String
+        Return If(String.IsNullOrEmpty(CardNumber), Type.ToString(), $"{Type} {CardNumber}")
     End Function
 
     Public Function Validate(errors As List(Of ValvivioValidationError)) As Boolean
@@ -171,7 +180,7 @@ Public Class Credential
                                   "@CardFormat_ID", If(CardFormat Is Nothing, Nothing, CObj(CardFormat.ID)), "@Description", Description, "@RegistrationKey", RegistrationKey,
                                   "@LastUpdate", Date.UtcNow, "@LastUpdateBy", Person.CurrentPrincipalID()}
         If IsNew Then
-            statements.Add(New Object() {"INSERT INTO Credential (ID, Number, HexNumber, PIN, Type, IsActive, HasLockdownAccess, CardFormat_ID, Description, RegistrationKey, LastUpdate, LastUpdateBy) VALUES (@ID, @Number, @HexNumber, @PIN, @Type, @IsActive, @HasLockdownAccess, @CardFormat_ID, @Description, @RegistrationKey, @LastUpdate, @LastUpdateBy)", "@HexNumber", PanelHexNumber()}.Concat(fields).ToArray())
+            statements.Add(New Object() {"INSERT INTO Credential (ID, Number, HexNumber, PIN, Type, IsActive, HasLockdownAccess, CardFormat_ID, Description, RegistrationKey, LastUpdate, LastUpdateBy) VALUES (@ID, @Number, @HexNumber, @PIN, @Type, @IsActive, @HasLockdownAccess, @CardFormat_ID, @Description, @RegistrationKey, @LastUpdate, @LastUpdateBy)", "@HexNumber", PanelHexNumber()?.PadLeft(16, "0"c)}.Concat(fields).ToArray())
             statements.Add(New Object() {"INSERT INTO PersonCredentials (Person_ID, Credential_ID) VALUES (@Person_ID, @ID)", "@Person_ID", Person.ID, "@ID", ID})
         Else
             statements.Add(New Object() {"UPDATE Credential SET Number = @Number, PIN = @PIN, Type = @Type, IsActive = @IsActive, HasLockdownAccess = @HasLockdownAccess, CardFormat_ID = @CardFormat_ID, Description = @Description, RegistrationKey = @RegistrationKey, LastUpdate = @LastUpdate, LastUpdateBy = @LastUpdateBy WHERE ID = @ID"}.Concat(fields).ToArray())

@@ -310,8 +310,8 @@ Public Class PeopleTests
     ''' The add-credential form of a card credential for the person, assigned to the first site
     ''' with its group, and the prefix of that site's fields.
     ''' </summary>
-    Private Shared Function CardForm(site As PeopleSite, personID As Guid, number As String, ByRef prefix As String) As PostedForm
-        Dim form As PostedForm = site.Form(site.Browser.Get($"/People/AddCredential?personID={personID}&credentialType=CardNumber&customCardFormatID={Guid.Empty}"), "/People/AddCredential")
+    Private Shared Function CardForm(site As PeopleSite, personID As Guid, number As String, ByRef prefix As String, Optional type As String = "CardNumber") As PostedForm
+        Dim form As PostedForm = site.Form(site.Browser.Get($"/People/AddCredential?personID={personID}&credentialType={type}&customCardFormatID={Guid.Empty}"), "/People/AddCredential")
         prefix = form.Fields.First(Function(f) f.Key.EndsWith("].SiteID") AndAlso f.Value = site.SiteIDs(0).ToString()).Key.Replace("SiteID", "")
         Return form.Set("BatchCardNumber", number).Set(prefix & "IsAssignedToSite", "true").Add($"AssignedGroups_{form.Value("CredentialID")}_{site.SiteIDs(0)}", site.GroupIDs(0).ToString())
     End Function
@@ -353,18 +353,20 @@ Public Class PeopleTests
         Assert.Matches($"name=""AssignedGroups_{form.Value("CredentialID")}_{site.SiteIDs(1)}"" value=""{site.GroupIDs(1)}"" checked", copied)
     End Sub
 
-    ' W7: a card number another credential has, or a temporary range that ends before it starts,
-    ' is refused and nothing is saved.
+    ' W7: a card number another credential has, a temporary range that ends before it starts, or
+    ' an empty number on a one-field form (its message named by the credential's type) is refused
+    ' and nothing is saved.
     <Theory>
-    <InlineData(True, "12/31/2030", "This card number is already in use.")>
-    <InlineData(False, "01/01/2000", "The start date must be before the end date.")>
-    Public Sub Credentials_InvalidRefused(numberInUse As Boolean, validTo As String, message As String)
+    <InlineData("CardNumber", "in use", "12/31/2030", "This card number is already in use.")>
+    <InlineData("CardNumber", "new", "01/01/2000", "The start date must be before the end date.")>
+    <InlineData("PermitCard", "", "12/31/2030", "PermitCard A card number is required.")>
+    Public Sub Credentials_InvalidRefused(type As String, card As String, validTo As String, message As String)
         Dim site As New PeopleSite()
-        Dim number As String = "9" & CStr(Math.Abs(site.UserID.GetHashCode()) Mod 9000000)
-        If numberInUse Then site.Execute("INSERT INTO Credential (ID, Number) VALUES (NEWID(), @Number)", "@Number", number)
+        Dim number As String = If(card = "", "", "9" & CStr(Math.Abs(site.UserID.GetHashCode()) Mod 9000000))
+        If card = "in use" Then site.Execute("INSERT INTO Credential (ID, Number) VALUES (NEWID(), @Number)", "@Number", number)
         Dim id As Guid = site.AddPerson(site.UserName)
         Dim prefix As String = Nothing
-        Dim page As String = CardForm(site, id, number, prefix).Set(prefix & "IsTemporary", "true").Set(prefix & "ValidFromDate", "06/01/2026").Set(prefix & "ValidToDate", validTo).Post().Text
+        Dim page As String = CardForm(site, id, number, prefix, type).Set(prefix & "IsTemporary", "true").Set(prefix & "ValidFromDate", "06/01/2026").Set(prefix & "ValidToDate", validTo).Post().Text
         Assert.Contains(message, page)
         Assert.DoesNotContain("Valvivio.", page)
         Assert.Equal(0, site.Count("PersonCredentials", "Person_ID = @ID", "@ID", id))

@@ -145,16 +145,20 @@ Public Class PanelJobTests
         Assert.Contains($"1200004 card 00000000{CardHex}0010E1", standIn.Log)
     End Sub
 
-    ' W7 with C4: a batch card saved through the web's business layer (Valvivio) is downloaded in
-    ' 17-byte mode, its number packed as the panel holds it (Aurora: batch 12 hex from bit 20).
+    ' W7 with C3 and C4: a batch card saved through the web's business layer (Valvivio) is packed
+    ' as the panel holds it (Aurora: batch 12 hex from bit 20), so a transaction that carries only
+    ' that number names its person, and the card is downloaded in 17-byte mode.
     <Fact>
     Public Sub CommandQueue_DownloadsCardSavedOnTheWeb()
-        AddPanel("1200003")
+        Dim panel As Guid = AddPanel("1200003")
         Dim owner As New Valvivio.Person() With {.GivenName = "Grace", .Surname = "Hopper"}
         Dim card As Valvivio.Credential = owner.Credentials.Create(Valvivio.Enums.CredentialType.Aurora, Nothing)
         card.CardNumber = Valvivio.Credential.ConstructCardNumber(card.Type, Nothing, "12", "3456")
         card.AddToSite(New Valvivio.Site() With {.ID = site})
         owner.Save()
+        standIn.Send("trans 1200003 1 3 1 0000000001200D80", "1200003 trans queued")
+        Tranactions.GetTrans(LoadPanels(comms, site))
+        Assert.Equal(owner.ID, Scalar("SELECT Person_ID FROM Alarm WHERE Panel_ID = @p0", panel))
         Dim package As Guid = Scalar("SELECT ID FROM ServerPackage WHERE MemoryLocation = @p0", card.ID.ToString())
         GetType(Comms).GetField("_in17ByteMode", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(comms, True)
 

@@ -4,6 +4,7 @@
     ' Every field shown is listed in ChangesMade, so what the form posts is what gets saved.
     Dim type As Valvivio.Enums.CredentialType = Model.Type
     ' The credential types whose number the binder reads from one CardNumber field (the others post a batch and a number).
+    ' The view model files the number's errors of most of these types under the batch keys, so that field shows both.
     Dim singleNumber As Boolean = type = Valvivio.Enums.CredentialType.EmergencyInformation OrElse type = Valvivio.Enums.CredentialType.PivClass OrElse type = Valvivio.Enums.CredentialType.ScramblePAD OrElse
         (type = Valvivio.Enums.CredentialType.Aurora AndAlso Model.CardFormat IsNot Nothing AndAlso Model.CardFormat.FacilityCodeLength = 0) OrElse type = Valvivio.Enums.CredentialType.PermitCard
     Dim changes As New List(Of String)({"CardNumber", "BatchNumber", "BatchCardNumber", "PINNumber", "Description", "IsActive", "HasLockdownAccess"})
@@ -23,7 +24,7 @@ End Code
 <fieldset>
     <legend>@Model.Type credential of @Model.Parent.Name</legend>
     @If singleNumber Then
-        @<div class="field"><label for="CardNumber">Card number</label> @Html.TextBox("CardNumber", Model.CardNumber) @Html.ValidationMessage("CardNumber")</div>
+        @<div class="field"><label for="CardNumber">Card number</label> @Html.TextBox("CardNumber", Model.CardNumber) @Html.ValidationMessage("CardNumber") @Html.ValidationMessage("BatchCardNumber")</div>
     Else
         @<div class="field"><label for="BatchNumber">Batch</label> @Html.TextBox("BatchNumber", Model.BatchNumber)
             <label for="BatchCardNumber">Card number</label> @Html.TextBox("BatchCardNumber", Model.BatchCardNumber) @Html.ValidationMessage("BatchCardNumber") @Html.ValidationMessage("CardNumber")</div>
