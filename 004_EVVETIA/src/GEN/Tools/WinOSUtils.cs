@@ -18,7 +18,8 @@ namespace EVVETIA.GEN.Tools
 			Win2000= 7,
 			WinXP  = 8,
 			WinVista = 9,
-			Win7 = 10
+			Win7 = 10,
+			Win8 = 11
 		}
 
 		public enum eProcessorArchitecture
@@ -102,10 +103,15 @@ namespace EVVETIA.GEN.Tools
 								sOS = "Vista";
 								WindowsVersion = eWindowsVersion.WinVista;
 							}
-							else
+							else if (vs.Minor == 1)
 							{
 								sOS = "7";
 								WindowsVersion = eWindowsVersion.Win7;
+							}
+							else
+							{
+								sOS = vs.Minor == 2 ? "8" : "8.1";
+								WindowsVersion = eWindowsVersion.Win8;
 							}
 							break;
 					}
@@ -133,7 +139,9 @@ namespace EVVETIA.GEN.Tools
 			int bits;
 			ProcessorArchitecture = 0;
 			// Method 1: This method works for NT4 to Win7/Vista64                                    
-			string s = System.Environment.GetEnvironmentVariable("PROCESSOR_ARCHITECTURE");
+			string s = System.Environment.GetEnvironmentVariable("PROCESSOR_ARCHITEW6432");
+			if (String.IsNullOrEmpty(s))
+				s = System.Environment.GetEnvironmentVariable("PROCESSOR_ARCHITECTURE");
 			//This will work | Win 32/Win7'vista x64                                     
 			bits = String.IsNullOrEmpty(s) || String.Compare(s, 0, "x86", 0, 3, true) == 0 ? 32 : 64;
 			switch (bits)
