@@ -16,7 +16,10 @@ namespace FendaVik.Commands
 
         public IOStatus(byte[] data)
         {
-            XDeserialize(data);
+            if (!XDeserialize(data))
+            {
+                throw new ArgumentException("Invalid IO status data.", nameof(data));
+            }
         }
 
         /// <summary>
