@@ -195,7 +195,7 @@ namespace FendaVik.Commands
             builder.AppendLine(String.Format("\t {0}: {1}", "Master User Count 3", this.MasterUserCount3));
             builder.AppendLine(String.Format("\t {0}: {1}", "Master User Count 4", this.MasterUserCount4));
             builder.AppendLine(String.Format("\t {0}: {1}", "Device Mode", this.DeviceMode));
-            builder.AppendLine(String.Format("\t {0}: {1}", "IO Status", this.IOStatus.ToString()));
+            builder.AppendLine(String.Format("\t {0}: {1}", "IO Status", this.IOStatus));
             builder.AppendLine(String.Format("\t {0}: {1}", "Cmd Version Types", this.CmdVersionTypes));
 
             return builder.ToString();
