@@ -57,7 +57,14 @@ namespace EVVETIA.GEN.Server.Tools
 				crypto = new Encryptor();
 				readCfg = new AppSettingsReader();
 				
-				val = (string)readCfg.GetValue("hostAppName",typeof(string));
+				try
+				{
+					val = (string)readCfg.GetValue("hostAppName",typeof(string));
+				}
+				catch
+				{
+					val = string.Empty;
+				}
 				if (val != string.Empty)
 				{
 					appName = val;
@@ -137,7 +144,14 @@ namespace EVVETIA.GEN.Server.Tools
 				crypto = new Encryptor();
 				readCfg = new AppSettingsReader();
 				
-				val = (string)readCfg.GetValue("hostAppName",typeof(string));
+				try
+				{
+					val = (string)readCfg.GetValue("hostAppName",typeof(string));
+				}
+				catch
+				{
+					val = string.Empty;
+				}
 				if (val != string.Empty)
 				{
 					appName = val;
@@ -1248,6 +1262,15 @@ namespace EVVETIA.GEN.Server.Tools
 			try
 			{
 				oSqlCon.Open();
+				for(int i=0; i<sqlCom.Parameters.Count; i++)
+				{
+					oSqlCmd.Parameters.Add(new SqlParameter(
+						sqlCom.Parameters[i].ParameterName, sqlCom.Parameters[i].SqlDbType,
+						sqlCom.Parameters[i].Size, sqlCom.Parameters[i].Direction,
+						false, 0, 0,
+						string.Empty, DataRowVersion.Default,
+						sqlCom.Parameters[i].Value));
+				}
 				using (SqlDataAdapter da = new SqlDataAdapter(oSqlCmd))
 				{
 					String tableName = "tbl" + ds.Tables.Count.ToString();
@@ -1372,7 +1395,11 @@ namespace EVVETIA.GEN.Server.Tools
 				}
 
 				oSqlCmd.ExecuteNonQuery();
-				iRowsAff = (int)(oSqlCmd.Parameters["@RETURN_VALUE"].Value);
+				iRowsAff = 0;
+				if (oSqlCmd.Parameters.Contains("@RETURN_VALUE"))
+				{
+					iRowsAff = (int)(oSqlCmd.Parameters["@RETURN_VALUE"].Value);
+				}
 
 				if (spParams != null)
 				{
@@ -1485,8 +1512,10 @@ namespace EVVETIA.GEN.Server.Tools
             
 			try
 			{
-				ExecuteSqlStatement(sSQL);
-				bOk = true;
+				if (ExecuteSqlStatement(sSQL) != 0)
+				{
+					bOk = true;
+				}
 			}
 			catch (Exception ex)
 			{
@@ -1725,8 +1754,10 @@ namespace EVVETIA.GEN.Server.Tools
 
 			try
 			{
-				ExecuteSqlStatement(sSQL);
-				bOk = true;
+				if (ExecuteSqlStatement(sSQL) != 0)
+				{
+					bOk = true;
+				}
 			}
 			catch (Exception ex)
 			{
@@ -1952,6 +1983,7 @@ namespace EVVETIA.GEN.Server.Tools
 				cmd.Parameters.Add(new SqlParameter("@outError", outError));
 
 				cmd.Parameters["@outError"].Direction = ParameterDirection.Output;
+				cmd.Parameters["@outError"].Size = -1;
 				cmd.CommandType = CommandType.StoredProcedure;
 				cmd.CommandText = "[spUpdateDatabase]";
 
