@@ -320,7 +320,9 @@ namespace EVVETIA.GEN.Server.Tools
                     int paramSize = 0;
                     if (string.Equals(paramType, "nvarchar") ||
                         string.Equals(paramType, "varchar") ||
-                        string.Equals(paramType, "ntext"))
+                        string.Equals(paramType, "ntext") ||
+                        string.Equals(paramType, "binary") ||
+                        string.Equals(paramType, "varbinary"))
                         paramSize = Convert.ToInt32(row["CHARACTER_MAXIMUM_LENGTH"]);
                     else if (string.Equals(paramType, "smalldatetime") ||
                              string.Equals(paramType, "datetime"))
@@ -1120,6 +1122,12 @@ namespace EVVETIA.GEN.Server.Tools
             try
             {
                 dbCon.Open();
+                for (int i = 0; i < sqlCom.Parameters.Count; i++)
+                {
+                    dbcmd.Parameters.Add(new SqlParameter(sqlCom.Parameters[i].ParameterName, sqlCom.Parameters[i].SqlDbType, sqlCom.Parameters[i].Size, sqlCom.Parameters[i].Direction, false,
+                                                          0, 0,
+                                                          string.Empty, DataRowVersion.Default, sqlCom.Parameters[i].Value));
+                }
                 using (System.Data.SqlClient.SqlDataAdapter dbda = new SqlDataAdapter(dbcmd))
                 {
                     string sTable = @"tbl" + ds.Tables.Count.ToString();
@@ -1247,7 +1255,7 @@ namespace EVVETIA.GEN.Server.Tools
                 }
 
                 sqlCmd.ExecuteNonQuery();
-                result = (int)sqlCmd.Parameters["@RETURN_VALUE"].Value;
+                result = sqlCmd.Parameters.Contains("@RETURN_VALUE") ? (int)sqlCmd.Parameters["@RETURN_VALUE"].Value : 0;
 
 
                 if (spParams != null)
@@ -1806,6 +1814,7 @@ namespace EVVETIA.GEN.Server.Tools
                 command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@outFile", outFile));
                 command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@outError", outError));
                 command.Parameters["@outError"].Direction = ParameterDirection.Output;
+                command.Parameters["@outError"].Size = -1;
 
                 command.CommandType = CommandType.StoredProcedure;
                 command.CommandText = @"[spUpdateDatabase]";
