@@ -167,7 +167,7 @@ namespace FendaVik.Commands
         {
             ControllerAddress = BitConverter.ToInt32(deviceConfigStruct.ControllerAddress, 0);
             DeviceRecId = BitConverter.ToInt32(deviceConfigStruct.DeviceRecId, 0);
-            DeviceName = Encoding.ASCII.GetString(deviceConfigStruct.DeviceName);
+            DeviceName = Encoding.ASCII.GetString(deviceConfigStruct.DeviceName).TrimEnd('\0');
             ServerID = BitConverter.ToInt32(deviceConfigStruct.ServerID, 0);
             MaintanaceMode = deviceConfigStruct.MaintanaceMode;
             OperationMode = (OperationModes)deviceConfigStruct.OperationMode;
