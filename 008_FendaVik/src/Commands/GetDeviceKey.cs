@@ -86,7 +86,7 @@ namespace FendaVik.Commands
         {
             StringBuilder sb = new StringBuilder();
             sb.AppendLine(string.Format("\t IsEnabled: {0}", IsEnabled));
-            sb.AppendLine("\t Key: 0x" + BitConverter.ToString(Key).Replace("-", ", 0x"));
+            sb.AppendLine("\t Key: 0x" + BitConverter.ToString(Key ?? new byte[0]).Replace("-", ", 0x"));
             sb.AppendLine(string.Format("\t Time Duration In Minutes: {0}", TimeDuration));
             return sb.ToString();
         }
