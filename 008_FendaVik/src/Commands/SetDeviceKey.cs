@@ -71,6 +71,17 @@ namespace FendaVik.Commands
         {
             try
             {
+                if (this.DataType != DataTypes.Request)
+                {
+                    var reply = new DevicekeyStructReply();
+                    var replySize = Marshal.SizeOf(reply);
+                    if (data.Length < replySize) return false;
+                    var replyByteArray = data.Take(replySize).ToArray();
+                    object replyObj = reply;
+                    Deserialize(ref replyByteArray, replyByteArray.Length, reply.GetType(), ref replyObj);
+                    MapToAttributs((DevicekeyStructReply)replyObj);
+                    return true;
+                }
                 var instance = new DevicekeyStruct();
                 var structSize = Marshal.SizeOf(instance);
                 if (data.Length < structSize) return false;
