@@ -121,7 +121,7 @@ namespace FendaVik.Commands
         {
             try
             {
-                NetworkConfigStruct networkStruct = new NetworkConfigStruct();
+                NetworkConfigStructReply networkStruct = new NetworkConfigStructReply();
                 int headerLength = Marshal.SizeOf(networkStruct);
 
                 if (data.Length < headerLength)
@@ -139,7 +139,7 @@ namespace FendaVik.Commands
                 object obj = networkStruct;
                 Deserialize(ref retArray, retArray.Length, networkStruct.GetType(), ref obj);
 
-                networkStruct = (NetworkConfigStruct)obj;
+                networkStruct = (NetworkConfigStructReply)obj;
 
                 MapToAttributs(networkStruct);
             }
