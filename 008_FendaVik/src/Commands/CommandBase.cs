@@ -333,7 +333,7 @@ namespace FendaVik.Commands
 			SOP = headerStruct.SOP;
 			DataType = (DataTypes)headerStruct.DataType;
 			CommandType = (CommandTypes)(UInt16)BitConverter.ToInt16(BitConverter.GetBytes(headerStruct.CommandType).Reverse().ToArray(), 0);
-			TotalLength = BitConverter.ToUInt16(BitConverter.GetBytes(headerStruct.TotalLength).Reverse().ToArray(), 0);
+			TotalLength = headerStruct.TotalLength;
 			DeviceType = (DeviceTypes)headerStruct.DeviceType;
 			CommandVersion = headerStruct.CommandVersion;
 			CommandSubVersion = headerStruct.CommandSubVersion;
