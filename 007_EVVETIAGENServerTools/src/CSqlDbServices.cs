@@ -394,7 +394,8 @@ namespace EVVETIA.GEN.Server.Tools
 
 					lenParam = 0;
 					if( String.Equals(strParameterDataType, "nvarchar") || String.Equals(strParameterDataType, "varchar") ||
-						String.Equals(strParameterDataType, "ntext"))
+						String.Equals(strParameterDataType, "ntext") || String.Equals(strParameterDataType, "binary") ||
+						String.Equals(strParameterDataType, "varbinary"))
 					{
 						lenParam = Convert.ToInt32(paramRow["CHARACTER_MAXIMUM_LENGTH"]);
 					}
