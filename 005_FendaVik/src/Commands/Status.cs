@@ -146,7 +146,7 @@ namespace FendaVik.Commands
 
         private void MapToAttributs(StatusStruct statusStruct)
         {
-            this.DeviceName = Encoding.ASCII.GetString(statusStruct.DeviceName);
+            this.DeviceName = Encoding.ASCII.GetString(statusStruct.DeviceName).TrimEnd('\0');
             this.FirmwareVersion = Encoding.ASCII.GetString(statusStruct.FirmwareVersion);
             this.BootloaderVersion = Encoding.ASCII.GetString(statusStruct.BootLoaderVersion);
             this.HardwareVersion = Encoding.ASCII.GetString(statusStruct.HardwareVersion);

@@ -183,7 +183,7 @@ namespace FendaVik.Commands
         private void MapToAttributs(DeviceConfigStruct deviceConfigStruct)
         {
             DeviceRecId = BitConverter.ToInt32(deviceConfigStruct.DeviceRecId, 0);
-            DeviceName = Encoding.ASCII.GetString(deviceConfigStruct.DeviceName);
+            DeviceName = Encoding.ASCII.GetString(deviceConfigStruct.DeviceName).TrimEnd('\0');
             ServerID = BitConverter.ToInt32(deviceConfigStruct.ServerID, 0);
             MaintanaceMode = deviceConfigStruct.MaintanaceMode;
             OperationMode = (OperationModes)deviceConfigStruct.OperationMode;

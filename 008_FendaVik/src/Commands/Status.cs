@@ -215,7 +215,7 @@ namespace FendaVik.Commands
 
         private void MapToAttributs(StatusStruct statusStruct)
         {
-            DeviceName = Encoding.ASCII.GetString(statusStruct.DeviceName);
+            DeviceName = Encoding.ASCII.GetString(statusStruct.DeviceName).TrimEnd('\0');
             FirmwareVersion = Encoding.ASCII.GetString(statusStruct.FirmwareVersion);
             BootloaderVersion = Encoding.ASCII.GetString(statusStruct.BootLoaderVersion);
             HardwareVersion = Encoding.ASCII.GetString(statusStruct.HardwareVersion);
