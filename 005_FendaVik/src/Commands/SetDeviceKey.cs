@@ -100,7 +100,7 @@ namespace FendaVik.Commands
             if ((DataType == DataTypes.Request))
             {
                 sb.AppendLine(string.Format("\t IsEnabled: {0}", IsEnabled));
-                sb.AppendLine(string.Format("\t Key: 0x{0}", BitConverter.ToString(Key).Replace("-", ", 0x")));
+                sb.AppendLine(string.Format("\t Key: 0x{0}", BitConverter.ToString(Key ?? new byte[0]).Replace("-", ", 0x")));
                 sb.AppendLine(string.Format("\t Time Duration In Minutes: {0}", TimeDuration));
             }
             else

@@ -132,7 +132,7 @@ namespace FendaVik.Commands
             if (DataType == DataTypes.Request)
             {
                 builder.AppendLine(string.Format("\t IsEnabled: {0}", IsEnabled));
-                builder.AppendLine("\t Key: 0x" + BitConverter.ToString(Key).Replace("-", ", 0x"));
+                builder.AppendLine("\t Key: 0x" + BitConverter.ToString(Key ?? new byte[0]).Replace("-", ", 0x"));
                 builder.AppendLine(string.Format("\t Time Duration In Minutes: {0}", TimeDuration));
             }
             else
