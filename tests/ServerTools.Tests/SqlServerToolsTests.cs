@@ -87,6 +87,7 @@ namespace ServerTools.Tests
             Assert.Equal(512, long.Parse(Services().GetDatabaseStatus(db).Split(':')[0]) & 512);
             Assert.True(manager.DeleteDatabase(db, Ticket));
             Assert.False(manager.DatabaseExists(db, Ticket));
+            Assert.False(manager.DeleteDatabase(db, Ticket));
         }
 
         [Fact]
@@ -104,6 +105,7 @@ namespace ServerTools.Tests
             Assert.Equal("Before", VisitorName(db));
             Assert.False(manager.RestoreDatabase(db, backup + ".missing", Sql2005, Ticket));
             manager.DeleteDatabase(db, Ticket);
+            Assert.False(manager.BackupDatabase("NoSuchDatabase", backup, Ticket));
         }
 
         [Fact]
@@ -245,6 +247,13 @@ namespace ServerTools.Tests
             Assert.Empty(services.GetDataSet("SELECT * FROM NoSuchTable").Tables);
 
             CSqlDbUtilities utilities = new CSqlDbUtilities(Server, "ServerTools", "sa", "AccessControl1");
+            SqlCommand byMoreInfo = new SqlCommand("SELECT OPERATIONID FROM TRANSACTIONS WHERE MOREINFO = @MoreInfo");
+            byMoreInfo.Parameters.AddWithValue("@MoreInfo", moreInfo);
+            DataSet fromServices = new DataSet(), fromUtilities = new DataSet();
+            Assert.True(services.ExecuteSqlCommandInDS(byMoreInfo, ref fromServices));
+            Assert.True(utilities.ExecuteSqlCommandInDS(byMoreInfo, ref fromUtilities));
+            Assert.Equal(143, Convert.ToInt32(fromServices.Tables[0].Rows[0][0]));
+            Assert.Equal(143, Convert.ToInt32(fromUtilities.Tables[0].Rows[0][0]));
             Assert.Equal(services.GetScalar("SELECT COUNT(*) FROM TRANSACTIONS"), utilities.GetScalar("SELECT COUNT(*) FROM TRANSACTIONS"));
             Assert.ThrowsAny<Exception>(() => utilities.GetScalar("SELECT * FROM NoSuchTable"));
         }
