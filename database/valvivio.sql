@@ -232,7 +232,7 @@ CREATE TABLE EPlexCommand (
 GO
 
 -- ---------------------------------------------------------------------------------------------
--- People, credentials and visits (web jobs W4-W9)
+-- People, credentials and visits
 -- ---------------------------------------------------------------------------------------------
 
 -- The person types a new installation offers: every person has one (the first is the default).

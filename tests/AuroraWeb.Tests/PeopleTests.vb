@@ -8,7 +8,7 @@ Imports System.Web
 
 ''' <summary>
 ''' A user of its own with two sites of its own (a card panel each, groups of the same numbers),
-''' written straight into the test database, so the W4-W9 tests see only their own people.
+''' written straight into the test database, so the people tests see only their own people.
 ''' </summary>
 Public Class PeopleSite
     Public ReadOnly UserName As String = "w4-" & Guid.NewGuid().ToString("N").Substring(0, 8)
@@ -194,10 +194,10 @@ Public Class MailSink
     End Sub
 End Class
 
-' W4-W9 through the hosted site (WebHost), on the SQL Server stand-in (SQLSERVER_PORT, schema loaded).
+' People, photos, credentials, mobile credentials and visits through the hosted site (WebHost), on the SQL Server stand-in (SQLSERVER_PORT, schema loaded).
 Public Class PeopleTests
 
-    ' W4: a search finds the user's people by name and pages through them; an AJAX search
+    ' A search finds the user's people by name and pages through them; an AJAX search
     ' answers with the results alone, and the search page shows the last search again.
     <Fact>
     Public Sub SearchPeople_ByNameWithPaging()
@@ -217,7 +217,7 @@ Public Class PeopleTests
         Assert.Contains("Showing 1 to 9 of 9 people", site.Browser.Get("/People/Search").Text)
     End Sub
 
-    ' W5: a person is created with a type, a site and an optional field, edited, shown with
+    ' A person is created with a type, a site and an optional field, edited, shown with
     ' their transactions, and deleted, as the database shows on each step.
     <Fact>
     Public Sub AddEditDeletePerson_WithTypeSiteOptionalFieldAndTransactions()
@@ -253,7 +253,7 @@ Public Class PeopleTests
         Assert.Equal(1, site.Count("Person", "ID = @ID AND Deleted = 1", "@ID", id))
     End Sub
 
-    ' W5: a person without a given name or surname is refused with the reason, and not saved.
+    ' A person without a given name or surname is refused with the reason, and not saved.
     <Theory>
     <InlineData("", "Doe", "A given name is required.")>
     <InlineData("Jo", "", "A surname is required.")>
@@ -272,7 +272,7 @@ Public Class PeopleTests
         End Using
     End Function
 
-    ' W6: a photo uploaded on the photos page is stored as the person's default one and served
+    ' A photo uploaded on the photos page is stored as the person's default one and served
     ' full size, within 240x320 and within 50x67; removing it leaves the default picture.
     <Fact>
     Public Sub PersonPhotos_UploadThumbnailsAndRemove()
@@ -296,7 +296,7 @@ Public Class PeopleTests
         Assert.Equal("image/Jpeg", site.Browser.Get($"/People/PersonDefaultThumbnail?personID={id}").Header("Content-Type"))
     End Sub
 
-    ' W6: a file that is not a picture is refused with its name.
+    ' A file that is not a picture is refused with its name.
     <Fact>
     Public Sub PersonPhotos_NonImageRefused()
         Dim site As New PeopleSite()
@@ -316,7 +316,7 @@ Public Class PeopleTests
         Return form.Set("BatchCardNumber", number).Set(prefix & "IsAssignedToSite", "true").Add($"AssignedGroups_{form.Value("CredentialID")}_{site.SiteIDs(0)}", site.GroupIDs(0).ToString())
     End Function
 
-    ' W7: a card credential is added with a site, a group and temporary access, which queues its
+    ' A card credential is added with a site, a group and temporary access, which queues its
     ' card for the site's panel; it is edited, and deleted, which queues its removal.
     <Fact>
     Public Sub Credentials_AddEditDelete_QueueCardPackages()
@@ -342,7 +342,7 @@ Public Class PeopleTests
         Assert.Equal(1, site.Count("ServerPackage", "Panel_ID = @Panel AND Package = 'D' AND MemoryLocation = @ID", "@Panel", site.PanelIDs(0), "@ID", credentialID))
     End Sub
 
-    ' W7: copying the first site's settings to the second gives it the group of the same number.
+    ' Copying the first site's settings to the second gives it the group of the same number.
     <Fact>
     Public Sub Credentials_CopySiteSettingsToAnotherSite()
         Dim site As New PeopleSite()
@@ -353,7 +353,7 @@ Public Class PeopleTests
         Assert.Matches($"name=""AssignedGroups_{form.Value("CredentialID")}_{site.SiteIDs(1)}"" value=""{site.GroupIDs(1)}"" checked", copied)
     End Sub
 
-    ' W7: a card number another credential has, a temporary range that ends before it starts, or
+    ' A card number another credential has, a temporary range that ends before it starts, or
     ' an empty number on a one-field form (its message named by the credential's type) is refused
     ' and nothing is saved.
     <Theory>
@@ -388,7 +388,7 @@ Public Class PeopleTests
         End Using
     End Function
 
-    ' W8: without the mobile credential key the page sends back; with it, an uploaded file it
+    ' Without the mobile credential key the page sends back; with it, an uploaded file it
     ' cannot read is refused, one it can read offers its credentials (one in use, disabled), the
     ' picked one is saved with its registration key, and its key is shown and e-mailed to its owner.
     <Fact>
@@ -419,7 +419,7 @@ Public Class PeopleTests
         Assert.Contains("RK-4711", mail)
     End Sub
 
-    ' W9: a visit is scheduled with an attendee found by the attendee search, listed, and set to
+    ' A visit is scheduled with an attendee found by the attendee search, listed, and set to
     ' arrived, which e-mails its host.
     <Fact>
     Public Sub Visits_ScheduleWithAttendeeThenArrivalMailsHost()
@@ -450,7 +450,7 @@ Public Class PeopleTests
         Assert.Contains("Subject: Visit Arrived", mail)
     End Sub
 
-    ' W9: a departure before the arrival is refused and the visit is not saved.
+    ' A departure before the arrival is refused and the visit is not saved.
     <Fact>
     Public Sub Visits_DepartureBeforeArrivalRefused()
         Dim site As New PeopleSite()

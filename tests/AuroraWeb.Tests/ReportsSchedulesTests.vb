@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 ''' <summary>
 ''' A user of its own with a site of its own (an access panel with one door and reader, an
 ''' elevator bank with one floor, two groups and a door schedule), written straight into the
-''' test database, so the W15-W17 tests see only their own rows.
+''' test database, so the report, schedule and access level tests see only their own rows.
 ''' </summary>
 Public Class ReportsSchedulesSite
     Public ReadOnly UserName As String = "w15-" & Guid.NewGuid().ToString("N").Substring(0, 8)
@@ -122,7 +122,7 @@ Public Class ReportsSchedulesSite
 End Class
 
 ''' <summary>
-''' W15 transaction report through the site.
+''' The transaction report through the site.
 ''' </summary>
 Public Class ReportsTests
     <Fact>
@@ -160,7 +160,7 @@ Public Class ReportsTests
 End Class
 
 ''' <summary>
-''' W16 schedules through the site.
+''' Schedules through the site.
 ''' </summary>
 Public Class SchedulesTests
     <Fact>
@@ -214,7 +214,7 @@ Public Class SchedulesTests
 End Class
 
 ''' <summary>
-''' W17 group access levels through the site.
+''' Group access levels through the site.
 ''' </summary>
 Public Class GroupAccessLevelsTests
     <Fact>

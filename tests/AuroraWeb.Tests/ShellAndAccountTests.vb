@@ -2,10 +2,10 @@ Imports System.ComponentModel.DataAnnotations
 Imports System.IO
 Imports Valvivio
 
-' W1-W3 through the hosted site (WebHost), on the SQL Server stand-in (SQLSERVER_PORT, schema loaded).
+' The shell, sign-in and preferences through the hosted site (WebHost), on the SQL Server stand-in (SQLSERVER_PORT, schema loaded).
 Public Class ShellAndAccountTests
 
-    ' W1: the menu, About, the passthroughs for scripts, styles and images, and the logo (the default
+    ' The menu, About, the passthroughs for scripts, styles and images, and the logo (the default
     ' image as JPEG, or the custom logo stored in the settings once loaded).
     <Fact>
     Public Sub Shell_MenuAboutPassthroughsAndLogo()
@@ -35,7 +35,7 @@ Public Class ShellAndAccountTests
         End Using
     End Sub
 
-    ' W1: each error page sends to the menu with its message, or shows itself when displayMain is
+    ' Each error page sends to the menu with its message, or shows itself when displayMain is
     ' False; an unknown address ends on the menu with the not-found message.
     <Theory>
     <InlineData("/Home/NotFound", "The requested feature was not found.")>
@@ -53,7 +53,7 @@ Public Class ShellAndAccountTests
         End Using
     End Sub
 
-    ' W2: the sign-in form; a sign-in answers the licence message (the licence stays in force).
+    ' The sign-in form; a sign-in answers the licence message (the licence stays in force).
     ' Behind it: a wrong password is refused, a right one stops at the seat check; a user who must
     ' change the password has no session until it is changed; LogOff ends the session.
     <Fact>
@@ -84,7 +84,7 @@ Public Class ShellAndAccountTests
         End Using
     End Sub
 
-    ' W3: preferences saved and reloaded; working sites, theme, language and mobile view switched.
+    ' Preferences saved and reloaded; working sites, theme, language and mobile view switched.
     <Fact>
     Public Sub Preferences_SavedAndReloaded_WorkingSitesThemeLanguageAndView()
         Using site = WebHost.Start()

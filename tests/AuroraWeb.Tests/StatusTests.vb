@@ -1,7 +1,7 @@
 Imports System.Threading
 
 ''' <summary>
-''' The W15 test site (an access panel with door 1, a lift panel with floor 1 of a bank) plus the
+''' The report test site (an access panel with door 1, a lift panel with floor 1 of a bank) plus the
 ''' status roles, panels online, and an E-Plex door group with a lock its gateway reaches and one
 ''' it does not. Answer() starts what the comms service and the E-Plex gateway do with the web's
 ''' commands: each command row is taken, and the device's new state and its transaction are
@@ -101,7 +101,7 @@ Public Class StatusSite
 End Class
 
 ''' <summary>
-''' W10-W14 through the site, with the service's answers as the comms service and gateway write them.
+''' Door, E-Plex, floor, live transaction and lockdown status through the site, with the service's answers as the comms service and gateway write them.
 ''' </summary>
 Public Class StatusTests
     Private Const Pending As String = "The request has been sent and is pending."

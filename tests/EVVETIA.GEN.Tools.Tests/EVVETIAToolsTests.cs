@@ -14,7 +14,7 @@ namespace EVVETIA.GEN.Tools.Tests
 	{
 		private readonly EVVETIATools tools = new EVVETIATools();
 
-		// T1: server aliases become this computer's name; other names keep their own
+		// Server aliases become this computer's name; other names keep their own
 		[Theory]
 		[InlineData("(local)\\SQLEXPRESS", "{host}", "{host}\\SQLEXPRESS")]
 		[InlineData(".\\SQLEXPRESS", "{host}", "{host}\\SQLEXPRESS")]
@@ -27,7 +27,6 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.Equal(sqlServerName.Replace("{host}", host), tools.GetSqlServerName(name));
 		}
 
-		// T2
 		[Fact]
 		public void ReachabilityChecks()
 		{
@@ -37,14 +36,13 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.Throws<ConfigFileException>(() => tools.VerifyNetworkConnection("no-such-host.invalid"));
 		}
 
-		// T3
 		[Fact]
 		public void VersionsComeFromTheExecutable()
 		{
 			Assert.StartsWith(tools.GetTopVersion() + ".", tools.GetProductVersion());
 		}
 
-		// T4: a key is added once, then edited, then deleted
+		// A key is added once, then edited, then deleted
 		[Fact]
 		public void ConfigFileSettingsAreWrittenAndDeleted()
 		{
@@ -95,7 +93,6 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.Equal(exists, tools.IsAppSettingsKeyExists(key));
 		}
 
-		// T5
 		[Fact]
 		public void SqlHelpers()
 		{
@@ -125,7 +122,7 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.Equal("Doe, John", EVVETIATools.MakeFullName("Doe", string.Empty, "John"));
 		}
 
-		// T6: WriteDebugInfoFile=1 in the config turns the log on
+		// WriteDebugInfoFile=1 in the config turns the log on
 		[Fact]
 		public void DebugLogIsAppended()
 		{
@@ -137,7 +134,6 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.Equal(new[] { "first", "second" }, Array.FindAll(lines, line => line.Length > 0 && !line.StartsWith("Current Date/Time: ")));
 		}
 
-		// T7
 		[Fact]
 		public void OSInfoNamesWindowsOnly()
 		{
@@ -145,7 +141,6 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.Equal(Environment.OSVersion.Platform == PlatformID.Win32NT, osUtils.getOSInfo().StartsWith("Windows "));
 		}
 
-		// T8
 		[Fact]
 		public void WSESettingsLoadFromConfigFile()
 		{
@@ -155,7 +150,6 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.Equal(10, wse.WSEOutboundSecurityExpiry);
 		}
 
-		// T9
 		[Theory]
 		[InlineData(eEncryptMode.None, "None")]
 		[InlineData(eEncryptMode.DES, "DES")]

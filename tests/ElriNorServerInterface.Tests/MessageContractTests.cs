@@ -16,7 +16,7 @@ namespace ElriNorServerInterface.Tests
 			return (T)new BinaryFormatter().Deserialize(stream);
 		}
 
-		// I1: the messages cross the PMS / E-Plex link whole, with their DHSP message
+		// The messages cross the PMS / E-Plex link whole, with their DHSP message
 		[Fact]
 		public void MessagesSurviveSerialization()
 		{

@@ -1,4 +1,4 @@
-' Jobs C1-C6 and C10 through the service's own classes, against the SQL Server stand-in
+' The panel jobs through the service's own classes, against the SQL Server stand-in
 ' (SQLSERVER_PORT, schema loaded) and one panel stand-in for the class.
 Public Class PanelJobTests
     Implements IClassFixture(Of PanelStandInProcess), IDisposable
@@ -33,7 +33,7 @@ Public Class PanelJobTests
         SetConnectionString(originalConnection)
     End Sub
 
-    ' C1: a first start registers this machine as a comms server, writes system transaction 15 and
+    ' A first start registers this machine as a comms server, writes system transaction 15 and
     ' keeps its SoftwareConnections row fresh every 10 s; the stop writes 16 and removes the row.
     <Fact>
     Public Sub CommsServer_RegistersItselfKeepsPresenceAndSignsOff()
@@ -63,7 +63,7 @@ Public Class PanelJobTests
         Assert.Null(lastSeen())
     End Sub
 
-    ' C2: an answered poll stamps LastPolled; a silent panel raises 99 at the 10th missed poll, 98
+    ' An answered poll stamps LastPolled; a silent panel raises 99 at the 10th missed poll, 98
     ' and Status 2 at the 20th, and 97 when it answers again.
     <Fact>
     Public Sub StatusPolling_MarksSilentPanelOfflineAndBackOnline()
@@ -105,7 +105,7 @@ Public Class PanelJobTests
         Assert.Equal(If(alarm = 0, Nothing, CObj(alarm)), Scalar("SELECT TransType FROM Alarm WHERE Panel_ID = @p0", panel))
     End Sub
 
-    ' C3: the transactions and alarms a panel reports are stored as Alarm rows (type 2 and 1) with
+    ' The transactions and alarms a panel reports are stored as Alarm rows (type 2 and 1) with
     ' reader, door, person and credential resolved, acknowledged so the panel drops them, and a
     ' "memory cleared" event (71) queues the resync of the panel.
     <Fact>
@@ -126,7 +126,7 @@ Public Class PanelJobTests
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM ServerPackage WHERE Panel_ID = @p0 AND RequestedAction = 9 AND MemoryLocation = '32865'", panel))
     End Sub
 
-    ' C4: a queued door unlock and card download run against the panel: the bytes land in its
+    ' A queued door unlock and card download run against the panel: the bytes land in its
     ' memory and card list, the door gets its timed unlock, and both packages are done (10).
     <Fact>
     Public Sub CommandQueue_UnlocksDoorAndDownloadsCard()
@@ -145,7 +145,7 @@ Public Class PanelJobTests
         Assert.Contains($"1200004 card 00000000{CardHex}0010E1", standIn.Log)
     End Sub
 
-    ' W7 with C3 and C4: a batch card saved through the web's business layer (Valvivio) is packed
+    ' A batch card saved through the web's business layer (Valvivio) is packed
     ' as the panel holds it (Aurora: batch 12 hex from bit 20), so a transaction that carries only
     ' that number names its person, and the card is downloaded in 17-byte mode.
     <Fact>
@@ -190,8 +190,8 @@ Public Class PanelJobTests
         Assert.Equal(expected <> 10, CInt(Scalar("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @p0 AND Type = 7", site)) > 0)
     End Sub
 
-    ' C5: the daily sync queues the clock (action 9 at 32865) for the elevator panels of this server
-    ' and drops package history older than a day; the panel then takes the clock through C4.
+    ' The daily sync queues the clock (action 9 at 32865) for the elevator panels of this server
+    ' and drops package history older than a day; the panel then takes the clock from the command queue.
     <Fact>
     Public Sub ClockSync_QueuesClockForElevatorPanelsThatTakeIt()
         Dim elevator As Guid = AddPanel("1200006", Enums.PanelType.CA150EVKX)
@@ -215,7 +215,7 @@ Public Class PanelJobTests
         Assert.Contains("1200006 sync clock", standIn.Log)
     End Sub
 
-    ' C6: failed packages are deleted five minutes after they failed (at once without a time), the
+    ' Failed packages are deleted five minutes after they failed (at once without a time), the
     ' hourly auto-disable takes panels lost for a day out of polling, and the size check runs.
     <Fact>
     Public Sub Housekeeping_DeletesFailedPackagesAndDisablesLostPanels()
@@ -233,7 +233,7 @@ Public Class PanelJobTests
         Assert.Equal(CInt(Scalar("SELECT SERVERPROPERTY('EngineEdition')")) = 4, DatabaseMaintenance.IsSQLServerExpress())
     End Sub
 
-    ' C10: every stored event becomes one CSV line of the used columns in position order, sent by
+    ' Every stored event becomes one CSV line of the used columns in position order, sent by
     ' UDP and appended to the output file named for this comms server.
     <Fact>
     Public Sub OutputModule_WritesOneLinePerStoredEvent()

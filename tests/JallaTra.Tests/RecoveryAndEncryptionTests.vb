@@ -1,4 +1,4 @@
-' Disaster recovery (C7), SDAC and reverse encryption (C11) and serial comms (C12) against the SQL Server
+' Disaster recovery, SDAC and reverse encryption and serial comms against the SQL Server
 ' stand-in (SQLSERVER_PORT, default 14330, schema loaded) and the panel stand-in, which each test starts.
 Public Class RecoveryAndEncryptionTests
     Implements IDisposable
@@ -36,7 +36,7 @@ Public Class RecoveryAndEncryptionTests
         SetConnectionString(originalConnection)
     End Sub
 
-    ' C7: action 62 reads a CA200's configuration back from the stand-in's memory (dr-example.json).
+    ' Action 62 reads a CA200's configuration back from the stand-in's memory (dr-example.json).
     <Fact>
     Public Sub DisasterRecovery_RebuildsPanelRowsFromPanelMemory()
         Dim port As Integer = StartPanel("--config", Path.Combine(Root, "stubs/panel/dr-example.json"))
@@ -70,7 +70,7 @@ Public Class RecoveryAndEncryptionTests
         Assert.Equal(0, Scalar("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @p0 AND Type = 11", site))
     End Sub
 
-    ' C11: an SDAC panel sends the vector and then talks encrypted; the stand-in decrypts, answers, and
+    ' An SDAC panel sends the vector and then talks encrypted; the stand-in decrypts, answers, and
     ' the service decrypts the status reply.
     <Fact>
     Public Sub SdacPanel_PolledEncrypted()
@@ -85,7 +85,7 @@ Public Class RecoveryAndEncryptionTests
         Assert.NotEqual(DBNull.Value, Scalar("SELECT LastPolled FROM DeviceStatus WHERE Device_ID = @p0", panel))
     End Sub
 
-    ' C11: in Reverse mode the service listens on ListenPort, takes the stand-in's call, sends the vector
+    ' In Reverse mode the service listens on ListenPort, takes the stand-in's call, sends the vector
     ' and polls the panel encrypted on that connection.
     <Fact>
     Public Sub ReverseMode_AcceptsThePanelsConnection()
@@ -99,7 +99,7 @@ Public Class RecoveryAndEncryptionTests
         Assert.Contains("1000009 status 0x90 -> alarms F transactions F", panelLog.ToString())
     End Sub
 
-    ' C12: a serial panel (CommsType 0, port 7) is polled through a pseudo-terminal that socat joins to
+    ' A serial panel (CommsType 0, port 7) is polled through a pseudo-terminal that socat joins to
     ' the stand-in; App.config names port n /tmp/jallatra-tests-tty{n}.
     <Fact>
     Public Sub SerialPanel_PolledThroughPseudoTerminal()

@@ -1,6 +1,6 @@
 Public Class ServiceTests
 
-    ' C13 (and C1 up to the database): the service logs its start for the comms type, keeps
+    ' The service logs its start for the comms type, keeps
     ' retrying while no database answers (App.config points at a closed port), and logs its stop.
     <Fact>
     Public Sub StartComms_LogsStartDatabaseRetryAndStop()

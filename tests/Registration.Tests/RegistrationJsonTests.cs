@@ -15,7 +15,7 @@ namespace Registration.Tests
             ""registeredSupportProducts"":[{""supportProductName"":""Standard Support"",""expirationDate"":""2027-12-31T00:00:00+00:00""}],
             ""errors"":{""siteID"":""required""}}";
 
-        // R1: the registration JSON reads into the data classes and writes back the same
+        // The registration JSON reads into the data classes and writes back the same
         [Fact]
         public void RegistrationJsonRoundTrip()
         {

@@ -13,7 +13,7 @@ using WT = EVVETIA.GEN.Tools.EVVETIATools.eWinAppType;
 
 namespace ServerTools.Tests
 {
-    // S1: sessions and monitoring, through the remotable facade the host publishes
+    // Sessions and monitoring, through the remotable facade the host publishes
     public class MonitoringTests
     {
         private static readonly CMonitoringManager Monitoring = new CMonitoringManager();

@@ -11,7 +11,7 @@ using Xunit;
 
 namespace ServerTools.Tests
 {
-    // S2-S11 through CSqlDbManager, CSqlDbServices, CSqlDbUtilities, CAuditManager and Security, against the
+    // The SQL jobs through CSqlDbManager, CSqlDbServices, CSqlDbUtilities, CAuditManager and Security, against the
     // SQL Server stand-in on 127.0.0.1 (port from SQLSERVER_PORT, 14330 by default) with the schema loaded.
     public class SqlServerToolsTests
     {
