@@ -11,7 +11,7 @@ Imports System.Web
 ''' written straight into the test database, so the people tests see only their own people.
 ''' </summary>
 Public Class PeopleSite
-    Public ReadOnly UserName As String = "w4-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Public ReadOnly UserName As String = "people-" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Public ReadOnly UserID As Guid = Guid.NewGuid()
     Public ReadOnly SiteIDs As Guid() = {Guid.NewGuid(), Guid.NewGuid()}
     Public ReadOnly PanelIDs As Guid() = {Guid.NewGuid(), Guid.NewGuid()}
@@ -30,7 +30,7 @@ Public Class PeopleSite
         For index As Integer = 0 To 1
             Execute("INSERT INTO Site (ID, Name) VALUES (@ID, @Name)", "@ID", SiteIDs(index), "@Name", $"{UserName} site {index}")
             Execute("INSERT INTO ValvivioPrincipalSites (Principal_ID, Site_ID) VALUES (@ID, @Site)", "@ID", UserID, "@Site", SiteIDs(index))
-            Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@ID, @Site, 0, 'W7', '0', 'Front panel', 1)", "@ID", PanelIDs(index), "@Site", SiteIDs(index))
+            Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@ID, @Site, 0, 'P1', '0', 'Front panel', 1)", "@ID", PanelIDs(index), "@Site", SiteIDs(index))
             Execute("INSERT INTO [Group] (ID, Number, Name, Active) VALUES (@ID, 1, 'Staff', 1)", "@ID", GroupIDs(index))
             Execute("INSERT INTO SiteGroups (Site_ID, Group_ID) VALUES (@Site, @ID)", "@Site", SiteIDs(index), "@ID", GroupIDs(index))
         Next
@@ -124,7 +124,7 @@ Public Class PostedForm
 
     ' Posts multipart/form-data with one file, as a file input sends it.
     Public Function PostFile(fieldName As String, fileName As String, contentType As String, content As Byte()) As Response
-        Dim boundary As String = "----w6" & Guid.NewGuid().ToString("N")
+        Dim boundary As String = "----form" & Guid.NewGuid().ToString("N")
         Dim body As New MemoryStream()
         Dim write As Action(Of String) = Sub(text) body.Write(Encoding.UTF8.GetBytes(text), 0, Encoding.UTF8.GetByteCount(text))
         For Each field In Fields
@@ -237,10 +237,10 @@ Public Class PeopleTests
         Assert.Equal(1, site.Count("PersonSettingsBySite", "Person_ID = @ID AND Site_ID = @Site AND IntrusionUserNumber = 7", "@ID", id, "@Site", site.SiteIDs(1)))
         Assert.Equal("B-17", site.Scalar("SELECT Value FROM PersonOptionalField WHERE Person_ID = @ID AND OptionalField_ID = @Field", "@ID", id, "@Field", fieldID))
 
-        site.Execute("INSERT INTO Alarm (ID, Type, [DateTime], Site_ID, Panel_ID, Person_ID, TransType, Location) VALUES (NEWID(), 2, @Time, @Site, @Panel, @ID, 1, 'Door of W5')", "@Time", Date.UtcNow, "@Site", site.SiteIDs(1), "@Panel", site.PanelIDs(1), "@ID", id)
+        site.Execute("INSERT INTO Alarm (ID, Type, [DateTime], Site_ID, Panel_ID, Person_ID, TransType, Location) VALUES (NEWID(), 2, @Time, @Site, @Panel, @ID, 1, 'Door of the alarm')", "@Time", Date.UtcNow, "@Site", site.SiteIDs(1), "@Panel", site.PanelIDs(1), "@ID", id)
         Dim details As Response = site.Browser.Get("/People/Details/" & id.ToString())
-        Assert.Contains("Door of W5", details.Text)
-        Assert.Contains("Door of W5", site.Browser.Get("/People/RefreshTransactions?personID=" & id.ToString()).Text)
+        Assert.Contains("Door of the alarm", details.Text)
+        Assert.Contains("Door of the alarm", site.Browser.Get("/People/RefreshTransactions?personID=" & id.ToString()).Text)
         Dim edit As PostedForm = site.Form(details, "/People/Details")
         Dim edited As Response = edit.Set("Surname", site.UserName & "-edited").Set(edit.Fields.First(Function(f) f.Value = siteFieldID.ToString()).Key.Replace("OptionalField.ID", "Value"), "L-3").Post()
         Assert.Contains(site.UserName & "-edited", edited.Text)
@@ -259,7 +259,7 @@ Public Class PeopleTests
     <InlineData("Jo", "", "A surname is required.")>
     Public Sub CreatePerson_NamesRequired(givenName As String, surname As String, message As String)
         Dim site As New PeopleSite()
-        Dim comment As String = "W5 " & site.UserName
+        Dim comment As String = "Refused " & site.UserName
         Assert.Contains(givenName & surname & " " & message, site.Form(site.Browser.Get("/People/CreatePerson"), "/People/CreatePerson").Set("GivenName", givenName).Set("Surname", surname).Set("Comment", comment).Post().Text)
         Assert.Equal(0, site.Count("Person", "Comment = @Comment", "@Comment", comment))
     End Sub

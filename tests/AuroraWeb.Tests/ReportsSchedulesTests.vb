@@ -6,7 +6,7 @@ Imports System.Data.SqlClient
 ''' test database, so the report, schedule and access level tests see only their own rows.
 ''' </summary>
 Public Class ReportsSchedulesSite
-    Public ReadOnly UserName As String = "w15-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Public ReadOnly UserName As String = "reports-" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Public ReadOnly UserID As Guid = Guid.NewGuid()
     Public ReadOnly SiteID As Guid = Guid.NewGuid()
     Public ReadOnly PanelID As Guid = Guid.NewGuid()
@@ -32,12 +32,12 @@ Public Class ReportsSchedulesSite
         Next
         Execute("INSERT INTO Site (ID, Name) VALUES (@p0, @p1)", SiteID, "Site " & UserName)
         Execute("INSERT INTO ValvivioPrincipalSites (Principal_ID, Site_ID) VALUES (@p0, @p1)", UserID, SiteID)
-        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@p0, @p1, 0, 'W15A', '0', 'Front panel', 1)", PanelID, SiteID)
+        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@p0, @p1, 0, 'A1', '0', 'Front panel', 1)", PanelID, SiteID)
         Execute("INSERT INTO ACU (Panel_ID) VALUES (@p0)", PanelID)
         Execute("INSERT INTO Door (ID, Panel_ID, Number, Name) VALUES (@p0, @p1, 1, 'Front door')", DoorID, PanelID)
         Execute("INSERT INTO Reader (ID, Panel_ID, Number) VALUES (@p0, @p1, 1)", ReaderID, PanelID)
         Execute("INSERT INTO DoorReaders (Door_ID, Reader_ID) VALUES (@p0, @p1)", DoorID, ReaderID)
-        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@p0, @p1, 4, 'W15E', '0', 'Lift panel', 2)", ElevatorPanelID, SiteID)
+        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@p0, @p1, 4, 'E1', '0', 'Lift panel', 2)", ElevatorPanelID, SiteID)
         Execute("INSERT INTO Bank (ID, Site_ID, Name) VALUES (@p0, @p1, 'Lifts')", BankID, SiteID)
         Execute("INSERT INTO ECU (Panel_ID, Bank_ID) VALUES (@p0, @p1)", ElevatorPanelID, BankID)
         Execute("INSERT INTO [Floor] (ID, Name, Number) VALUES (@p0, 'Lobby', 1)", FloorID)

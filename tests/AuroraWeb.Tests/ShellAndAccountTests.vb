@@ -59,23 +59,23 @@ Public Class ShellAndAccountTests
     <Fact>
     Public Sub SignInAndOut_LicenceRefusesThenForcedPasswordChangeAndLogOff()
         Using site = WebHost.Start()
-            site.AddUser("w2", "IsWebEnabled")
+            site.AddUser("signin", "IsWebEnabled")
             Dim form = site.Get("/Account/LogOn").Text
             Assert.Contains("name=""UserName""", form)
             Assert.Contains("name=""NewPassword""", form)
-            Dim answer = site.Post("/Account/LogOn", "UserName", "w2", "Password", "admin")
+            Dim answer = site.Post("/Account/LogOn", "UserName", "signin", "Password", "admin")
             Assert.Contains("This system is not licensed for the web client.", answer.Text)
             Dim authCookieName As String = site.Site.Run(Function() System.Web.Security.FormsAuthentication.FormsCookieName)
             Assert.Null(site.Cookie(authCookieName))
 
-            Assert.True(site.Site.Run(Function() ValvivioPrincipal.Login("w2", "wrong", Nothing) Is Nothing))
-            Assert.Contains("NoLicensesAvailableException", Assert.ThrowsAny(Of Exception)(Function() site.Site.Run(Function() ValvivioPrincipal.Login("w2", "admin", Nothing))).Message)
+            Assert.True(site.Site.Run(Function() ValvivioPrincipal.Login("signin", "wrong", Nothing) Is Nothing))
+            Assert.Contains("NoLicensesAvailableException", Assert.ThrowsAny(Of Exception)(Function() site.Site.Run(Function() ValvivioPrincipal.Login("signin", "admin", Nothing))).Message)
 
-            Assert.False(site.SignInAs("w2", "admin", Nothing))
+            Assert.False(site.SignInAs("signin", "admin", Nothing))
             Assert.StartsWith("/Account/LogOn", site.Get("/Account/UserPreferences").Location)
-            Assert.Throws(Of ValidationException)(Function() site.SignInAs("w2", "wrong", "New-password-1"))
-            Assert.True(site.SignInAs("w2", "admin", "New-password-1"))
-            Assert.Contains("<span>w2 |", site.Get("/Home/Index").Text)
+            Assert.Throws(Of ValidationException)(Function() site.SignInAs("signin", "wrong", "New-password-1"))
+            Assert.True(site.SignInAs("signin", "admin", "New-password-1"))
+            Assert.Contains("<span>signin |", site.Get("/Home/Index").Text)
 
             Dim authCookie As String = site.Cookie(authCookieName)
             Assert.Equal("/", site.Get("/Account/LogOff").Location)
@@ -89,10 +89,10 @@ Public Class ShellAndAccountTests
     Public Sub Preferences_SavedAndReloaded_WorkingSitesThemeLanguageAndView()
         Using site = WebHost.Start()
             Dim north As Guid = Guid.NewGuid(), south As Guid = Guid.NewGuid()
-            site.Site.Execute("INSERT INTO Site (ID, Name) VALUES (@North, 'W3 North'), (@South, 'W3 South')", "@North", north, "@South", south)
-            site.AddUser("w3", "IsWebEnabled")
-            site.SignInAs("w3")
-            Assert.Contains("W3 South", site.Get("/Account/UserPreferences?returnUrl=/Home/Index").Text)
+            site.Site.Execute("INSERT INTO Site (ID, Name) VALUES (@North, 'North wing'), (@South, 'South wing')", "@North", north, "@South", south)
+            site.AddUser("prefs", "IsWebEnabled")
+            site.SignInAs("prefs")
+            Assert.Contains("South wing", site.Get("/Account/UserPreferences?returnUrl=/Home/Index").Text)
 
             site.Post("/Account/UserPreferences", "PreferredLanguage", "pt", "EnrollNewPeopleInAllSites", "true", "AutoEnrollCredToAllPersonsSites", "false",
                       "PreferredSites", north.ToString(), "ReturnURL", "/Home/Index", "SortOn", "Surname", "SortDirection", "DESC")
