@@ -131,9 +131,9 @@ namespace FendaVik.Commands
                     header[n] = data[n];
 
                 //pass header to struct
-                object param2b = mystruct;
-                Deserialize(ref header, header.Length, mystruct.GetType(), ref param2b);
-                mystruct = (StatusStruct)param2b;
+                object obj = mystruct;
+                Deserialize(ref header, header.Length, mystruct.GetType(), ref obj);
+                mystruct = (StatusStruct)obj;
                 this.MapToAttributs(mystruct);
             }
             catch (Exception ex)

@@ -134,9 +134,9 @@ namespace FendaVik.Commands
                     header[n] = data[n];
 
                 //pass header to struct
-                object param2b = mystruct;
-                this.Deserialize(ref header, header.Length, mystruct.GetType(), ref param2b);
-                mystruct = (TransactionStruct)param2b;
+                object obj = mystruct;
+                this.Deserialize(ref header, header.Length, mystruct.GetType(), ref obj);
+                mystruct = (TransactionStruct)obj;
                 this.MapToAttributs(mystruct);
                 return true;
             }

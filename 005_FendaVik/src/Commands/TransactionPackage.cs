@@ -76,9 +76,9 @@ namespace FendaVik.Commands
                         header[n] = data[n];
 
                     //pass header to struct
-                    object param2b = mystruct;
-                    Deserialize(ref header, header.Length, mystruct.GetType(), ref param2b);
-                    mystruct = (TransactionStruct)param2b;
+                    object obj = mystruct;
+                    Deserialize(ref header, header.Length, mystruct.GetType(), ref obj);
+                    mystruct = (TransactionStruct)obj;
 
                     this.MapToAttributs(mystruct);
 
@@ -112,9 +112,9 @@ namespace FendaVik.Commands
                         header[n] = data[n];
 
                     //pass header to struct
-                    object param2b = mystruct;
-                    Deserialize(ref header, header.Length, mystruct.GetType(), ref param2b);
-                    mystruct = (TransactionStructResponse)param2b;
+                    object obj = mystruct;
+                    Deserialize(ref header, header.Length, mystruct.GetType(), ref obj);
+                    mystruct = (TransactionStructResponse)obj;
 
                     this.MapToAttributs(mystruct);
 

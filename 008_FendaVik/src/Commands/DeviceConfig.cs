@@ -112,8 +112,8 @@ namespace FendaVik.Commands
         /// <returns>size in int</returns>
         public static int Size()
         {
-            DeviceConfigStruct docs = new DeviceConfigStruct();
-            return Marshal.SizeOf(docs);
+            DeviceConfigStruct deviceConfigStruct = new DeviceConfigStruct();
+            return Marshal.SizeOf(deviceConfigStruct);
         }
 
         /// <summary>

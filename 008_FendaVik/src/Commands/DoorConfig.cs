@@ -157,7 +157,7 @@ namespace FendaVik.Commands
         /// <returns>byte[].</returns>
         public byte[] MapToStruct()
         {
-            DoorConfigStruct porstruct = new DoorConfigStruct
+            DoorConfigStruct doorConfigStruct = new DoorConfigStruct
             {
                 DoorNumber = DoorNumber,
                 DoorRecId = DoorRecId,
@@ -181,7 +181,7 @@ namespace FendaVik.Commands
                 NoOfReaders = NoOfReaders
             };
 
-            var mainPacket = Utils.Serialize(porstruct, Marshal.SizeOf(porstruct));
+            var mainPacket = Utils.Serialize(doorConfigStruct, Marshal.SizeOf(doorConfigStruct));
             foreach (ReaderConfig rc in this.readerConfigs)
             {
                 mainPacket = mainPacket.Concat(rc.MapToStruct()).ToArray();
@@ -199,8 +199,8 @@ namespace FendaVik.Commands
         {
             try
             {
-                DoorConfigStruct deviceConfigStruct = new DoorConfigStruct();
-                int size = Marshal.SizeOf(deviceConfigStruct);
+                DoorConfigStruct doorConfigStruct = new DoorConfigStruct();
+                int size = Marshal.SizeOf(doorConfigStruct);
 
                 if (data.Length < size)
                     return false;
@@ -209,11 +209,11 @@ namespace FendaVik.Commands
                 for (int index = 0; index < size; ++index)
                     buffer[index] = data[index];
 
-                object obj = deviceConfigStruct;
+                object obj = doorConfigStruct;
                 CommandBase.Deserialize(ref buffer, buffer.Length, obj.GetType(), ref obj);
-                deviceConfigStruct = (DoorConfigStruct)obj;
+                doorConfigStruct = (DoorConfigStruct)obj;
 
-                MapToAttributs(deviceConfigStruct);
+                MapToAttributs(doorConfigStruct);
             }
             catch (Exception ex)
             {

@@ -244,17 +244,17 @@ namespace FendaVik.Commands
                 if (DataType == DataTypes.Response)
                 {
                     var replyStruct = new DoorConfigReplyStruct();
-                    var replayStructSize = Marshal.SizeOf(replyStruct);
+                    var replyStructSize = Marshal.SizeOf(replyStruct);
 
-                    if (data.Length < replayStructSize)
+                    if (data.Length < replyStructSize)
                         return false;
 
-                    byte[] serialize = new byte[replayStructSize];
-                    for (int i = 0; i < replayStructSize; i++)
-                        serialize[i] = data[i];
+                    byte[] replyStructData = new byte[replyStructSize];
+                    for (int i = 0; i < replyStructSize; i++)
+                        replyStructData[i] = data[i];
 
                     Object obj = replyStruct;
-                    Deserialize(ref serialize, serialize.Length, replyStruct.GetType(), ref obj);
+                    Deserialize(ref replyStructData, replyStructData.Length, replyStruct.GetType(), ref obj);
                     replyStruct = (DoorConfigReplyStruct)obj;
 
                     // Assign Attributes
