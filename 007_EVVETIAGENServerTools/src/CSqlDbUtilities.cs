@@ -201,7 +201,7 @@ namespace EVVETIA.GEN.Server.Tools
                 pName = "@RETURN_VALUE";
                 int i = 0;
                 if (paramsList.ContainsKey(pName) == false)
-                    paramsList[pName] = (int)0;
+                    paramsList[pName] = 0;
 
                 pType = paramsList[pName].GetType();
                 if (pType.FullName.Equals(@"System.Int32"))

@@ -395,7 +395,7 @@ namespace FendaVik.Commands
             for (int y = 0; y < data.Length - 5; y++)
             {
                 sum1 += sum2 ^ data[y];
-                sum2 = (int)data[y];
+                sum2 = data[y];
             }
             return sum1;
         }

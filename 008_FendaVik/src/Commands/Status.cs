@@ -220,8 +220,8 @@ namespace FendaVik.Commands
             BootloaderVersion = Encoding.ASCII.GetString(statusStruct.BootLoaderVersion);
             HardwareVersion = Encoding.ASCII.GetString(statusStruct.HardwareVersion);
             REFCode = Encoding.ASCII.GetString(statusStruct.REFCode);
-            DeviceDateTime = DateTimeOffset.FromUnixTimeSeconds((long)statusStruct.DeviceDateTime).DateTime;
-            DeviceUpTime = DateTimeOffset.FromUnixTimeSeconds((long)statusStruct.DeviceUpTime).DateTime;
+            DeviceDateTime = DateTimeOffset.FromUnixTimeSeconds(statusStruct.DeviceDateTime).DateTime;
+            DeviceUpTime = DateTimeOffset.FromUnixTimeSeconds(statusStruct.DeviceUpTime).DateTime;
             LoadPosition = BitConverter.ToUInt32(BitConverter.GetBytes(statusStruct.LoadPosition).Reverse().ToArray(), 0);
             PendingTransactionCount1 = BitConverter.ToUInt32(BitConverter.GetBytes(statusStruct.PendingTransactionCount1).Reverse().ToArray(), 0);
             PendingTransactionCount2 = BitConverter.ToUInt32(BitConverter.GetBytes(statusStruct.PendingTransactionCount2).Reverse().ToArray(), 0);

@@ -442,21 +442,18 @@ namespace EVVETIA.GEN.Tools
 
 		public string GetFileVersion()
 		{
-			string sVersion = string.Empty;
 			System.Diagnostics.FileVersionInfo fileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(Application.ExecutablePath);
 			return fileVersionInfo.FileVersion;
 		}
 
 		public string GetProductVersion()
 		{
-			string sVersion = string.Empty;
 			System.Diagnostics.FileVersionInfo fileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(Application.ExecutablePath);
 			return fileVersionInfo.ProductVersion;
 		}
 
 		public string GetTopVersion()
 		{
-			string sVersion = string.Empty;
 			System.Diagnostics.FileVersionInfo fileVersionInfo = null;
 			fileVersionInfo = FileVersionInfo.GetVersionInfo(Application.ExecutablePath);
 			return fileVersionInfo.ProductMajorPart.ToString() + "." + fileVersionInfo.ProductMinorPart.ToString();

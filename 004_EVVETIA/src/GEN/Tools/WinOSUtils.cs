@@ -40,7 +40,6 @@ namespace EVVETIA.GEN.Tools
 		public string getOSInfo() 
 		{
 			//Get Operating system information.
-			string sName = String.Empty;
 
 			string sOS = "";
 			OperatingSystem os = Environment.OSVersion;
