@@ -18,7 +18,7 @@ namespace FendaVik.Tests
         {
             var frame = new List<byte> { 0xAA };
             frame.AddRange(BitConverter.GetBytes((ushort)(24 + payload.Length + 5 - 3)));
-            frame.AddRange(new byte[] { (byte)dataType, (byte)((ushort)command >> 8), (byte)command, 0x04, 0x02, 0x00, 7 });
+            frame.AddRange(new byte[] { (byte)dataType, (byte)((ushort)command >> 8), (byte)command, (byte)DeviceTypes.V4, 0x02, 0x00, 7 });
             frame.AddRange(new byte[] { 0x00, 0x11, 0x22, 0x33, 0x44, 0x55, 127, 0, 0, 1, 1, 0, 0, 0 });
             frame.AddRange(payload);
             int checksum = 0, previous = 0;
@@ -76,9 +76,9 @@ namespace FendaVik.Tests
         }
 
         [Theory]
-        [InlineData(0xDA0C, 23)] // shorter than the header
+        [InlineData((int)CommandTypes.DoorOpenClose, 23)] // shorter than the header
         [InlineData(0x1234, 30)] // unknown command
-        [InlineData(0x5AE5, 30)] // ExtendedStatus is not parsed
+        [InlineData((int)CommandTypes.ExtendedStatus, 30)] // ExtendedStatus is not parsed
         public void GivesNullForAFrameItCannotType(int command, int length)
         {
             var frame = DeviceFrame(DataTypes.Response, (CommandTypes)command, 1).Take(length).ToArray();
