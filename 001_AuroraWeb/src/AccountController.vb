@@ -296,12 +296,12 @@ Public Class AccountController
     <ValvivioAuthorize(Roles:="IsWebEnabled")> _
     Public Function ChangeWorkingSites(ByVal returnUrl As String, ByVal workingSiteIDs As Guid()) As ActionResult
         If User.Identity.IsAuthenticated AndAlso TypeOf (System.Threading.Thread.CurrentPrincipal) Is ValvivioPrincipal Then
-            Dim userPrincpal As ValvivioPrincipal = System.Threading.Thread.CurrentPrincipal
+            Dim userPrincipal As ValvivioPrincipal = System.Threading.Thread.CurrentPrincipal
             If workingSiteIDs Is Nothing OrElse workingSiteIDs.Count() = 0 Then
-                userPrincpal.Sites.Reset(New List(Of Site))
+                userPrincipal.Sites.Reset(New List(Of Site))
             Else
-                Dim userSitesTestList As List(Of Site) = (From s As Site In userPrincpal.EnrolledSites Where workingSiteIDs.Contains(s.ID) Select s).ToList()
-                userPrincpal.Sites.Reset(userSitesTestList)
+                Dim userSitesTestList As List(Of Site) = (From s As Site In userPrincipal.EnrolledSites Where workingSiteIDs.Contains(s.ID) Select s).ToList()
+                userPrincipal.Sites.Reset(userSitesTestList)
             End If
             Return Redirect(returnUrl)
         Else
@@ -313,11 +313,11 @@ Public Class AccountController
     <ValvivioAuthorize(Roles:="IsWebEnabled")> _
     Public Function ChangeTheme(ByVal returnUrl As String, ByVal themeName As String) As ActionResult
         If User.Identity.IsAuthenticated AndAlso TypeOf (System.Threading.Thread.CurrentPrincipal) Is ValvivioPrincipal Then
-            Dim userPrincpal As ValvivioPrincipal = System.Threading.Thread.CurrentPrincipal
+            Dim userPrincipal As ValvivioPrincipal = System.Threading.Thread.CurrentPrincipal
             If themeName Is Nothing Then themeName = ""
             If themeName.ToLower = "LightBlueColoursDictionary".ToLower Then themeName = "LightBlueColoursDictionary"
             If themeName.ToLower = "DefaultColoursDictionary".ToLower Then themeName = "DefaultColoursDictionary"
-            If themeName = "LightBlueColoursDictionary" OrElse themeName = "DefaultColoursDictionary" Then userPrincpal.Preferences.Theme = themeName
+            If themeName = "LightBlueColoursDictionary" OrElse themeName = "DefaultColoursDictionary" Then userPrincipal.Preferences.Theme = themeName
             Return Redirect(returnUrl)
         Else
             Return RedirectToAction("LogOn", "Account", New With {.returnUrl = returnUrl})

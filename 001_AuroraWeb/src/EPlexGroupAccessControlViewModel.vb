@@ -153,9 +153,9 @@ Public Class EPlexGroupAccessControlViewModel
 					' IDs with no matching door are left out of SelectedEPlexDoors but stay in
 					' SelectedEPlexDoorIDs, so the two lists can differ in length. ApplyProperties
 					' counts only the IDs.
-					Dim theReader = listOfDoors.FirstOrDefault(Function(d) Equals(d.ID, doorID))
-					If theReader IsNot Nothing Then
-						SelectedEPlexDoors.Add(theReader)
+					Dim matchedDoor = listOfDoors.FirstOrDefault(Function(d) Equals(d.ID, doorID))
+					If matchedDoor IsNot Nothing Then
+						SelectedEPlexDoors.Add(matchedDoor)
 					End If
 
 				Next
@@ -173,8 +173,8 @@ Public Class EPlexGroupAccessControlViewModel
 			Else
 				_selectedEPlexDoors = value
 				_selectedEPlexDoorIDs.Clear()
-				For Each reader In _selectedEPlexDoors
-					_selectedEPlexDoorIDs.Add(reader.ID)
+				For Each selectedDoor In _selectedEPlexDoors
+					_selectedEPlexDoorIDs.Add(selectedDoor.ID)
 				Next
 			End If
 		End Set

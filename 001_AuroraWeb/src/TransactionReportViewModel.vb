@@ -504,9 +504,9 @@ Public Class TransactionReportViewModel
                     ' reader shared by two doors is added only once, because of the Filter_ID
                     ' check below. That check matches any existing device filter with the same ID,
                     ' whatever its type.
-                    For Each reeader As DataRow In Me.Devices.Tables("DoorReaders").Rows
-                        If CType(reeader("Door_ID"), Guid) = deviceID Then
-                            Dim readerID As Guid = CType(reeader("Reader_ID"), Guid)
+                    For Each doorReader As DataRow In Me.Devices.Tables("DoorReaders").Rows
+                        If CType(doorReader("Door_ID"), Guid) = deviceID Then
+                            Dim readerID As Guid = CType(doorReader("Reader_ID"), Guid)
 
 
                             ' Search check that the reader doesn't already exist!
