@@ -1002,9 +1002,7 @@ Public Class CredentialWebViewModel
     ' These helpers return Nothing or False when no credential is attached.
     If _credential Is Nothing Then Return Nothing
 
-    Dim cbs As CredentialSettingsBySite = _credential.AddToSite(site)
-
-    Return cbs
+    Return _credential.AddToSite(site)
 
   End Function
 

@@ -194,10 +194,10 @@ Public Class LockDownViewModel
 
         ' Both checks run before returning, so a missing site and an empty selection can be
         ' reported together. Nothing is sent unless both pass.
-        If SelectedSite Is Nothing Then validationErrors.Add("SelectedSiteID", New ValidationException(CStr(HtmlHelpers.AuroraWebExtensions.RetrieveResource("NoSelectedSite"))))
+        If SelectedSite Is Nothing Then validationErrors.Add("SelectedSiteID", New ValidationException(HtmlHelpers.AuroraWebExtensions.RetrieveResource("NoSelectedSite")))
 
         If SelectedPanelIDs.Count = 0 AndAlso SelectedEPlexDoorIDs.Count = 0 Then
-            validationErrors.Add("SelectedPanelIDs", New ValidationException(CStr(HtmlHelpers.AuroraWebExtensions.RetrieveResource("NoSelectedItemsToLockdown"))))
+            validationErrors.Add("SelectedPanelIDs", New ValidationException(HtmlHelpers.AuroraWebExtensions.RetrieveResource("NoSelectedItemsToLockdown")))
         End If
 
         If validationErrors.Count = 0 Then
@@ -218,7 +218,7 @@ Public Class LockDownViewModel
                                 ErrorManagement.LogError(String.Format("Lockdown failed for panel {0} at {1}:{2}{3}", selectedPanel.SerialNumber, Date.Now.ToString, Environment.NewLine, ex.ToString))
                                 ' The error is keyed by serial number so the operator can see
                                 ' which panel failed.
-                                validationErrors.Add(String.Format("{0}", selectedPanel.SerialNumber), New ValidationException(String.Format(CStr(HtmlHelpers.AuroraWebExtensions.RetrieveResource("PanelLockdownFailed")), selectedPanel.SerialNumber)))
+                                validationErrors.Add(String.Format("{0}", selectedPanel.SerialNumber), New ValidationException(String.Format(HtmlHelpers.AuroraWebExtensions.RetrieveResource("PanelLockdownFailed"), selectedPanel.SerialNumber)))
                                 panelFailures += 1
                             End Try
                         End If
@@ -247,7 +247,7 @@ Public Class LockDownViewModel
                         End If
                     Catch ex As Exception
                         ErrorManagement.LogError(String.Format("Lockdown failed for E-Plex Locks at {0}:{1}{2}", Date.Now.ToString, Environment.NewLine, ex.ToString))
-                        validationErrors.Add("ChangeEPlexLockdownState", New ValidationException(CStr(HtmlHelpers.AuroraWebExtensions.RetrieveResource("EPlexLockdownFailed"))))
+                        validationErrors.Add("ChangeEPlexLockdownState", New ValidationException(HtmlHelpers.AuroraWebExtensions.RetrieveResource("EPlexLockdownFailed")))
                         eplexFailures += 1
                     End Try
                 End If
@@ -255,21 +255,21 @@ Public Class LockDownViewModel
                 ' After a brief pause to allow the device to respond to the status request, check the lockdown status of each of the devices.
                 Threading.Thread.Sleep(7000)
 
-                Dim refreshSucceded As Boolean = False
-                Dim pollReties As Integer = 0
+                Dim refreshSucceeded As Boolean = False
+                Dim pollRetries As Integer = 0
                 ' At most three passes. The counter grows once for each panel found outside
                 ' LockedDown and LockingDown on each pass, so three or more lagging panels end
                 ' the loop after one pass. With no panels selected, the loop runs once and
                 ' exits.
-                Do While refreshSucceded = False And pollReties < 3
-                    refreshSucceded = True
+                Do While refreshSucceeded = False And pollRetries < 3
+                    refreshSucceeded = True
                     If SelectedPanelIDs.Count > 0 Then
                         SelectedSite.RefreshPanels()
                         For Each Id As Guid In SelectedPanelIDs
                             Dim selectedPanel As Panel = SelectedSite.Panels.FirstOrDefault(Function(g) g.ID.Equals(Id))
                             If selectedPanel IsNot Nothing AndAlso selectedPanel.LockDownStatus <> LockDownStatus.LockedDown AndAlso selectedPanel.LockDownStatus <> LockDownStatus.LockingDown Then
-                                refreshSucceded = False
-                                pollReties += 1
+                                refreshSucceeded = False
+                                pollRetries += 1
                             End If
                         Next
                     End If
@@ -300,14 +300,14 @@ Public Class LockDownViewModel
                 End If
 
                 ' Select apropriate retry count failure messages
-                If pollReties >= 3 Then
-                    Call validationErrors.Add("PanelPackets", New ValidationException(CStr(HtmlHelpers.AuroraWebExtensions.RetrieveResource("StatusRequestPending"))))
+                If pollRetries >= 3 Then
+                    Call validationErrors.Add("PanelPackets", New ValidationException(HtmlHelpers.AuroraWebExtensions.RetrieveResource("StatusRequestPending")))
                 End If
 
                 ' The pending message appears only when exactly three doors are counted as not
                 ' locking down and the batch send did not throw.
                 If selectedEPlexFailures = 3 AndAlso eplexFailures = 0 Then
-                    Call validationErrors.Add("EPlexPackets", New ValidationException(CStr(HtmlHelpers.AuroraWebExtensions.RetrieveResource("LockdownRequestPending"))))
+                    Call validationErrors.Add("EPlexPackets", New ValidationException(HtmlHelpers.AuroraWebExtensions.RetrieveResource("LockdownRequestPending")))
                 End If
 
             Catch vex As ValidationException

@@ -287,8 +287,7 @@ Public Class PersonSearchCriteriaViewModel
     ''' </summary>
     ReadOnly Property ActiveTypeOptions As List(Of Valvivio.Enums.ActiveType)
         Get
-            Dim ats As New List(Of Valvivio.Enums.ActiveType)({Valvivio.Enums.ActiveType.Any, Valvivio.Enums.ActiveType.Active, Valvivio.Enums.ActiveType.Inactive})
-            Return ats
+            Return New List(Of Valvivio.Enums.ActiveType)({Valvivio.Enums.ActiveType.Any, Valvivio.Enums.ActiveType.Active, Valvivio.Enums.ActiveType.Inactive})
         End Get
 
     End Property

@@ -782,7 +782,7 @@ Public Class TimeZoneSettingsBySiteViewModel
             Dim timeItem = item
             Dim timePeriod = (From ex In TimeZone.DefaultHolidayOffTimes Where ex.EndTime = timeItem).FirstOrDefault
             If timePeriod IsNot Nothing Then
-                TimeZone.RemoveDefaultHolidayOffTime(CInt(item.Days), item)
+                TimeZone.RemoveDefaultHolidayOffTime(item.Days, item)
                 DeletedHolidayOffTimes.Add(item)
             End If
         Next
@@ -791,7 +791,7 @@ Public Class TimeZoneSettingsBySiteViewModel
             Dim timeItem = item
             Dim timePeriod = (From ex In TimeZone.DefaultHolidayOffTimes Where ex.EndTime = timeItem).FirstOrDefault
             If timePeriod Is Nothing Then
-                TimeZone.AddDefaultHolidayOffTime(CInt(item.Days) + 1, item)
+                TimeZone.AddDefaultHolidayOffTime(item.Days + 1, item)
                 AddedHolidayOffTimes.Add(item)
             End If
         Next

@@ -60,7 +60,7 @@ Public Class UserPreferencesViewModelModelBinder
                     ' New Guid throws FormatException for text that is not a GUID.
                     Dim siteID = New Guid(s)
                     ' Sites are matched by their Base.ID.
-                    Dim site = User.EnrolledSites.FirstOrDefault(Function(x) Object.Equals(CType(x, Base).ID, siteID))
+                    Dim site = User.EnrolledSites.FirstOrDefault(Function(x) Object.Equals(x.ID, siteID))
                     If site IsNot Nothing Then model.PreferredSites.Add(site)
                 Next
             End If

@@ -394,12 +394,11 @@ Public Class VisitViewModel
                     ' skipped without an error.
                     If Not attendeesNotRemoved.Contains(id) Then
                         'test access
-                        Dim i As Guid = id
                         ' A SecurityException for one attendee is recorded and the loop goes on
                         ' with the remaining IDs.
                         Try
                             'add the person from the database
-                            Dim p As Person = CType(HttpContext.Current.User, ValvivioPrincipal).People.GetPerson(i)
+                            Dim p As Person = CType(HttpContext.Current.User, ValvivioPrincipal).People.GetPerson(id)
                             If Not p Is Nothing Then
                                 _visit.Attendees.Add(p)
                                 _attendees.Add(p)

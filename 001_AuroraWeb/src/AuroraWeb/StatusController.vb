@@ -84,7 +84,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
 
@@ -112,7 +112,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("DoorStatus", New With {.siteID = siteID, .panelID = panelID, .refreshTimer = refreshTimer, .errorMessage = customErrorMessage})
@@ -144,7 +144,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
 
@@ -176,18 +176,18 @@ Namespace AuroraWeb
                         door.TimedUnlock(CInt(timedUnlockValue))
                         retransmitted = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
                     Catch ex As InvalidOperationException
-                        customError = CStr(RetrieveResource("WebInvalidUnlockTime"))
+                        customError = RetrieveResource("WebInvalidUnlockTime")
                     End Try
                 Else 'missing site, panel, & door specifics
-                    customError = CStr(RetrieveResource("MissingDoorStatusActionDetails"))
+                    customError = RetrieveResource("MissingDoorStatusActionDetails")
                 End If
             Else 'missing site
-                customError = CStr(RetrieveResource("MissingDoorStatusActionDetails"))
+                customError = RetrieveResource("MissingDoorStatusActionDetails")
             End If
 
             If String.IsNullOrEmpty(customError) AndAlso Not retransmitted Then
                 'no error, but no response from device... Status Request Pending
-                customError = CStr(RetrieveResource("StatusRequestPending"))
+                customError = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("DoorStatus", New With {.siteID = siteID, .panelID = panelID, .refreshTimer = refreshTimer, .errorMessage = customError})
@@ -224,7 +224,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not allRelocked AndAlso String.IsNullOrEmpty(customError) Then
-                customError = CStr(RetrieveResource("StatusRequestPending"))
+                customError = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("DoorStatus", New With {.siteID = siteID, .panelID = panelID, .refreshTimer = refreshTimer, .errorMessage = customError})
@@ -262,7 +262,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not allRelocked AndAlso String.IsNullOrEmpty(customError) Then
-                customError = CStr(RetrieveResource("StatusRequestPending"))
+                customError = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("DoorStatus", New With {.siteID = siteID, .panelID = panelID, .refreshTimer = refreshTimer, .errorMessage = customError})
@@ -290,7 +290,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
 
@@ -356,13 +356,13 @@ Namespace AuroraWeb
                             relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString())
-                            customErrorMessage = CStr(RetrieveResource("EPlexActionGeneralError"))
+                            customErrorMessage = RetrieveResource("EPlexActionGeneralError")
                         End Try
                     End If
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
 
@@ -392,13 +392,13 @@ Namespace AuroraWeb
                             relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString())
-                            customErrorMessage = CStr(RetrieveResource("EPlexActionGeneralError"))
+                            customErrorMessage = RetrieveResource("EPlexActionGeneralError")
                         End Try
                     End If
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("EPlexDoorStatus", New With {.siteID = siteID, .doorGroupID = doorGroupID, .refreshTimer = refreshTimer, .errorMessage = customErrorMessage})
@@ -431,13 +431,13 @@ Namespace AuroraWeb
                             relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString())
-                            customErrorMessage = CStr(RetrieveResource("EPlexActionGeneralError"))
+                            customErrorMessage = RetrieveResource("EPlexActionGeneralError")
                         End Try
                     End If
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("EPlexDoorStatus", New With {.siteID = siteID, .doorGroupID = doorGroupID, .refreshTimer = refreshTimer, .errorMessage = customErrorMessage})
@@ -469,13 +469,13 @@ Namespace AuroraWeb
                             resynched = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString())
-                            customErrorMessage = CStr(RetrieveResource("EPlexActionGeneralError"))
+                            customErrorMessage = RetrieveResource("EPlexActionGeneralError")
                         End Try
                     End If
                 End If
             End If
             If Not resynched AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("SyncRequestPending"))
+                customErrorMessage = RetrieveResource("SyncRequestPending")
             End If
 
             Return RedirectToAction("EPlexDoorStatus", New With {.siteID = siteID, .doorGroupID = doorGroupID, .refreshTimer = refreshTimer, .errorMessage = customErrorMessage})
@@ -507,13 +507,13 @@ Namespace AuroraWeb
                             resynched = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString())
-                            customErrorMessage = CStr(RetrieveResource("EPlexActionGeneralError"))
+                            customErrorMessage = RetrieveResource("EPlexActionGeneralError")
                         End Try
                     End If
                 End If
             End If
             If Not resynched AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("SyncRequestPending"))
+                customErrorMessage = RetrieveResource("SyncRequestPending")
             End If
 
             Return RedirectToAction("EPlexDoorStatus", New With {.siteID = siteID, .doorGroupID = doorGroupID, .refreshTimer = refreshTimer, .errorMessage = customErrorMessage})
@@ -555,12 +555,12 @@ Namespace AuroraWeb
                         Next
                     Catch ex As Exception
                         ErrorManagement.LogError(ex.ToString())
-                        customErrorMessage = CStr(RetrieveResource("EPlexActionGeneralError"))
+                        customErrorMessage = RetrieveResource("EPlexActionGeneralError")
                     End Try
                 End If
             End If
             If Not allRelocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("EPlexDoorStatus", New With {.siteID = siteID, .doorGroupID = doorGroupID, .refreshTimer = refreshTimer, .errorMessage = customErrorMessage})
@@ -603,12 +603,12 @@ Namespace AuroraWeb
                         Next
                     Catch ex As Exception
                         ErrorManagement.LogError(ex.ToString())
-                        customErrorMessage = CStr(RetrieveResource("EPlexActionGeneralError"))
+                        customErrorMessage = RetrieveResource("EPlexActionGeneralError")
                     End Try
                 End If
             End If
             If Not allRelocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
-                customErrorMessage = CStr(RetrieveResource("StatusRequestPending"))
+                customErrorMessage = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("EPlexDoorStatus", New With {.siteID = siteID, .doorGroupID = doorGroupID, .refreshTimer = refreshTimer, .errorMessage = customErrorMessage})
@@ -678,7 +678,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not secured AndAlso String.IsNullOrEmpty(customError) Then
-                customError = CStr(RetrieveResource("StatusRequestPending"))
+                customError = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("FloorStatus", New With {.siteID = siteID, .bankID = bankID, .refreshTimer = refreshTimer, .errorMessage = customError})
@@ -708,7 +708,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not unsecured AndAlso String.IsNullOrEmpty(customError) Then
-                customError = CStr(RetrieveResource("StatusRequestPending"))
+                customError = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("FloorStatus", New With {.siteID = siteID, .bankID = bankID, .refreshTimer = refreshTimer, .errorMessage = customError})
@@ -740,17 +740,17 @@ Namespace AuroraWeb
                         floor.TimedUnlock(CInt(timedUnlockValue))
                         retransmitted = GetTransactionForDeviceAfterAction(actionTime, siteID, floor.ID)
                     Catch ex As InvalidOperationException
-                        customError = CStr(RetrieveResource("WebInvalidUnlockTime"))
+                        customError = RetrieveResource("WebInvalidUnlockTime")
                     End Try
                 Else 'missing bank & floor specifics
-                    customError = CStr(RetrieveResource("MissingFloorStatusActionDetails"))
+                    customError = RetrieveResource("MissingFloorStatusActionDetails")
                 End If
             Else 'missing site
-                customError = CStr(RetrieveResource("MissingFloorStatusActionDetails"))
+                customError = RetrieveResource("MissingFloorStatusActionDetails")
             End If
             If Not retransmitted AndAlso String.IsNullOrEmpty(customError) Then
                 'no error, but no response from device... Status Request Pending
-                customError = CStr(RetrieveResource("StatusRequestPending"))
+                customError = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("FloorStatus", New With {.siteID = siteID, .bankID = bankID, .refreshTimer = refreshTimer, .errorMessage = customError})
@@ -793,7 +793,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not bankSecured AndAlso String.IsNullOrEmpty(customError) Then
-                customError = CStr(RetrieveResource("StatusRequestPending"))
+                customError = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("FloorStatus", New With {.siteID = siteID, .bankID = bankID, .refreshTimer = refreshTimer, .errorMessage = customError})
@@ -836,7 +836,7 @@ Namespace AuroraWeb
                 End If
             End If
             If Not bankUnsecured AndAlso String.IsNullOrEmpty(customError) Then
-                customError = CStr(RetrieveResource("StatusRequestPending"))
+                customError = RetrieveResource("StatusRequestPending")
             End If
 
             Return RedirectToAction("FloorStatus", New With {.siteID = siteID, .bankID = bankID, .refreshTimer = refreshTimer, .errorMessage = customError})
