@@ -96,7 +96,7 @@ Partial Friend Class DisasterRecovery
 
         End Select
 
-        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Access Control Unit Name")
+        Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Access Control Unit Name")
 
         ' Only the first 14 characters are used as the name, after carriage returns and NUL bytes
         ' are removed.
@@ -117,11 +117,11 @@ Partial Friend Class DisasterRecovery
                 End Using
             End If
 
-            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Access Control Unit Name")
+            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Access Control Unit Name")
 
         Else
 
-            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Access Control Unit Name")
+            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Access Control Unit Name")
 
         End If
 
@@ -145,7 +145,7 @@ Partial Friend Class DisasterRecovery
 
                 'Door Name (15 bytes) 0xA00, Doors is 15 Bytes each
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Name")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Door Name")
 
                 ' Names are 15 bytes each, so CA4000 reads 60 bytes. Chunk n fills DoorNames(n-1).
                 PollACU = Status.PollEpromStatus(SerialNumber, Item, &HA00, NumDoors * 15, 0, vResult)
@@ -162,11 +162,11 @@ Partial Friend Class DisasterRecovery
                         DoorCounter += 1
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Name")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Door Name")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Name")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Door Name")
 
                 End If
 
@@ -175,7 +175,7 @@ Partial Friend Class DisasterRecovery
                 Value = Nothing
                 DoorCounter = 1
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
 
                 Dim RelayUnlockTime As String = Nothing
 
@@ -192,11 +192,11 @@ Partial Friend Class DisasterRecovery
 
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
 
                 End If
 
@@ -209,7 +209,7 @@ Partial Friend Class DisasterRecovery
 
                 Dim DoorHeldOpenTime(7) As Long
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Held Open Timer")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Door Held Open Timer")
 
                 ' The read is always 16 bytes, low parts then high parts, whatever the door count.
                 PollACU = Status.PollEpromStatus(SerialNumber, Item, &H401, 16, 0, vResult)
@@ -239,11 +239,11 @@ Partial Friend Class DisasterRecovery
 
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Held Open Timer")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Door Held Open Timer")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Held Open Timer")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Door Held Open Timer")
 
                 End If
 
@@ -252,7 +252,7 @@ Partial Friend Class DisasterRecovery
                 Value = Nothing
                 DoorCounter = 1
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Mode")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Door Mode")
 
                 Dim OperationMode(7) As String
 
@@ -288,11 +288,11 @@ Partial Friend Class DisasterRecovery
 
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Mode")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Door Mode")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Mode")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Door Mode")
 
                 End If
 
@@ -302,7 +302,7 @@ Partial Friend Class DisasterRecovery
                 Value = Nothing
                 DoorCounter = 1
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Door Extended Entry Timer")
 
                 Dim Door_AccessibilityDoorExtendedEntryTime As String = Nothing
 
@@ -316,11 +316,11 @@ Partial Friend Class DisasterRecovery
 
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Door Extended Entry Timer")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Door Extended Entry Timer")
 
                 End If
 
@@ -328,7 +328,7 @@ Partial Friend Class DisasterRecovery
                 Item = Nothing
                 DoorCounter = 1
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Door Extended Door Held Open")
 
                 Dim Door_AccessibilityDoorExtendedDoorHeldOpenTime As String = Nothing
 
@@ -342,11 +342,11 @@ Partial Friend Class DisasterRecovery
 
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Door Extended Door Held Open")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Door Extended Door Held Open")
 
                 End If
 
@@ -354,7 +354,7 @@ Partial Friend Class DisasterRecovery
                 Item = Nothing
                 DoorCounter = 1
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
 
                 Dim ForcedEntry(7) As String
                 Dim DoorHeldOpenOutput(7) As String
@@ -372,11 +372,11 @@ Partial Friend Class DisasterRecovery
 
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
 
                 End If
 
@@ -429,7 +429,7 @@ Partial Friend Class DisasterRecovery
 
 
                 DoorCounter = 1
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Dual Custody")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Door Dual Custody")
 
                 ' The 80-byte dual custody block, one byte per door unless noted: bytes 1-8
                 ' timeout, 9-16 on mode, 17-24 time zone number, 25-32 off mode, 33-48 on-group
@@ -708,16 +708,16 @@ Partial Friend Class DisasterRecovery
 
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Dual Custody")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Door Dual Custody")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Dual Custody")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Door Dual Custody")
 
                 End If
 
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Anti-Pass Back")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Anti-Pass Back")
 
                 Dim AntipassbackMode As String = "0"
                 Dim AntipassbackTimedTime As String = Nothing
@@ -825,11 +825,11 @@ Partial Friend Class DisasterRecovery
 
                     End If
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Anti-Pass Back")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Anti-Pass Back")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Anti-Pass Back")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Anti-Pass Back")
 
                 End If
 
@@ -843,7 +843,7 @@ Partial Friend Class DisasterRecovery
 
                         ' Input Names (15 bytes) 0xA78 - 0xBFF, Inputs is 15 Bytes each
 
-                        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Input Names")
+                        Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Input Names")
 
                         PollACU = Status.PollEpromStatus(SerialNumber, Item, &HA78, NumInputs * 15, 0, vResult)
 
@@ -867,11 +867,11 @@ Partial Friend Class DisasterRecovery
                                 DoorCounter += 1
                             Next
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Input Names")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Input Names")
 
                         Else
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Input Names")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Input Names")
 
                         End If
 
@@ -891,7 +891,7 @@ Partial Friend Class DisasterRecovery
 
                         'Auxilliary Output Names (15 bytes) 0xB70 - 0xC4F, AuxOutputs is 15 Bytes each
 
-                        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                        Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Auxiliary Output Names")
 
                         ' At most 8 output names are read even on panels with 16 outputs. For
                         ' example, CA8000 reads 120 bytes, and outputs 9-16 keep their current
@@ -927,11 +927,11 @@ Partial Friend Class DisasterRecovery
                                 DoorCounter += 1
                             Next
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Auxiliary Output Names")
 
                         Else
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Auxiliary Output Names")
 
                         End If
 
@@ -948,7 +948,7 @@ Partial Friend Class DisasterRecovery
 
                     Case Else
 
-                        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                        Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
 
                         ' There is one byte per input, holding the number of its assigned
                         ' auxiliary output. "00" clears the assignment.
@@ -987,11 +987,11 @@ Partial Friend Class DisasterRecovery
                                 Next
                             End If
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
 
                         Else
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
 
                         End If
 
@@ -1001,7 +1001,7 @@ Partial Friend Class DisasterRecovery
                 Item = Nothing
                 Value = Nothing
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Reader RTE ")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Reader RTE ")
 
                 ' If the RTE read fails, every reader gets RTE '0' from this default.
                 Dim Readers_RTE As String = New String("0", 8)
@@ -1014,11 +1014,11 @@ Partial Friend Class DisasterRecovery
 
                     Readers_RTE = calcdec2bin(RTEDec)
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Reader RTE ")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Reader RTE ")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Reader RTE ")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Reader RTE ")
 
                 End If
 
@@ -1027,7 +1027,7 @@ Partial Friend Class DisasterRecovery
                 Value = Nothing
                 DoorCounter = 1
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
 
                 ' Each reader byte packs flags and a door: 128 is anti-passback, 64 is direction,
                 ' and the rest is the door number. For example 194 = 128+64+2 sets both flags on
@@ -1088,14 +1088,14 @@ Partial Friend Class DisasterRecovery
                         DoorCounter = DoorCounter + 1
 
                     Next
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
 
                 End If
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve First Person In Group Range")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve First Person In Group Range")
 
                 Item = String.Empty
                 vResult = String.Empty
@@ -1164,11 +1164,11 @@ Partial Friend Class DisasterRecovery
 
                     Next
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve First Person In Group Range")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve First Person In Group Range")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve First Person In Group Range")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve First Person In Group Range")
 
                 End If
 
@@ -1189,7 +1189,7 @@ Partial Friend Class DisasterRecovery
 
                             ' IOCB Timer Settings -0x1B00, 0001-0129
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve IOCB Timer")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve IOCB Timer")
 
                             PollACU = Status.PollEpromStatus(SerialNumber, Item, &H1B00, &H80, 0, vResult)
 
@@ -1210,11 +1210,11 @@ Partial Friend Class DisasterRecovery
 
                                 Next
 
-                                Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve IOCB Timer")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve IOCB Timer")
 
                             Else
 
-                                Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve IOCB Timer")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve IOCB Timer")
 
                             End If
 
@@ -1226,7 +1226,7 @@ Partial Friend Class DisasterRecovery
                             '************************************************************************************************************
                             ' IOCB Rule - Output Number And Secondary Input
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
 
                             Dim SucessA As Boolean = False
                             ' SucessA holds this result separately because PollACU is reused by
@@ -1250,11 +1250,11 @@ Partial Friend Class DisasterRecovery
                                     End If
 
                                 Next
-                                Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
 
                             Else
 
-                                Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
 
                             End If
 
@@ -1266,7 +1266,7 @@ Partial Friend Class DisasterRecovery
                             '************************************************************************************************************
                             ' IOCB Rule - Output Mode And Secondary Input Operator
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
 
                             ' Bytes 1-64 give the rule modes and bytes 65-128 the secondary input
                             ' operators. The operator decoding reads secInputNumber, so the 0x2470
@@ -1329,10 +1329,10 @@ Partial Friend Class DisasterRecovery
 
                                 Next
 
-                                Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
 
                             Else
-                                Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
                             End If
 
                             vResult = Nothing
@@ -1435,7 +1435,7 @@ Partial Friend Class DisasterRecovery
 
                             'Global I/O Rules
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Global I/O")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Global I/O")
 
                             PollACU = Status.PollEpromStatus(SerialNumber, Item, &H2B00, &H50, 0, vResult)
 
@@ -1546,11 +1546,11 @@ Partial Friend Class DisasterRecovery
 
                                 Next
 
-                                Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Global I/O")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Global I/O")
 
                             Else
 
-                                Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Global I/O")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Global I/O")
 
                             End If
 
@@ -1568,7 +1568,7 @@ Partial Friend Class DisasterRecovery
                     Case Enums.PanelType.CA8WLS, Enums.PanelType.CA150WLN
 
                     Case Else
-                        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                        Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
 
                         ' The bytes are the power failure, keypad duress and invalid credential
                         ' output numbers, then the power failure delay. A zero output is stored as
@@ -1606,11 +1606,11 @@ Partial Friend Class DisasterRecovery
                                 SQLCommand.Connection.Close()
                             End Using
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
 
                         Else
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
 
                         End If
 
@@ -1630,7 +1630,7 @@ Partial Friend Class DisasterRecovery
 
                         Case Else
 
-                            Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve DIP Switch Settings")
+                            Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                             ' Characters 1-6 of the first byte's binary string map straight to
                             ' panel flags. Characters 7 and 8 are inverted into the two-character
@@ -1690,11 +1690,11 @@ Partial Friend Class DisasterRecovery
                                     SQLCommand.Connection.Close()
                                 End Using
 
-                                Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve DIP Switch Settings")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                             Else
 
-                                Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve DIP Switch Settings")
+                                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                             End If
 
@@ -1753,7 +1753,7 @@ Partial Friend Class DisasterRecovery
             ' NumDoors stays 0 here.
             Case Else
 
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve Floor Button Hold Timers")
 
                 ' Floor Button Hold Timers
                 If Status.PollEpromStatus(SerialNumber, Item, &H311, 2, 0, vResult) Then
@@ -1765,9 +1765,9 @@ Partial Friend Class DisasterRecovery
                     CMD.ExecuteNonQuery()
                     CMD.Connection.Close()
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve Floor Button Hold Timers")
                 Else
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve Floor Button Hold Timers")
 
                 End If
 
@@ -1795,7 +1795,7 @@ Partial Friend Class DisasterRecovery
 
                 ' The elevator path decodes DIP switches the same way as the door path but without
                 ' a door count test. Any change to the decoding has to be made in both places.
-                Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve DIP Switch Settings")
+                Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryStarted, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                 PollACU = Status.PollEpromStatus(SerialNumber, Item, &HF6, 2, 0, vResult)
 
@@ -1850,11 +1850,11 @@ Partial Friend Class DisasterRecovery
                         SQLCommand.Connection.Close()
                     End Using
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve DIP Switch Settings")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                 Else
 
-                    Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve DIP Switch Settings")
+                    Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryFailed, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                 End If
 
@@ -1862,7 +1862,7 @@ Partial Friend Class DisasterRecovery
 
         ' This is logged on both the door and elevator paths, but not after the early returns for
         ' unsupported types.
-        Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery Process Finished")
+        Commands.WriteSystemLog(Site_ID.ToString, MessageLogging.LogMsg.DisasterRecoveryCompleted, "Disaster Recovery Process Finished")
 
     End Sub
 

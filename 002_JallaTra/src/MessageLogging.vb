@@ -1,6 +1,6 @@
 ''' <summary>
 ''' SystemTransaction types written while a disaster recovery step runs: 12 before each step, 20
-''' when it succeeds and 11 when it fails (the bare numbers DisasterRecovery.2 uses).
+''' when it succeeds and 11 when it fails.
 ''' </summary>
 Friend Class MessageLogging
     Friend Enum LogMsg As Integer
