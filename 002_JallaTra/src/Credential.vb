@@ -80,7 +80,7 @@ Friend Class Credential
                     End If
 
                     If thisarray.Count Mod 10000 = 0 Then
-                        Dim tpkg As String = PackagesComm.GsAssembleDataPackage(If(CommsObj.IsDGA, 159, 144), panel.Serial, "")
+                        Dim tpkg As String = PackagesComm.GsAssembleDataPackage(If(CommsObj.IsDGA, Enums.OptCodes.DGA_CHECK_STATUS, Enums.OptCodes.CHECK_STATUS), panel.Serial, "")
 
                         Dim success As Boolean
                         Dim rcvcnt As Long

@@ -26,12 +26,12 @@ Friend Class KONE
     Friend Shared Function HeartBeat() As Byte()
         Try
 
-            Dim cMagicByte As Integer = &H81                ' To Indicate Little Endian byte order
+            Dim cMagicByte As Integer = Enums.MessageOrder.BYTE_ORDER_LITTLE_ENDIAN
             ' 17 bytes are the 9-byte header plus the 8-byte timestamp; a heartbeat carries no
             ' sub-header.
             Dim cLength As Integer = 17
-            Dim cApplicationID As Integer = &H8002
-            Dim cMessageType As Integer = &H8002
+            Dim cApplicationID As Integer = Enums.ApplicationID.APP_ACCESS_CONTROL
+            Dim cMessageType As Integer = Enums.MessageType.MSG_HEARTBEAT
 
             Dim bArray(cLength - 1) As Byte
             bArray(0) = Convert.ToByte(cMagicByte)
@@ -1232,7 +1232,7 @@ Friend Class KONE
     ''' Each builder appends its parts and then overwrites bytes 1-4 with the final array length.
     ''' </summary>
     Private Shared Function KoneHeader(ByVal ApplicationID As Enums.ApplicationID, ByVal MessageType As Enums.MessageType) As Byte()
-        Dim cMagicByte As Integer = &H81                ' To Indicate Little Endian byte order
+        Dim cMagicByte As Integer = Enums.MessageOrder.BYTE_ORDER_LITTLE_ENDIAN
         Dim cLength As Integer
         Dim idx As Integer = 0
 

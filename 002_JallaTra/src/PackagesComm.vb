@@ -594,9 +594,9 @@ Friend Class PackagesComm
     Public Shared Sub SendACK(ByVal SNum As String, ByVal Alarms As Boolean)
         Dim pkg As String
         If Alarms Then
-            pkg = GsAssembleDataPackage(81, SNum, String.Empty)
+            pkg = GsAssembleDataPackage(Enums.OptCodes.ALARM_ACK, SNum, String.Empty)
         Else
-            pkg = GsAssembleDataPackage(149, SNum, String.Empty)
+            pkg = GsAssembleDataPackage(Enums.OptCodes.TRANS_ACK, SNum, String.Empty)
         End If
         Senddata(pkg)
     End Sub
@@ -1485,7 +1485,7 @@ Friend Class PackagesComm
 
         '	Add in the password an RUB entry for opcodes that require a password
 
-        If piOpCode = 115 OrElse piOpCode = 114 OrElse piOpCode = 122 Then
+        If piOpCode = Enums.OptCodes.GO_ONLINE OrElse piOpCode = Enums.OptCodes.GO_ONLINEKEPP OrElse piOpCode = Enums.OptCodes.DGA_GO_ONLINE Then
             psPWord = Utils.PadN(RTrim(psPWord) + Chr(&HD), 7)     'Pad on the ending RUB
 
             'make sure that any imbedded 10h values are doubled when

@@ -58,10 +58,10 @@ Friend Class Status
         ' Only 0 (serial) and 1 (network) open a port. Other values poll on whatever link is
         ' already open.
         Select Case P.ConnectionType
-            Case 0
+            Case Enums.ConnectionType.COM
                 Commands.OpenComPort(P.Port, P.PortSpeed, P.Site_ID)
 
-            Case 1
+            Case Enums.ConnectionType.NIC
                 Commands.OpenNICPort(P.IP, P.Site_ID, P.Port, P.Parent)
 
         End Select
@@ -1188,9 +1188,8 @@ Friend Class Status
             PackagesComm.CreatePackage(Enums.PackageType.READERACCESS_STATUS, CStr(160), 0, 4, PackageData, teminfo, Panel_ID, Site_ID)
             PackagesComm.CreatePackage(Enums.PackageType.AUXOUTPUT_STATUS, CStr(1712), 0, 2, PackageData, teminfo, Panel_ID, Site_ID)
 
-            ' This tests the literal 0 alongside CA4000. Both also get the IOCB reset and the
-            ' IO and sounder requests.
-            If ACUType = 0 OrElse ACUType = JallaTra.Enums.PanelType.CA4000 Then
+            ' CA8000 and CA4000 also get the IOCB reset and the IO and sounder requests.
+            If ACUType = JallaTra.Enums.PanelType.CA8000 OrElse ACUType = JallaTra.Enums.PanelType.CA4000 Then
                 'Reset the Reason (DIP related)
                 SQL = "UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus INNER JOIN IOCB ON IOCB.ID = DeviceStatus.Device_ID WHERE IOCB.Panel_ID = @Panel_ID "
                 Using con As Common.DbConnection = DAL.Common.GetNewConnection

@@ -58,15 +58,15 @@ Friend Class Tranactions
         ' ConnectionType 0 opens a serial port and 1 a network port. Any other value opens nothing
         ' here.
         Select Case P.ConnectionType
-            Case 0
+            Case Enums.ConnectionType.COM
                 Commands.OpenComPort(P.Port, P.PortSpeed, P.Site_ID)
 
-            Case 1
+            Case Enums.ConnectionType.NIC
                 Commands.OpenNICPort(P.IP, P.Site_ID, P.Port, P.Parent)
         End Select
 
         'Send out command to collect the trans
-        strPackage = PackagesComm.GsAssembleDataPackage(CType(If(GetAlarms, 118, 8), Enums.OptCodes), P.Serial, String.Empty)
+        strPackage = PackagesComm.GsAssembleDataPackage(If(GetAlarms, Enums.OptCodes.ALARM_REQ, Enums.OptCodes.TRANS_REQ), P.Serial, String.Empty)
 
         ' When Unlock fails, nothing is sent, no acknowledge goes out and the Has flag stays set.
         If P.Unlock() Then
@@ -86,7 +86,7 @@ Friend Class Tranactions
                 intOffset = lngReturnLen
                 ' This must be the same code that was sent above, or VerifyData checks the reply
                 ' against the wrong request.
-                eOptCode = CType(If(GetAlarms, 118, 8), Enums.OptCodes)
+                eOptCode = If(GetAlarms, Enums.OptCodes.ALARM_REQ, Enums.OptCodes.TRANS_REQ)
                 'Check packages to make sure that the response was to our command and not something else
                 PackagesComm.VerifyData(strReturnData, intOffset, eOptCode, blnCancel)
                 lngReturnLen = intOffset
