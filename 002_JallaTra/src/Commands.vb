@@ -378,7 +378,7 @@ Public Class Commands
             Dim spad As String = PadN(sTrim, 7)
 
             [sByte] = spad & Chr(Enums.PackageCodes.ETX)
-            CreatePackage(34, 1288, 0, 8, sParBuff, [sByte], Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SETPANEL_NEWPASSWORD, 1288, 0, 8, sParBuff, [sByte], Panel_ID, Site_ID)
 
             ' Types 3, 10 and 12 take only the password.
             Select Case ACUType
@@ -443,7 +443,7 @@ Public Class Commands
                     ' The package carries two bytes: the mode switches, then the jumper string
                     ' converted by calcbin2den.
                     [sByte] = ChrW(ModeSwitches) & ChrW(calcbin2den(ReaderJumpers))
-                    CreatePackage(34, 246, 0, 2, sParBuff, [sByte], Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_NEWPASSWORD, 246, 0, 2, sParBuff, [sByte], Panel_ID, Site_ID)
                 End If
             Catch ex As Exception
                 Throw ex
@@ -476,7 +476,7 @@ Public Class Commands
 
                 cnConn.Close()
             End Using
-            CreatePackage(92, 151, 0, 1, sParBuff, [sByte], Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SetAntiPassBackResetTimer, 151, 0, 1, sParBuff, [sByte], Panel_ID, Site_ID)
 
         End If
 
@@ -678,11 +678,11 @@ Public Class Commands
         End If
 
         If ArmPartition Then
-            CreatePackage(203, PartitionNumber, SpareLocation, DSCUserCode, vbNullString, vbNullString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.Arm_Partition, PartitionNumber, SpareLocation, DSCUserCode, vbNullString, vbNullString, Panel_ID, Site_ID)
             Call WriteSystemLog(Site_ID.ToString, SysTransType:=12,
                                 Description:="Partition # " & PartitionNumber & " Attempted Armed via P3")
         Else
-            CreatePackage(204, PartitionNumber, SpareLocation, DSCUserCode, vbNullString, vbNullString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.Disarm_Partition, PartitionNumber, SpareLocation, DSCUserCode, vbNullString, vbNullString, Panel_ID, Site_ID)
             Call WriteSystemLog(Site_ID.ToString, SysTransType:=12,
                                 Description:="Partition # " & PartitionNumber & " Attempted Disarmed via P3")
         End If
@@ -694,11 +694,11 @@ Public Class Commands
     ''' </summary>
     Friend Shared Sub ArmDisarmArea(ArmArea As Boolean, AreaNumber As Integer, PIN As Long, Site_ID As Guid, Panel_ID As Guid)
         If ArmArea Then
-            CreatePackage(401, AreaNumber, 0, PIN, vbNullString, vbNullString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.Arm_Area, AreaNumber, 0, PIN, vbNullString, vbNullString, Panel_ID, Site_ID)
             Call WriteSystemLog(Site_ID.ToString, SysTransType:=12,
                                 Description:="Area # " & AreaNumber & " Attempted Armed via P3")
         Else
-            CreatePackage(402, AreaNumber, 0, PIN, vbNullString, vbNullString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.Disarm_Area, AreaNumber, 0, PIN, vbNullString, vbNullString, Panel_ID, Site_ID)
             Call WriteSystemLog(Site_ID.ToString, SysTransType:=12,
                                 Description:="Area # " & AreaNumber & " Attempted Disarmed via P3")
         End If
@@ -948,7 +948,7 @@ Public Class Commands
     ''' InsertServerPackage.
     ''' </summary>
     Friend Shared Sub SetUploadACUTimeSync(ByVal Site_ID As Guid, ByVal Panel_ID As Guid)
-        CreatePackage(9, 32865, 0, 0, String.Empty, String.Empty, Panel_ID, Site_ID)
+        CreatePackage(Enums.PackageType.SETPANEL_TIME, 32865, 0, 0, String.Empty, String.Empty, Panel_ID, Site_ID)
     End Sub
 
     ''' <summary>
@@ -987,18 +987,18 @@ Public Class Commands
         Select Case ACUType
             Case 0, 1, 2, 3, 10
                 ' Addresses the front of the time zone memory.
-                CreatePackage(56, 0, 2, 0, vbNullString, vbNullString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_TZALL, 0, 2, 0, vbNullString, vbNullString, Panel_ID, Site_ID)
 
                 ' Addresses the central time zone.
-                CreatePackage(39, 0, 3, 0, vbNullString, vbNullString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_GROUPUPDATE, 0, 3, 0, vbNullString, vbNullString, Panel_ID, Site_ID)
 
             Case 4 To 5
                 ' Addresses the front of the time zone memory.
 
-                CreatePackage(57, 0, 2, 0, vbNullString, vbNullString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_ELVTZALL, 0, 2, 0, vbNullString, vbNullString, Panel_ID, Site_ID)
 
                 ' Addresses the central time zone.
-                CreatePackage(39, 0, 3, 0, vbNullString, vbNullString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_GROUPUPDATE, 0, 3, 0, vbNullString, vbNullString, Panel_ID, Site_ID)
         End Select
     End Sub
 
@@ -1111,21 +1111,21 @@ Public Class Commands
 
                     ' first send the long descr. If possible
 
-                    CreatePackage(12, 2560, 0, Len(svrTempString), svrPackage, svrTempString, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_DOORNAMES, 2560, 0, Len(svrTempString), svrPackage, svrTempString, Panel_ID, Site_ID)
 
                     ' Open unlock time z1 ( Used for the backward compatibilty )
-                    CreatePackage(19, 785, 0, 8, svrPackage, TempAccessibilitySt, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_DOORTIMER1, 785, 0, 8, svrPackage, TempAccessibilitySt, Panel_ID, Site_ID)
 
                     ' DoorOpenHeldtimes
-                    CreatePackage(20, 1025, 0, 16, svrPackage, (TempHeldOpen & TempAccessibility), Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_DOORTIMER2, 1025, 0, 16, svrPackage, (TempHeldOpen & TempAccessibility), Panel_ID, Site_ID)
 
                     ' Operation Mode of the Door
-                    CreatePackage(21, 1041, 0, 8, svrPackage, TempOperationMode, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_DOORTIMER3, 1041, 0, 8, svrPackage, TempOperationMode, Panel_ID, Site_ID)
 
                     ' Accessibilty
 
-                    CreatePackage(58, 1760, 0, 8, svrPackage, TempAccessibilityOf, Panel_ID, Site_ID)
-                    CreatePackage(59, 1768, 0, 8, svrPackage, TempAccessibilityHeld, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_DOORTIMER4, 1760, 0, 8, svrPackage, TempAccessibilityOf, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_DOORTIMER5, 1768, 0, 8, svrPackage, TempAccessibilityHeld, Panel_ID, Site_ID)
 
                     ' Ok now the AUX SWITCHING.
 
@@ -1227,10 +1227,10 @@ Public Class Commands
                         svrTempString = svrTempString & PadBlank(15, vbCr)
                     Next
             End Select
-            CreatePackage(15, 7104, 0, Len(svrTempString), svrPackage, svrTempString, Panel_ID, Site_ID)
-            CreatePackage(15, 2545, 0, Len(svrTempString), svrPackage, ChrW(calcbin2den(Datastringmask)), Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SETPANEL_READERNAMES, 7104, 0, Len(svrTempString), svrPackage, svrTempString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SETPANEL_READERNAMES, 2545, 0, Len(svrTempString), svrPackage, ChrW(calcbin2den(Datastringmask)), Panel_ID, Site_ID)
             svrTempString = AuxTz
-            CreatePackage(26, 929, 0, 8, svrPackage, svrTempString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 929, 0, 8, svrPackage, svrTempString, Panel_ID, Site_ID)
         Catch ex As Exception
             Throw ex
         Finally
@@ -1383,26 +1383,26 @@ Public Class Commands
             If isReaderData Then
 
                 svrTempString = ChrW(calcbin2den(ConUpdate))
-                CreatePackage(26, 1077, 0, 1, svrPackage, svrTempString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 1077, 0, 1, svrPackage, svrTempString, Panel_ID, Site_ID)
                 svrTempString = Indicatorsdata
-                CreatePackage(26, 1079, 0, 8, svrPackage, svrTempString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 1079, 0, 8, svrPackage, svrTempString, Panel_ID, Site_ID)
 
                 svrTempString = TimeZones
-                CreatePackage(26, 848, 2, 32, svrPackage, svrTempString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 848, 2, 32, svrPackage, svrTempString, Panel_ID, Site_ID)
 
                 svrTempString = UserDta
-                CreatePackage(26, 880, 2, 32, svrPackage, svrTempString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 880, 2, 32, svrPackage, svrTempString, Panel_ID, Site_ID)
             Else
                 svrTempString = ChrW(calcbin2den(ConUpdate))
-                CreatePackage(26, 1077, 0, 1, svrPackage, svrTempString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 1077, 0, 1, svrPackage, svrTempString, Panel_ID, Site_ID)
                 svrTempString = ChrW("0")
-                CreatePackage(26, 1079, 0, 8, svrPackage, svrTempString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 1079, 0, 8, svrPackage, svrTempString, Panel_ID, Site_ID)
 
                 svrTempString = New String(ChrW("000"), 32)
-                CreatePackage(26, 848, 2, 32, svrPackage, svrTempString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 848, 2, 32, svrPackage, svrTempString, Panel_ID, Site_ID)
 
                 svrTempString = New String(ChrW("000"), 32)
-                CreatePackage(26, 880, 2, 32, svrPackage, svrTempString, Panel_ID, Site_ID)
+                CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 880, 2, 32, svrPackage, svrTempString, Panel_ID, Site_ID)
             End If
         Catch ex As Exception
             Throw ex
@@ -1502,9 +1502,9 @@ Public Class Commands
             End If
 
             ' 400 carries the mode byte, 366 the timed minutes, and 2315 the two group numbers.
-            CreatePackage(26, 400, 0, 1, svrPackage, svrTempString, Panel_ID, Site_ID)
-            CreatePackage(26, 366, 0, 1, svrPackage, tmpTimeString, Panel_ID, Site_ID)
-            CreatePackage(26, 2315, 0, 2, svrPackage, APBTime, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 400, 0, 1, svrPackage, svrTempString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 366, 0, 1, svrPackage, tmpTimeString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SETPANEL_READERINFO, 2315, 0, 2, svrPackage, APBTime, Panel_ID, Site_ID)
         Catch ex As Exception
             Throw ex
         Finally
@@ -1543,7 +1543,7 @@ Public Class Commands
                 End If
             Next
 
-            CreatePackage(25, 1136, 0, 16, svrPackage, svrTempString, Panel_ID, Site_ID)
+            CreatePackage(Enums.PackageType.SETPANEL_AUXOUTPUTDOORALARMS, 1136, 0, 16, svrPackage, svrTempString, Panel_ID, Site_ID)
         Catch ex As Exception
             Throw ex
         Finally
@@ -1599,11 +1599,11 @@ Public Class Commands
                     Next
 
                     'SELECT first byte of Floor time zones allocations
-                    CreatePackage(47, 924, 0, 40, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_ELVTZFLOORS, 924, 0, 40, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
 
                     ' SELECT SECQ byte of Primary time zone
                     tmpTimeZoneCopy = ChrW(255)
-                    CreatePackage(47, 191, 0, 1, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_ELVTZFLOORS, 191, 0, 1, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
                 Catch ex As Exception
                     Throw ex
                 Finally
@@ -1652,10 +1652,10 @@ Public Class Commands
                     Next
 
                     'SELECT first byte of the reader time zone allocations
-                    CreatePackage(45, 4656, 0, 8, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_TZREADERS, 4656, 0, 8, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
 
                     ' SELECT first byte of the reader on / off time zone allocations
-                    CreatePackage(45, 4608, 0, 16, tmpTimeString, TempOnOffTZ, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_TZREADERS, 4608, 0, 16, tmpTimeString, TempOnOffTZ, Panel_ID, Site_ID)
                 Catch ex As Exception
                     Throw ex
                 Finally
@@ -1713,7 +1713,7 @@ Public Class Commands
                     tmpTimeZoneCopy = ChrW(calcbin2den(DLBlkTimeZones)) & tmpTimeZoneCopy
 
                     'SELECT first byte of Door time zone allocations
-                    CreatePackage(43, 912, 0, 9, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_TZDOORS, 912, 0, 9, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
                 Catch ex As Exception
                     Throw ex
                 Finally
@@ -1759,10 +1759,10 @@ Public Class Commands
                     Next
 
                     'SELECT first byte of the reader time zone allocations
-                    CreatePackage(45, 4656, 0, 8, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_TZREADERS, 4656, 0, 8, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
 
                     ' SELECT first byte of the reader on / off time zone allocations
-                    CreatePackage(45, 4608, 0, 16, tmpTimeString, tmpIndZoneState, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_TZREADERS, 4608, 0, 16, tmpTimeString, tmpIndZoneState, Panel_ID, Site_ID)
                 Catch ex As Exception
                     Throw ex
                 Finally
@@ -1829,10 +1829,10 @@ Public Class Commands
                     Next
 
                     ' SELECT first byte of Inputs time zone allocations.
-                    CreatePackage(41, 1056, 0, tmpTimeZoneCopy.Length, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_TZAI, 1056, 0, tmpTimeZoneCopy.Length, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
 
                     ' SELECT first byte of the Inputs state allocations
-                    CreatePackage(41, 1184, 0, tmpIndZoneState.Length, tmpTimeString, tmpIndZoneState, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_TZAI, 1184, 0, tmpIndZoneState.Length, tmpTimeString, tmpIndZoneState, Panel_ID, Site_ID)
                 Catch ex As Exception
                     Throw ex
                 Finally
@@ -1870,7 +1870,7 @@ Public Class Commands
                     Next
 
                     ' SELECT first byte of Outputs time zone allocations.
-                    CreatePackage(42, 1361, 0, 16, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_TZAO, 1361, 0, 16, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
                 Catch ex As Exception
                     Throw ex
                 Finally
@@ -1912,7 +1912,7 @@ Public Class Commands
 
                     Next
 
-                    CreatePackage(24, 9488, 0, 64, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_AUXOUTPUTSUPINPUT, 9488, 0, 64, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
                 Catch ex As Exception
                     Throw ex
                 Finally
@@ -1951,7 +1951,7 @@ Public Class Commands
 
                     Next
 
-                    CreatePackage(24, 9728, 0, 64, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
+                    CreatePackage(Enums.PackageType.SETPANEL_AUXOUTPUTSUPINPUT, 9728, 0, 64, tmpTimeString, tmpTimeZoneCopy, Panel_ID, Site_ID)
                 Catch ex As Exception
                     Throw ex
                 Finally

@@ -281,7 +281,7 @@ Partial Friend Class PackageProcessing
                                         End If
                                     End If
                                 End If
-                            Case 48
+                            Case Enums.PackageType.SETPANEL_UPLOADALLCARDS
                                 'Export Card List
                                 Dim group_result As Boolean = False
                                 ' Status 30 marks the export as in progress. An interrupted export
@@ -1475,10 +1475,10 @@ Partial Friend Class PackageProcessing
                                 End Select
                             ' These actions are a plain upload of the stored package text to its
                             ' own address and bank.
-                            Case 19, 20, 21, 58, 59
+                            Case Enums.PackageType.SETPANEL_DOORTIMER1, Enums.PackageType.SETPANEL_DOORTIMER2, Enums.PackageType.SETPANEL_DOORTIMER3, Enums.PackageType.SETPANEL_DOORTIMER4, Enums.PackageType.SETPANEL_DOORTIMER5
                                 PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                 cmd_success = PackagesComm.SendPackage(Package_string)
-                            Case 34
+                            Case Enums.PackageType.SETPANEL_NEWPASSWORD
                                 PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                 cmd_success = PackagesComm.SendPackage(Package_string)
                                 ' After a successful write to &H508, the package text is reloaded
@@ -1876,7 +1876,7 @@ Partial Friend Class PackageProcessing
                                     PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, &H18, 0)
                                     cmd_success = PackagesComm.SendPackage(Package_string)
                                 End If
-                            Case 87
+                            Case Enums.PackageType.WatchDog
                                 Dim log_text As String = "Serial Number: " & ToPanel.Serial
                                 ' One byte is read at &HFF. On success, it is logged under
                                 ' category 27 only if a value came back; a failed read is logged
@@ -1892,13 +1892,13 @@ Partial Friend Class PackageProcessing
                                     log_text = log_text & Environment.NewLine & "Error Retrieving WDT Reset Value"
                                     Commands.WriteSystemLog(ToPanel.Site_ID.ToString(), 27, log_text)
                                 End If
-                            Case 92
+                            Case Enums.PackageType.SetAntiPassBackResetTimer
                                 PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                 cmd_success = PackagesComm.SendPackage(Package_string)
-                            Case 28
+                            Case Enums.PackageType.SETPANEL_AUTODIALCOMMAND
                                 PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                 cmd_success = PackagesComm.SendPackage(Package_string)
-                            Case 131
+                            Case Enums.PackageType.CallbackTime
                                 If (IsNumeric(Package_string)) Then
                                     ' Numeric text becomes a single character with that code, so
                                     ' "65" becomes "A". Non-numeric text sends nothing.

@@ -677,7 +677,7 @@ Friend Class PackagesComm
         Dim spquery As String
         Dim newitemrow As Guid
 
-        If requestedaction = 48 Or requestedaction = 49 Then
+        If requestedaction = Enums.PackageType.SETPANEL_UPLOADALLCARDS Or requestedaction = Enums.PackageType.SETPANEL_UPLOADCHANGEDCARDS Then
             If Not String.IsNullOrWhiteSpace(Answer) Then
                 Answer = "WAIT"
             Else

@@ -806,7 +806,7 @@ Friend Class Tranactions
                     Case 72
                         intStatus = 35
                         Try
-                            PackagesComm.CreatePackage(100, CStr(0), CLng(0), CLng(0), Nothing, Nothing, P.ID, P.Site_ID)
+                            PackagesComm.CreatePackage(Enums.PackageType.SETPANEL_Version, CStr(0), CLng(0), CLng(0), Nothing, Nothing, P.ID, P.Site_ID)
                             'Check whether the panel allows duplicate PIN numbers
                             AllowDuplicatePINS(P.ID)
                             'Check if panel has extended memory
@@ -1524,7 +1524,7 @@ Friend Class Tranactions
             End Using
         End Using
 
-        PackagesComm.CreatePackage(131, CStr(150), 0, 1, String.Empty, intCallbackTime, Panel_ID, Site_ID)
+        PackagesComm.CreatePackage(Enums.PackageType.CallbackTime, CStr(150), 0, 1, String.Empty, intCallbackTime, Panel_ID, Site_ID)
 
     End Sub
 
