@@ -1911,7 +1911,7 @@ Partial Friend Class PackageProcessing
                                 Dim J16 As String = String.Empty
                                 Dim J3 As String = String.Empty
                                 Dim J15 As String = String.Empty
-                                Dim Talk As String = String.Empty
+                                Dim Master As String = String.Empty
                                 Dim response As String = String.Empty
                                 Dim request As String = String.Empty
                                 Dim temp_array As String = String.Empty
@@ -2205,27 +2205,27 @@ Partial Friend Class PackageProcessing
                                         ' Nothing when the test did not run, and is then stored as
                                         ' NULL.
                                         If TestSuccessful_Fire Then
-                                            J15 = CStr(J15 & "P")
+                                            J15 = J15 & "P"
                                         Else
-                                            J15 = CStr(J15 & "F")
+                                            J15 = J15 & "F"
                                         End If
 
                                         If TestSuccessful_LowBattery Then
-                                            J15 = CStr(J15 & "P")
+                                            J15 = J15 & "P"
                                         Else
-                                            J15 = CStr(J15 & "F")
+                                            J15 = J15 & "F"
                                         End If
 
                                         If TestSuccessful_Tamper Then
-                                            J15 = CStr(J15 & "P")
+                                            J15 = J15 & "P"
                                         Else
-                                            J15 = CStr(J15 & "F")
+                                            J15 = J15 & "F"
                                         End If
 
                                         If TestsuccessfulUO Then
-                                            J15 = CStr(J15 & "P")
+                                            J15 = J15 & "P"
                                         Else
-                                            J15 = CStr(J15 & "F")
+                                            J15 = J15 & "F"
                                         End If
 
                                     End If
@@ -2242,7 +2242,7 @@ Partial Friend Class PackageProcessing
 
                                     If Utils.AscB(CChar(response)) = 0 Then
 
-                                        Talk = CStr("Is Master")
+                                        Master = "Is Master"
                                     Else
                                         response = Nothing
                                         request = Nothing
@@ -2254,9 +2254,9 @@ Partial Friend Class PackageProcessing
                                                     Using rdr As DbDataReader = cmd.ExecuteReader()
                                                         If rdr.HasRows Then
                                                             rdr.Read()
-                                                            Talk = rdr("SerialNumber")
+                                                            Master = rdr("SerialNumber")
                                                         Else
-                                                            Talk = "NA"
+                                                            Master = "NA"
                                                         End If
                                                     End Using
                                                     conn.Close()
@@ -2300,7 +2300,7 @@ Partial Friend Class PackageProcessing
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PCBBoardRevision", DAL.DbDataType.NVarChar, 10, FPGAVersion))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@FPGACodeRevision", DAL.DbDataType.NVarChar, 10, SerialNumber))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PanelTime", DAL.DbDataType.DateTime, 8, Format(PanelTime, "yyyy-MM-dd HH:mm:ss")))
-                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master", DAL.DbDataType.NVarChar, 10, Talk))
+                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master", DAL.DbDataType.NVarChar, 10, Master))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@IsHoliday", DAL.DbDataType.Bit, 1, in_holiday))
 
                                         conn.Open()

@@ -372,7 +372,7 @@ Friend Class PackagesComm
     Public Shared Sub VerifyData(ByRef PkgData As String, ByRef PkgChkSum As Integer, ByRef OpCode As Enums.OptCodes, ByRef DataErr As Boolean)
 
         Dim NChars As Integer
-        Dim xx, yy, zz, ww As Integer
+        Dim lengthHigh, checksumLow, checksumHigh, lengthLow As Integer
 
         DataErr = True
 
@@ -385,13 +385,13 @@ Friend Class PackagesComm
         NChars = Len(PkgData)
         If NChars = 0 Then Exit Sub
 
-        zz = Utils.AscB(Mid$(PkgData, NChars, 1))
+        checksumHigh = Utils.AscB(Mid$(PkgData, NChars, 1))
         PkgData = Left$(PkgData, NChars - 1)
         NChars = NChars - 1
 
 
         If NChars > 0 Then
-            If zz = 16 Then
+            If checksumHigh = 16 Then
                 If Utils.AscB(Mid$(PkgData, NChars, 1)) = 16 Then
                     PkgData = Left$(PkgData, NChars - 1)
                     NChars = NChars - 1
@@ -402,12 +402,12 @@ Friend Class PackagesComm
                 End If
             End If
 
-            yy = Utils.AscB(Mid$(PkgData, NChars, 1))
+            checksumLow = Utils.AscB(Mid$(PkgData, NChars, 1))
 
             PkgData = Left$(PkgData, NChars - 1)
             NChars = NChars - 1
             If NChars > 0 Then
-                If yy = 16 Then
+                If checksumLow = 16 Then
                     If Utils.AscB(Mid$(PkgData, NChars, 1)) = 16 Then
                         PkgData = Left$(PkgData, NChars - 1)
                         NChars = NChars - 1
@@ -418,11 +418,11 @@ Friend Class PackagesComm
                     End If
                 End If
 
-                xx = Utils.AscB(Mid$(PkgData, NChars, 1))
+                lengthHigh = Utils.AscB(Mid$(PkgData, NChars, 1))
                 PkgData = Left$(PkgData, NChars - 1)
                 NChars = NChars - 1
                 If NChars > 0 Then
-                    If xx = 16 Then
+                    If lengthHigh = 16 Then
                         If Utils.AscB(Mid$(PkgData, NChars, 1)) = 16 Then
                             PkgData = Left$(PkgData, NChars - 1)
                             NChars = NChars - 1
@@ -433,11 +433,11 @@ Friend Class PackagesComm
                         End If
                     End If
 
-                    ww = Utils.AscB(Mid$(PkgData, NChars, 1))
+                    lengthLow = Utils.AscB(Mid$(PkgData, NChars, 1))
                     PkgData = Left$(PkgData, NChars - 1)
                     NChars = NChars - 1
                     If NChars > 0 Then
-                        If ww = 16 Then
+                        If lengthLow = 16 Then
                             If Utils.AscB(Mid$(PkgData, NChars, 1)) = 16 Then
                                 PkgData = Left$(PkgData, NChars - 1)
                                 NChars = NChars - 1
@@ -449,9 +449,9 @@ Friend Class PackagesComm
                         End If
 
                         Dim Pkglen As Integer
-                        Pkglen = xx * 256 + ww      'This is the package length as sent by the ECU internal data
+                        Pkglen = lengthHigh * 256 + lengthLow      'This is the package length as sent by the ECU internal data
 
-                        If Pkglen = NChars And zz = (PkgChkSum \ 256) Mod 256 And yy = PkgChkSum Mod 256 Then
+                        If Pkglen = NChars And checksumHigh = (PkgChkSum \ 256) Mod 256 And checksumLow = PkgChkSum Mod 256 Then
                             DataErr = False
                             Dim l As Integer
 

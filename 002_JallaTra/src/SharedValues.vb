@@ -29,9 +29,9 @@ Public Class SharedValues
   ''' arguments give 24. ByRef Byte parameters pass a pointer to a buffer's first element.
   ''' </summary>
   Declare Function VB_Init Lib "cbx_enc_2_0" Alias "_VB_Init@24" (ByVal mode As Integer, ByRef initVector As Byte, ByVal Key As String, ByVal keyLength As Integer, ByVal encryptionType As Integer, ByRef ptrHandle As Integer) As Integer
-  Declare Function VB_Encrypt Lib "cbx_enc_2_0" Alias "_VB_Encrypt@20" (ByVal handle_Renamed As Integer, ByRef initVector As Byte, ByRef plainText As Byte, ByRef cipherText As Byte, ByRef textLen As Integer) As Integer
-  Declare Function VB_Decrypt Lib "cbx_enc_2_0" Alias "_VB_Decrypt@20" (ByVal handle_Renamed As Integer, ByRef initVector As Byte, ByRef cipherText As Byte, ByRef plainText As Byte, ByRef textLen As Integer) As Integer
-  Declare Function VB_Cleanup Lib "cbx_enc_2_0" Alias "_VB_Cleanup@4" (ByVal handle_Renamed As Integer) As Integer
+  Declare Function VB_Encrypt Lib "cbx_enc_2_0" Alias "_VB_Encrypt@20" (ByVal handle As Integer, ByRef initVector As Byte, ByRef plainText As Byte, ByRef cipherText As Byte, ByRef textLen As Integer) As Integer
+  Declare Function VB_Decrypt Lib "cbx_enc_2_0" Alias "_VB_Decrypt@20" (ByVal handle As Integer, ByRef initVector As Byte, ByRef cipherText As Byte, ByRef plainText As Byte, ByRef textLen As Integer) As Integer
+  Declare Function VB_Cleanup Lib "cbx_enc_2_0" Alias "_VB_Cleanup@4" (ByVal handle As Integer) As Integer
 
   Public Shared EncryptionKey As String
   <ThreadStatic()> Public Shared encHandle As Integer

@@ -11,7 +11,7 @@ Public Class SoftwareConnections
 
 		If loggingIn Then
 
-			Dim id As Boolean = False
+			Dim rowExists As Boolean = False
 			Using cn As DbConnection = DAL.Common.GetNewConnection
 				Using cm As DbCommand = DAL.Common.GetNewCommand("SELECT Count(*) AS RCount FROM SoftwareConnections WHERE PrincipalID = 'afcba8ca-6327-4e6b-b7a5-dc04c7df884b' AND MachineName = @MachineName AND SoftwareName = @SoftwareName ", cn)
 					cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@MachineName", DAL.DbDataType.NVarChar, -1, Environment.MachineName))
@@ -21,7 +21,7 @@ Public Class SoftwareConnections
 						If rdr.HasRows Then
 							While rdr.Read
 								If rdr("RCount") > 0 Then
-									id = True
+									rowExists = True
 								End If
 							End While
 						End If
@@ -32,7 +32,7 @@ Public Class SoftwareConnections
 
 			' The count check picks between UPDATE and INSERT. Two instances starting at the same
 			' time could both see zero and both insert.
-			If id Then
+			If rowExists Then
 
 				' Only a start also refreshes LastLogIn and SoftwareVersion. Later calls just move
 				' LastSeen.
