@@ -240,8 +240,7 @@ Friend Class CommsSettings
 
 	End Sub
 	Public Shared Function IsDGA() As Boolean
-		Dim configValue As Boolean = False
-		Return configValue
+		Return False
 
 	End Function
 End Class

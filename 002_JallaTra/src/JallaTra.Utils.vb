@@ -7,7 +7,7 @@ Friend Class Utils
     ''' and longer input is cut; "AB" with 4 gives "AB" plus two nulls.
     ''' </summary>
     Shared Function PadN(processString As String, newlen As Short) As String
-        Return Left(processString & StrDup(newlen, vbNullChar), CInt(newlen))
+        Return Left(processString & StrDup(newlen, vbNullChar), newlen)
     End Function
 
     ''' <summary>
@@ -110,12 +110,12 @@ Err:
     Public Shared Function calcdec2bin(ByRef DecimalNum As Long) As String
         On Error Resume Next
         Dim Num As Long = DecimalNum
-        Dim bin As String = Trim(Str(CLng(Num) Mod 2))
+        Dim bin As String = Trim(Str(Num Mod 2))
 
         Num = Num \ 2
 
         While Num <> 0
-            bin = Trim(Str(CLng(Num) Mod 2)) & bin
+            bin = Trim(Str(Num Mod 2)) & bin
             Num = Num \ 2
         End While
 
@@ -151,12 +151,12 @@ Err:
     Public Shared Function calcdec2binFull(DecimalNum As Long) As String
         On Error Resume Next
         Dim Num As Long = DecimalNum
-        Dim bin As String = Trim(Str(CLng(Num) Mod 2))
+        Dim bin As String = Trim(Str(Num Mod 2))
 
         Num = Num \ 2
 
         While Num <> 0
-            bin = Trim(Str(CLng(Num) Mod 2)) & bin
+            bin = Trim(Str(Num Mod 2)) & bin
             Num = Num \ 2
         End While
 

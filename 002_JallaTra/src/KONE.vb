@@ -1142,7 +1142,7 @@ Friend Class KONE
             If koneConnection.Sock.Connected AndAlso TypeOf (koneConnection.Sock.RemoteEndPoint) Is Net.IPEndPoint Then
                 ' Host must be stored in the form IPAddress.ToString prints, or this comparison
                 ' closes the socket on each call. A changed Host or Port forces a reconnect here.
-                If CType(CType(koneConnection.Sock.RemoteEndPoint, Net.IPEndPoint).Address.ToString(), String) <> koneConnection.Host OrElse CType(CType(koneConnection.Sock.RemoteEndPoint, Net.IPEndPoint).Port, Double) <> koneConnection.Port Then
+                If CType(koneConnection.Sock.RemoteEndPoint, Net.IPEndPoint).Address.ToString() <> koneConnection.Host OrElse CType(CType(koneConnection.Sock.RemoteEndPoint, Net.IPEndPoint).Port, Double) <> koneConnection.Port Then
                     CloseSocket(koneConnection)
                 End If
             End If
@@ -1160,7 +1160,7 @@ Friend Class KONE
                 End Try
                 ' try to connect to the remote port, and wait to see what response it gives.
                 If koneConnection.Sock.Connected Then
-                    ErrorManagement.LogInfo(String.Format("Connection Made To Network Port : {0}:{1}", CStr(koneConnection.Host), CStr(koneConnection.Port)))
+                    ErrorManagement.LogInfo(String.Format("Connection Made To Network Port : {0}:{1}", koneConnection.Host, koneConnection.Port))
                     ' The heartbeat goes out right after connecting, before any other message.
                     koneConnection.Sock.Send(HeartBeat())
                 End If
@@ -1176,7 +1176,7 @@ Friend Class KONE
             Return koneConnection.Sock.Connected
         Finally
             If Not koneConnection.Sock.Connected Then
-                ErrorManagement.LogError(String.Format("Failed to open Network Port : {0}:{1}", CStr(koneConnection.Host), CStr(koneConnection.Port)))
+                ErrorManagement.LogError(String.Format("Failed to open Network Port : {0}:{1}", koneConnection.Host, koneConnection.Port))
                 Threading.Thread.Sleep(1000)
             End If
         End Try

@@ -303,7 +303,6 @@ Public Class MainLoop
         SharedValues.Socket.ReceiveTimeout = 500
         SharedValues.Socket.SendTimeout = 5000
 
-        Dim dt As New DataTable
         Dim lstPanels As New List(Of Panel)
 
         SharedValues.TryInactivePanelsCOM = DateTime.UtcNow
@@ -343,7 +342,6 @@ Public Class MainLoop
                 End If
                 Thread.Sleep(60000)
             Finally
-                dt.Dispose()
                 ' "/" gives a Double, which is rounded when passed as milliseconds. For
                 ' example, 1001 becomes 500.5, which rounds to even as 500.
                 Thread.Sleep(SharedValues.SendRecWaitTimer / 2)

@@ -232,7 +232,6 @@ Friend Class Tranactions
                                                 End If
 
                                                 AccessType_ID = DR.Item("ID")
-                                                Dim Door_ID As Guid = DR.Item("Door_ID")
                                             End If
                                         End Using
                                         DBC.Close()
