@@ -69,7 +69,7 @@ Partial Friend Class PackageProcessing
                 Return "Input Names"
             Case Enums.PackageType.SETPANEL_READERNAMES
                 Select Case MemoryLocation
-                    ' "2545" is also labelled RTE under ANTIPASSBACK_DUALCUSTODY, so both command
+                    ' "2545" is also labelled RTE under SETPANEL_READERINFO, so both command
                     ' codes give the same label for this address.
                     Case "2545"
                         Return "RTE"
