@@ -281,7 +281,7 @@ Partial Friend Class PackageProcessing
                                         End If
                                     End If
                                 End If
-                            Case 48
+                            Case Enums.PackageType.SETPANEL_UPLOADALLCARDS
                                 'Export Card List
                                 Dim group_result As Boolean = False
                                 ' Status 30 marks the export as in progress. An interrupted export
@@ -1475,10 +1475,10 @@ Partial Friend Class PackageProcessing
                                 End Select
                             ' These actions are a plain upload of the stored package text to its
                             ' own address and bank.
-                            Case 19, 20, 21, 58, 59
+                            Case Enums.PackageType.SETPANEL_DOORTIMER1, Enums.PackageType.SETPANEL_DOORTIMER2, Enums.PackageType.SETPANEL_DOORTIMER3, Enums.PackageType.SETPANEL_DOORTIMER4, Enums.PackageType.SETPANEL_DOORTIMER5
                                 PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                 cmd_success = PackagesComm.SendPackage(Package_string)
-                            Case 34
+                            Case Enums.PackageType.SETPANEL_NEWPASSWORD
                                 PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                 cmd_success = PackagesComm.SendPackage(Package_string)
                                 ' After a successful write to &H508, the package text is reloaded
@@ -1876,7 +1876,7 @@ Partial Friend Class PackageProcessing
                                     PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, &H18, 0)
                                     cmd_success = PackagesComm.SendPackage(Package_string)
                                 End If
-                            Case 87
+                            Case Enums.PackageType.WatchDog
                                 Dim log_text As String = "Serial Number: " & ToPanel.Serial
                                 ' One byte is read at &HFF. On success, it is logged under
                                 ' category 27 only if a value came back; a failed read is logged
@@ -1892,13 +1892,13 @@ Partial Friend Class PackageProcessing
                                     log_text = log_text & Environment.NewLine & "Error Retrieving WDT Reset Value"
                                     Commands.WriteSystemLog(ToPanel.Site_ID.ToString(), 27, log_text)
                                 End If
-                            Case 92
+                            Case Enums.PackageType.SetAntiPassBackResetTimer
                                 PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                 cmd_success = PackagesComm.SendPackage(Package_string)
-                            Case 28
+                            Case Enums.PackageType.SETPANEL_AUTODIALCOMMAND
                                 PackagesComm.CreateUploadPackage(ToPanel.Serial, Package_string, MemoryLocation, MemoryBank)
                                 cmd_success = PackagesComm.SendPackage(Package_string)
-                            Case 131
+                            Case Enums.PackageType.CallbackTime
                                 If (IsNumeric(Package_string)) Then
                                     ' Numeric text becomes a single character with that code, so
                                     ' "65" becomes "A". Non-numeric text sends nothing.
@@ -1911,7 +1911,7 @@ Partial Friend Class PackageProcessing
                                 Dim J16 As String = String.Empty
                                 Dim J3 As String = String.Empty
                                 Dim J15 As String = String.Empty
-                                Dim Talk As String = String.Empty
+                                Dim Master As String = String.Empty
                                 Dim response As String = String.Empty
                                 Dim request As String = String.Empty
                                 Dim temp_array As String = String.Empty
@@ -2205,27 +2205,27 @@ Partial Friend Class PackageProcessing
                                         ' Nothing when the test did not run, and is then stored as
                                         ' NULL.
                                         If TestSuccessful_Fire Then
-                                            J15 = CStr(J15 & "P")
+                                            J15 = J15 & "P"
                                         Else
-                                            J15 = CStr(J15 & "F")
+                                            J15 = J15 & "F"
                                         End If
 
                                         If TestSuccessful_LowBattery Then
-                                            J15 = CStr(J15 & "P")
+                                            J15 = J15 & "P"
                                         Else
-                                            J15 = CStr(J15 & "F")
+                                            J15 = J15 & "F"
                                         End If
 
                                         If TestSuccessful_Tamper Then
-                                            J15 = CStr(J15 & "P")
+                                            J15 = J15 & "P"
                                         Else
-                                            J15 = CStr(J15 & "F")
+                                            J15 = J15 & "F"
                                         End If
 
                                         If TestsuccessfulUO Then
-                                            J15 = CStr(J15 & "P")
+                                            J15 = J15 & "P"
                                         Else
-                                            J15 = CStr(J15 & "F")
+                                            J15 = J15 & "F"
                                         End If
 
                                     End If
@@ -2242,7 +2242,7 @@ Partial Friend Class PackageProcessing
 
                                     If Utils.AscB(CChar(response)) = 0 Then
 
-                                        Talk = CStr("Is Master")
+                                        Master = "Is Master"
                                     Else
                                         response = Nothing
                                         request = Nothing
@@ -2254,9 +2254,9 @@ Partial Friend Class PackageProcessing
                                                     Using rdr As DbDataReader = cmd.ExecuteReader()
                                                         If rdr.HasRows Then
                                                             rdr.Read()
-                                                            Talk = rdr("SerialNumber")
+                                                            Master = rdr("SerialNumber")
                                                         Else
-                                                            Talk = "NA"
+                                                            Master = "NA"
                                                         End If
                                                     End Using
                                                     conn.Close()
@@ -2300,7 +2300,7 @@ Partial Friend Class PackageProcessing
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PCBBoardRevision", DAL.DbDataType.NVarChar, 10, FPGAVersion))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@FPGACodeRevision", DAL.DbDataType.NVarChar, 10, SerialNumber))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PanelTime", DAL.DbDataType.DateTime, 8, Format(PanelTime, "yyyy-MM-dd HH:mm:ss")))
-                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master", DAL.DbDataType.NVarChar, 10, Talk))
+                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master", DAL.DbDataType.NVarChar, 10, Master))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@IsHoliday", DAL.DbDataType.Bit, 1, in_holiday))
 
                                         conn.Open()

@@ -372,7 +372,7 @@ Friend Class PackagesComm
     Public Shared Sub VerifyData(ByRef PkgData As String, ByRef PkgChkSum As Integer, ByRef OpCode As Enums.OptCodes, ByRef DataErr As Boolean)
 
         Dim NChars As Integer
-        Dim xx, yy, zz, ww As Integer
+        Dim lengthHigh, checksumLow, checksumHigh, lengthLow As Integer
 
         DataErr = True
 
@@ -385,13 +385,13 @@ Friend Class PackagesComm
         NChars = Len(PkgData)
         If NChars = 0 Then Exit Sub
 
-        zz = Utils.AscB(Mid$(PkgData, NChars, 1))
+        checksumHigh = Utils.AscB(Mid$(PkgData, NChars, 1))
         PkgData = Left$(PkgData, NChars - 1)
         NChars = NChars - 1
 
 
         If NChars > 0 Then
-            If zz = 16 Then
+            If checksumHigh = 16 Then
                 If Utils.AscB(Mid$(PkgData, NChars, 1)) = 16 Then
                     PkgData = Left$(PkgData, NChars - 1)
                     NChars = NChars - 1
@@ -402,12 +402,12 @@ Friend Class PackagesComm
                 End If
             End If
 
-            yy = Utils.AscB(Mid$(PkgData, NChars, 1))
+            checksumLow = Utils.AscB(Mid$(PkgData, NChars, 1))
 
             PkgData = Left$(PkgData, NChars - 1)
             NChars = NChars - 1
             If NChars > 0 Then
-                If yy = 16 Then
+                If checksumLow = 16 Then
                     If Utils.AscB(Mid$(PkgData, NChars, 1)) = 16 Then
                         PkgData = Left$(PkgData, NChars - 1)
                         NChars = NChars - 1
@@ -418,11 +418,11 @@ Friend Class PackagesComm
                     End If
                 End If
 
-                xx = Utils.AscB(Mid$(PkgData, NChars, 1))
+                lengthHigh = Utils.AscB(Mid$(PkgData, NChars, 1))
                 PkgData = Left$(PkgData, NChars - 1)
                 NChars = NChars - 1
                 If NChars > 0 Then
-                    If xx = 16 Then
+                    If lengthHigh = 16 Then
                         If Utils.AscB(Mid$(PkgData, NChars, 1)) = 16 Then
                             PkgData = Left$(PkgData, NChars - 1)
                             NChars = NChars - 1
@@ -433,11 +433,11 @@ Friend Class PackagesComm
                         End If
                     End If
 
-                    ww = Utils.AscB(Mid$(PkgData, NChars, 1))
+                    lengthLow = Utils.AscB(Mid$(PkgData, NChars, 1))
                     PkgData = Left$(PkgData, NChars - 1)
                     NChars = NChars - 1
                     If NChars > 0 Then
-                        If ww = 16 Then
+                        If lengthLow = 16 Then
                             If Utils.AscB(Mid$(PkgData, NChars, 1)) = 16 Then
                                 PkgData = Left$(PkgData, NChars - 1)
                                 NChars = NChars - 1
@@ -449,9 +449,9 @@ Friend Class PackagesComm
                         End If
 
                         Dim Pkglen As Integer
-                        Pkglen = xx * 256 + ww      'This is the package length as sent by the ECU internal data
+                        Pkglen = lengthHigh * 256 + lengthLow      'This is the package length as sent by the ECU internal data
 
-                        If Pkglen = NChars And zz = (PkgChkSum \ 256) Mod 256 And yy = PkgChkSum Mod 256 Then
+                        If Pkglen = NChars And checksumHigh = (PkgChkSum \ 256) Mod 256 And checksumLow = PkgChkSum Mod 256 Then
                             DataErr = False
                             Dim l As Integer
 
@@ -594,9 +594,9 @@ Friend Class PackagesComm
     Public Shared Sub SendACK(ByVal SNum As String, ByVal Alarms As Boolean)
         Dim pkg As String
         If Alarms Then
-            pkg = GsAssembleDataPackage(81, SNum, String.Empty)
+            pkg = GsAssembleDataPackage(Enums.OptCodes.ALARM_ACK, SNum, String.Empty)
         Else
-            pkg = GsAssembleDataPackage(149, SNum, String.Empty)
+            pkg = GsAssembleDataPackage(Enums.OptCodes.TRANS_ACK, SNum, String.Empty)
         End If
         Senddata(pkg)
     End Sub
@@ -677,7 +677,7 @@ Friend Class PackagesComm
         Dim spquery As String
         Dim newitemrow As Guid
 
-        If requestedaction = 48 Or requestedaction = 49 Then
+        If requestedaction = Enums.PackageType.SETPANEL_UPLOADALLCARDS Or requestedaction = Enums.PackageType.SETPANEL_UPLOADCHANGEDCARDS Then
             If Not String.IsNullOrWhiteSpace(Answer) Then
                 Answer = "WAIT"
             Else
@@ -1485,7 +1485,7 @@ Friend Class PackagesComm
 
         '	Add in the password an RUB entry for opcodes that require a password
 
-        If piOpCode = 115 OrElse piOpCode = 114 OrElse piOpCode = 122 Then
+        If piOpCode = Enums.OptCodes.GO_ONLINE OrElse piOpCode = Enums.OptCodes.GO_ONLINEKEPP OrElse piOpCode = Enums.OptCodes.DGA_GO_ONLINE Then
             psPWord = Utils.PadN(RTrim(psPWord) + Chr(&HD), 7)     'Pad on the ending RUB
 
             'make sure that any imbedded 10h values are doubled when

@@ -3,10 +3,10 @@ Imports System.Data.SqlClient
 ''' <summary>
 ''' A user of its own with a site of its own (an access panel with one door and reader, an
 ''' elevator bank with one floor, two groups and a door schedule), written straight into the
-''' test database, so the W15-W17 tests see only their own rows.
+''' test database, so the report, schedule and access level tests see only their own rows.
 ''' </summary>
 Public Class ReportsSchedulesSite
-    Public ReadOnly UserName As String = "w15-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Public ReadOnly UserName As String = "reports-" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Public ReadOnly UserID As Guid = Guid.NewGuid()
     Public ReadOnly SiteID As Guid = Guid.NewGuid()
     Public ReadOnly PanelID As Guid = Guid.NewGuid()
@@ -32,12 +32,12 @@ Public Class ReportsSchedulesSite
         Next
         Execute("INSERT INTO Site (ID, Name) VALUES (@p0, @p1)", SiteID, "Site " & UserName)
         Execute("INSERT INTO ValvivioPrincipalSites (Principal_ID, Site_ID) VALUES (@p0, @p1)", UserID, SiteID)
-        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@p0, @p1, 0, 'W15A', '0', 'Front panel', 1)", PanelID, SiteID)
+        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@p0, @p1, 0, 'A1', '0', 'Front panel', 1)", PanelID, SiteID)
         Execute("INSERT INTO ACU (Panel_ID) VALUES (@p0)", PanelID)
         Execute("INSERT INTO Door (ID, Panel_ID, Number, Name) VALUES (@p0, @p1, 1, 'Front door')", DoorID, PanelID)
         Execute("INSERT INTO Reader (ID, Panel_ID, Number) VALUES (@p0, @p1, 1)", ReaderID, PanelID)
         Execute("INSERT INTO DoorReaders (Door_ID, Reader_ID) VALUES (@p0, @p1)", DoorID, ReaderID)
-        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@p0, @p1, 4, 'W15E', '0', 'Lift panel', 2)", ElevatorPanelID, SiteID)
+        Execute("INSERT INTO Panel (ID, Site_ID, Type, SerialNumber, Password, Name, Number) VALUES (@p0, @p1, 4, 'E1', '0', 'Lift panel', 2)", ElevatorPanelID, SiteID)
         Execute("INSERT INTO Bank (ID, Site_ID, Name) VALUES (@p0, @p1, 'Lifts')", BankID, SiteID)
         Execute("INSERT INTO ECU (Panel_ID, Bank_ID) VALUES (@p0, @p1)", ElevatorPanelID, BankID)
         Execute("INSERT INTO [Floor] (ID, Name, Number) VALUES (@p0, 'Lobby', 1)", FloorID)
@@ -122,7 +122,7 @@ Public Class ReportsSchedulesSite
 End Class
 
 ''' <summary>
-''' W15 transaction report through the site.
+''' The transaction report through the site.
 ''' </summary>
 Public Class ReportsTests
     <Fact>
@@ -160,7 +160,7 @@ Public Class ReportsTests
 End Class
 
 ''' <summary>
-''' W16 schedules through the site.
+''' Schedules through the site.
 ''' </summary>
 Public Class SchedulesTests
     <Fact>
@@ -214,7 +214,7 @@ Public Class SchedulesTests
 End Class
 
 ''' <summary>
-''' W17 group access levels through the site.
+''' Group access levels through the site.
 ''' </summary>
 Public Class GroupAccessLevelsTests
     <Fact>

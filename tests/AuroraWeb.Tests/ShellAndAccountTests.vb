@@ -2,10 +2,10 @@ Imports System.ComponentModel.DataAnnotations
 Imports System.IO
 Imports Valvivio
 
-' W1-W3 through the hosted site (WebHost), on the SQL Server stand-in (SQLSERVER_PORT, schema loaded).
+' The shell, sign-in and preferences through the hosted site (WebHost), on the SQL Server stand-in (SQLSERVER_PORT, schema loaded).
 Public Class ShellAndAccountTests
 
-    ' W1: the menu, About, the passthroughs for scripts, styles and images, and the logo (the default
+    ' The menu, About, the passthroughs for scripts, styles and images, and the logo (the default
     ' image as JPEG, or the custom logo stored in the settings once loaded).
     <Fact>
     Public Sub Shell_MenuAboutPassthroughsAndLogo()
@@ -35,7 +35,7 @@ Public Class ShellAndAccountTests
         End Using
     End Sub
 
-    ' W1: each error page sends to the menu with its message, or shows itself when displayMain is
+    ' Each error page sends to the menu with its message, or shows itself when displayMain is
     ' False; an unknown address ends on the menu with the not-found message.
     <Theory>
     <InlineData("/Home/NotFound", "The requested feature was not found.")>
@@ -53,29 +53,29 @@ Public Class ShellAndAccountTests
         End Using
     End Sub
 
-    ' W2: the sign-in form; a sign-in answers the licence message (the licence stays in force).
+    ' The sign-in form; a sign-in answers the licence message (the licence stays in force).
     ' Behind it: a wrong password is refused, a right one stops at the seat check; a user who must
     ' change the password has no session until it is changed; LogOff ends the session.
     <Fact>
     Public Sub SignInAndOut_LicenceRefusesThenForcedPasswordChangeAndLogOff()
         Using site = WebHost.Start()
-            site.AddUser("w2", "IsWebEnabled")
+            site.AddUser("signin", "IsWebEnabled")
             Dim form = site.Get("/Account/LogOn").Text
             Assert.Contains("name=""UserName""", form)
             Assert.Contains("name=""NewPassword""", form)
-            Dim answer = site.Post("/Account/LogOn", "UserName", "w2", "Password", "admin")
+            Dim answer = site.Post("/Account/LogOn", "UserName", "signin", "Password", "admin")
             Assert.Contains("This system is not licensed for the web client.", answer.Text)
             Dim authCookieName As String = site.Site.Run(Function() System.Web.Security.FormsAuthentication.FormsCookieName)
             Assert.Null(site.Cookie(authCookieName))
 
-            Assert.True(site.Site.Run(Function() ValvivioPrincipal.Login("w2", "wrong", Nothing) Is Nothing))
-            Assert.Contains("NoLicensesAvailableException", Assert.ThrowsAny(Of Exception)(Function() site.Site.Run(Function() ValvivioPrincipal.Login("w2", "admin", Nothing))).Message)
+            Assert.True(site.Site.Run(Function() ValvivioPrincipal.Login("signin", "wrong", Nothing) Is Nothing))
+            Assert.Contains("NoLicensesAvailableException", Assert.ThrowsAny(Of Exception)(Function() site.Site.Run(Function() ValvivioPrincipal.Login("signin", "admin", Nothing))).Message)
 
-            Assert.False(site.SignInAs("w2", "admin", Nothing))
+            Assert.False(site.SignInAs("signin", "admin", Nothing))
             Assert.StartsWith("/Account/LogOn", site.Get("/Account/UserPreferences").Location)
-            Assert.Throws(Of ValidationException)(Function() site.SignInAs("w2", "wrong", "New-password-1"))
-            Assert.True(site.SignInAs("w2", "admin", "New-password-1"))
-            Assert.Contains("<span>w2 |", site.Get("/Home/Index").Text)
+            Assert.Throws(Of ValidationException)(Function() site.SignInAs("signin", "wrong", "New-password-1"))
+            Assert.True(site.SignInAs("signin", "admin", "New-password-1"))
+            Assert.Contains("<span>signin |", site.Get("/Home/Index").Text)
 
             Dim authCookie As String = site.Cookie(authCookieName)
             Assert.Equal("/", site.Get("/Account/LogOff").Location)
@@ -84,15 +84,15 @@ Public Class ShellAndAccountTests
         End Using
     End Sub
 
-    ' W3: preferences saved and reloaded; working sites, theme, language and mobile view switched.
+    ' Preferences saved and reloaded; working sites, theme, language and mobile view switched.
     <Fact>
     Public Sub Preferences_SavedAndReloaded_WorkingSitesThemeLanguageAndView()
         Using site = WebHost.Start()
             Dim north As Guid = Guid.NewGuid(), south As Guid = Guid.NewGuid()
-            site.Site.Execute("INSERT INTO Site (ID, Name) VALUES (@North, 'W3 North'), (@South, 'W3 South')", "@North", north, "@South", south)
-            site.AddUser("w3", "IsWebEnabled")
-            site.SignInAs("w3")
-            Assert.Contains("W3 South", site.Get("/Account/UserPreferences?returnUrl=/Home/Index").Text)
+            site.Site.Execute("INSERT INTO Site (ID, Name) VALUES (@North, 'North wing'), (@South, 'South wing')", "@North", north, "@South", south)
+            site.AddUser("prefs", "IsWebEnabled")
+            site.SignInAs("prefs")
+            Assert.Contains("South wing", site.Get("/Account/UserPreferences?returnUrl=/Home/Index").Text)
 
             site.Post("/Account/UserPreferences", "PreferredLanguage", "pt", "EnrollNewPeopleInAllSites", "true", "AutoEnrollCredToAllPersonsSites", "false",
                       "PreferredSites", north.ToString(), "ReturnURL", "/Home/Index", "SortOn", "Surname", "SortDirection", "DESC")

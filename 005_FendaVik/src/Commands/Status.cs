@@ -131,9 +131,9 @@ namespace FendaVik.Commands
                     header[n] = data[n];
 
                 //pass header to struct
-                object param2b = mystruct;
-                Deserialize(ref header, header.Length, mystruct.GetType(), ref param2b);
-                mystruct = (StatusStruct)param2b;
+                object obj = mystruct;
+                Deserialize(ref header, header.Length, mystruct.GetType(), ref obj);
+                mystruct = (StatusStruct)obj;
                 this.MapToAttributs(mystruct);
             }
             catch (Exception ex)
@@ -146,7 +146,7 @@ namespace FendaVik.Commands
 
         private void MapToAttributs(StatusStruct statusStruct)
         {
-            this.DeviceName = Encoding.ASCII.GetString(statusStruct.DeviceName);
+            this.DeviceName = Encoding.ASCII.GetString(statusStruct.DeviceName).TrimEnd('\0');
             this.FirmwareVersion = Encoding.ASCII.GetString(statusStruct.FirmwareVersion);
             this.BootloaderVersion = Encoding.ASCII.GetString(statusStruct.BootLoaderVersion);
             this.HardwareVersion = Encoding.ASCII.GetString(statusStruct.HardwareVersion);
@@ -195,7 +195,7 @@ namespace FendaVik.Commands
             builder.AppendLine(String.Format("\t {0}: {1}", "Master User Count 3", this.MasterUserCount3));
             builder.AppendLine(String.Format("\t {0}: {1}", "Master User Count 4", this.MasterUserCount4));
             builder.AppendLine(String.Format("\t {0}: {1}", "Device Mode", this.DeviceMode));
-            builder.AppendLine(String.Format("\t {0}: {1}", "IO Status", this.IOStatus.ToString()));
+            builder.AppendLine(String.Format("\t {0}: {1}", "IO Status", this.IOStatus));
             builder.AppendLine(String.Format("\t {0}: {1}", "Cmd Version Types", this.CmdVersionTypes));
 
             return builder.ToString();

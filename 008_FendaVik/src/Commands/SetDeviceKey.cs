@@ -71,6 +71,17 @@ namespace FendaVik.Commands
         {
             try
             {
+                if (this.DataType != DataTypes.Request)
+                {
+                    var reply = new DevicekeyStructReply();
+                    var replySize = Marshal.SizeOf(reply);
+                    if (data.Length < replySize) return false;
+                    var replyByteArray = data.Take(replySize).ToArray();
+                    object replyObj = reply;
+                    Deserialize(ref replyByteArray, replyByteArray.Length, reply.GetType(), ref replyObj);
+                    MapToAttributs((DevicekeyStructReply)replyObj);
+                    return true;
+                }
                 var instance = new DevicekeyStruct();
                 var structSize = Marshal.SizeOf(instance);
                 if (data.Length < structSize) return false;
@@ -121,7 +132,7 @@ namespace FendaVik.Commands
             if (DataType == DataTypes.Request)
             {
                 builder.AppendLine(string.Format("\t IsEnabled: {0}", IsEnabled));
-                builder.AppendLine("\t Key: 0x" + BitConverter.ToString(Key).Replace("-", ", 0x"));
+                builder.AppendLine("\t Key: 0x" + BitConverter.ToString(Key ?? new byte[0]).Replace("-", ", 0x"));
                 builder.AppendLine(string.Format("\t Time Duration In Minutes: {0}", TimeDuration));
             }
             else
