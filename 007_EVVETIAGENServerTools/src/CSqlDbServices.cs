@@ -565,6 +565,20 @@ namespace EVVETIA.GEN.Server.Tools
 		}
 
 		// Doubles single quotes so the value can be placed inside a SQL string literal
+		// Adds to the command a copy of each parameter of the given one: name, type, size, direction and value.
+		private static void CopyParameters(SqlCommand source, SqlCommand target)
+		{
+			for(int i=0; i<source.Parameters.Count; i++)
+			{
+				target.Parameters.Add(new SqlParameter(
+					source.Parameters[i].ParameterName, source.Parameters[i].SqlDbType,
+					source.Parameters[i].Size, source.Parameters[i].Direction,
+					false, 0, 0,
+					string.Empty, DataRowVersion.Default,
+					source.Parameters[i].Value));
+			}
+		}
+
 		private static string EscapeSqlLiteral(string value)
 		{
 			if (value == null)
@@ -1170,18 +1184,7 @@ namespace EVVETIA.GEN.Server.Tools
 			try
 			{
 				oSqlCon.Open();
-				if(sqlCom.Parameters.Count > 0)
-				{
-					for(int i=0; i<sqlCom.Parameters.Count; i++)
-					{
-						oSqlCmd.Parameters.Add(new SqlParameter(
-							sqlCom.Parameters[i].ParameterName, sqlCom.Parameters[i].SqlDbType,
-							sqlCom.Parameters[i].Size, sqlCom.Parameters[i].Direction,
-							false, 0, 0,
-							string.Empty, DataRowVersion.Default,
-							sqlCom.Parameters[i].Value));
-					}
-				}
+				CopyParameters(sqlCom, oSqlCmd);
 
 				ret=oSqlCmd.ExecuteNonQuery();
 			}
@@ -1263,15 +1266,7 @@ namespace EVVETIA.GEN.Server.Tools
 			try
 			{
 				oSqlCon.Open();
-				for(int i=0; i<sqlCom.Parameters.Count; i++)
-				{
-					oSqlCmd.Parameters.Add(new SqlParameter(
-						sqlCom.Parameters[i].ParameterName, sqlCom.Parameters[i].SqlDbType,
-						sqlCom.Parameters[i].Size, sqlCom.Parameters[i].Direction,
-						false, 0, 0,
-						string.Empty, DataRowVersion.Default,
-						sqlCom.Parameters[i].Value));
-				}
+				CopyParameters(sqlCom, oSqlCmd);
 				using (SqlDataAdapter da = new SqlDataAdapter(oSqlCmd))
 				{
 					String tableName = "tbl" + ds.Tables.Count.ToString();

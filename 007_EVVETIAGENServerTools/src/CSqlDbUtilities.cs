@@ -1028,15 +1028,7 @@ namespace EVVETIA.GEN.Server.Tools
             try
             {
                 dbCon.Open();
-                if (sqlCom.Parameters.Count > 0)
-                {
-                    for (int i = 0; i < sqlCom.Parameters.Count; i++)
-                    {
-                        dbcmd.Parameters.Add(new SqlParameter(sqlCom.Parameters[i].ParameterName, sqlCom.Parameters[i].SqlDbType, sqlCom.Parameters[i].Size, sqlCom.Parameters[i].Direction, false,
-                                                                          0, 0,
-                                                                          string.Empty, DataRowVersion.Default, sqlCom.Parameters[i].Value));
-                    }
-                }
+                CopyParameters(sqlCom, dbcmd);
                 iLinesAffected = dbcmd.ExecuteNonQuery();
             }
             catch (Exception objExc)
@@ -1105,6 +1097,17 @@ namespace EVVETIA.GEN.Server.Tools
             return ds;
         }
 
+        // Adds to the command a copy of each parameter of the given one: name, type, size, direction and value.
+        private static void CopyParameters(SqlCommand source, SqlCommand target)
+        {
+            for (int i = 0; i < source.Parameters.Count; i++)
+            {
+                target.Parameters.Add(new SqlParameter(source.Parameters[i].ParameterName, source.Parameters[i].SqlDbType, source.Parameters[i].Size, source.Parameters[i].Direction, false,
+                                                       0, 0,
+                                                       string.Empty, DataRowVersion.Default, source.Parameters[i].Value));
+            }
+        }
+
         public bool ExecuteSqlCommandInDS(SqlCommand sqlCom, ref DataSet ds)
         {
             if (ds == null)
@@ -1122,12 +1125,7 @@ namespace EVVETIA.GEN.Server.Tools
             try
             {
                 dbCon.Open();
-                for (int i = 0; i < sqlCom.Parameters.Count; i++)
-                {
-                    dbcmd.Parameters.Add(new SqlParameter(sqlCom.Parameters[i].ParameterName, sqlCom.Parameters[i].SqlDbType, sqlCom.Parameters[i].Size, sqlCom.Parameters[i].Direction, false,
-                                                          0, 0,
-                                                          string.Empty, DataRowVersion.Default, sqlCom.Parameters[i].Value));
-                }
+                CopyParameters(sqlCom, dbcmd);
                 using (System.Data.SqlClient.SqlDataAdapter dbda = new SqlDataAdapter(dbcmd))
                 {
                     string sTable = @"tbl" + ds.Tables.Count.ToString();
