@@ -145,9 +145,9 @@ Public Class PanelJobTests
         Assert.Contains($"1200004 card 00000000{CardHex}0010E1", standIn.Log)
     End Sub
 
-    ' A batch card saved through the web's business layer (Valvivio) is packed
-    ' as the panel holds it (Aurora: batch 12 hex from bit 20), so a transaction that carries only
-    ' that number names its person, and the card is downloaded in 17-byte mode.
+    ' A batch card saved through the web's business layer (Valvivio) is packed as the panel holds it
+    ' (Aurora: batch 12 hex from bit 20), so a transaction that carries only that number names its
+    ' person, and the card is downloaded in 17-byte mode.
     <Fact>
     Public Sub CommandQueue_DownloadsCardSavedOnTheWeb()
         Dim panel As Guid = AddPanel("1200003")
