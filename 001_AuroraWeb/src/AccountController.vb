@@ -49,10 +49,10 @@ Public Class AccountController
                 If HttpContext.Request.UrlReferrer IsNot Nothing Then returnedPath = HttpContext.Request.UrlReferrer.PathAndQuery
             End If
 
-            If String.IsNullOrEmpty(returnedPath) Then
+            If String.IsNullOrEmpty(returnedPath) OrElse Not Url.IsLocalUrl(returnedPath) Then
                 Return RedirectToAction("Index", "Home")
             Else
-                Return RedirectToAction(returnUrl)
+                Return Redirect(returnedPath)
             End If
         Else
             Return RedirectToAction("LogOn", "Account", New With {.returnUrl = returnedPath})
@@ -74,10 +74,10 @@ Public Class AccountController
                 If HttpContext.Request.UrlReferrer IsNot Nothing Then returnedPath = HttpContext.Request.UrlReferrer.PathAndQuery
             End If
 
-            If String.IsNullOrEmpty(returnedPath) Then
+            If String.IsNullOrEmpty(returnedPath) OrElse Not Url.IsLocalUrl(returnedPath) Then
                 Return RedirectToAction("Index", "Home")
             Else
-                Return RedirectToAction(returnUrl)
+                Return Redirect(returnedPath)
             End If
         Else
             Return View(New LogOnModel())
@@ -165,7 +165,7 @@ Public Class AccountController
                             ApplicationSettings.CardFormats.Refresh(False)
                         End If
 
-                        If Not String.IsNullOrEmpty(returnUrl) Then
+                        If Not String.IsNullOrEmpty(returnUrl) AndAlso Url.IsLocalUrl(returnUrl) Then
                             Return Redirect(returnUrl)
                         Else
                             Return RedirectToAction("Index", "Home")
@@ -199,6 +199,7 @@ Public Class AccountController
         Else
             Session("MobileView") = Not Request.Browser.IsMobileDevice
         End If
+        If Not Url.IsLocalUrl(returnUrl) Then Return RedirectToAction("Index", "Home")
         Return Redirect(returnUrl)
     End Function
 
@@ -224,6 +225,7 @@ Public Class AccountController
             cultureCookie.Value = cultureInfo.Name
             Response.Cookies.Set(cultureCookie)
         End If
+        If Not Url.IsLocalUrl(returnUrl) Then Return RedirectToAction("Index", "Home")
         Return Redirect(returnUrl)
     End Function
 
