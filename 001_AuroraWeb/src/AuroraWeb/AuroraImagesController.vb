@@ -16,7 +16,7 @@ Namespace AuroraWeb
             End If
             Dim contentType As String = "image/png"
 
-            If name.EndsWith("jpg") Or name.EndsWith("jpeg") Then
+            If name.EndsWith("jpg", StringComparison.OrdinalIgnoreCase) Or name.EndsWith("jpeg", StringComparison.OrdinalIgnoreCase) Then
                 contentType = "image/jpeg"
             End If
 
