@@ -14,7 +14,7 @@ Namespace AuroraWeb
             End If
             Dim contentType As String = "text/javascript"
 
-            If url.EndsWith("css") Then
+            If String.Equals(extension, ".css", StringComparison.OrdinalIgnoreCase) Then
                 contentType = "text/css"
             End If
 
