@@ -180,8 +180,9 @@ Namespace AuroraWeb
                     Try
                         site.TimeZones.Delete(schedule)
                         Return RedirectToAction("Index", New With {.ID = siteID})
-                    Catch
-                        Return RedirectToAction("Index", New With {.ID = siteID})
+                    Catch ex As Exception
+                        ErrorManagement.LogError(ex.ToString())
+                        Return RedirectToAction("Index", New With {.ID = siteID, .errorMessage = RetrieveResource("ProblemSaving")})
                     End Try
                 End If
 
