@@ -79,8 +79,12 @@ Namespace AuroraWeb
                 If panel IsNot Nothing AndAlso TypeOf panel Is ACU Then
                     Dim acu = DirectCast(panel, ACU)
                     Dim door = acu.Doors.FirstOrDefault(Function(x) Object.Equals(x.ID, doorID))
-                    door.Lock()
-                    relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                    If door IsNot Nothing Then
+                        door.Lock()
+                        relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                    Else
+                        customErrorMessage = RetrieveResource("MissingDoorStatusActionDetails")
+                    End If
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
@@ -154,7 +158,7 @@ Namespace AuroraWeb
         '
         ' GET: /Status/DoorTimedUnlock/
         <GeneralAccessDeniedAuthorize(Roles:="View-DoorStatus")>
-        <GeneralAccessDeniedAuthorize(Roles:="CanArm")>
+        <GeneralAccessDeniedAuthorize(Roles:="CanDisarm")>
         <HttpGet()>
         Function DoorTimedUnlock(siteID As Guid, panelID As Guid, doorID As Guid, refreshTimer As Double, timedUnlockValue As Double) As ActionResult
             Dim customError As String = Nothing
@@ -541,13 +545,14 @@ Namespace AuroraWeb
                     Try
                         dg.EPlexArmedStatusAll(False) 'sends command(s)
                         Dim failedCount As Integer = 0
+                        allRelocked = True
                         For Each door As EPlexDoor In dg.AssignedDoors
                             If door.HasGateway Then
                                 Dim relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID, transactions)
                                 If Not relocked Then
+                                    allRelocked = False
                                     failedCount += 1
                                     If failedCount > 2 Then
-                                        allRelocked = True
                                         Exit For
                                     End If
                                 End If
@@ -589,13 +594,14 @@ Namespace AuroraWeb
                     Try
                         dg.EPlexArmedStatusAll(True) 'sends command
                         Dim failedCount As Integer = 0
+                        allRelocked = True
                         For Each door As EPlexDoor In dg.AssignedDoors
                             If door.HasGateway Then
                                 Dim relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID, transactions)
                                 If Not relocked Then
+                                    allRelocked = False
                                     failedCount += 1
                                     If failedCount > 2 Then
-                                        allRelocked = True
                                         Exit For
                                     End If
                                 End If
@@ -779,10 +785,12 @@ Namespace AuroraWeb
                         ecu.SecureAll(True)
                     Next
                     Dim failedCount As Integer = 0
+                    bankSecured = True
                     For Each floor As Floor In bank.Floors
-                        bankSecured = GetTransactionForDeviceAfterAction(actionTime, siteID, floor.ID, transactions)
+                        Dim floorSecured = GetTransactionForDeviceAfterAction(actionTime, siteID, floor.ID, transactions)
 
-                        If Not bankSecured Then
+                        If Not floorSecured Then
+                            bankSecured = False
                             failedCount += 1
                             If failedCount > 2 Then
                                 'After two retries just give up
