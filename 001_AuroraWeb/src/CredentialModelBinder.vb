@@ -219,6 +219,7 @@ Public Class CredentialModelBinder : Implements IModelBinder
                 value = DirectCast(result.ConvertTo(GetType(T)), T)
             Catch ex As Exception
                 value = Nothing
+                bindingContext.ModelState.AddModelError(key, ex.Message)
             End Try
         End If
 
