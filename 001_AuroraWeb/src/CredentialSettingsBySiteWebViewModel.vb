@@ -651,7 +651,7 @@ Public Class CredentialSettingsBySiteWebViewModel
                                 End If
                             End If
                         Catch ex As ValidationException
-                            returnValue.Add("IsTemporary", ex)
+                            returnValue.Add("EnablePresent2DoorToggle", ex)
                         End Try
 
                     End If
