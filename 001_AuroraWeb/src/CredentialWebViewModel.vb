@@ -18,9 +18,9 @@ Public Class CredentialWebViewModel
       Else
         If Integer.TryParse(Value, _selectedSiteIndex) Then
           ' Unparsable and out-of-range input both fall back to 0, since TryParse also writes 0 on
-          ' failure. The range check reads SettingsBySite, which stays Nothing until Credential is
-          ' set.
-          If _selectedSiteIndex < 0 OrElse _selectedSiteIndex >= SettingsBySite.Count Then
+          ' failure. The upper bound reads SettingsBySite, which stays Nothing until Credential is
+          ' set, so it is only checked once the list exists.
+          If _selectedSiteIndex < 0 OrElse (SettingsBySite IsNot Nothing AndAlso _selectedSiteIndex >= SettingsBySite.Count) Then
             _selectedSiteIndex = 0
           End If
         End If
