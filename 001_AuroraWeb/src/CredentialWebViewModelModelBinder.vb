@@ -220,9 +220,9 @@ Public Class CredentialWebViewModelModelBinder
                     'clientProperty Id: SettingsBySite[index].PropertyName
                     If validationErrors.Keys(0).Contains("SettingsBySite") Then
                         ' Only the first error key decides which site tab is reopened. Its
-                        ' index digit is read from the key, e.g. SettingsBySite[3].ValidTo
+                        ' index number is read from the key, e.g. SettingsBySite[3].ValidTo
                         ' selects 3. If no digit is found the index stays 0.
-                        Dim regex As New System.Text.RegularExpressions.Regex("\d")
+                        Dim regex As New System.Text.RegularExpressions.Regex("\d+")
                         Dim siteIndex As Integer
                         Int32.TryParse(regex.Match(validationErrors.Keys(0)).Value.ToString, siteIndex)
                         viewModel.SelectedSiteIndex = siteIndex.ToString
@@ -258,7 +258,7 @@ Public Class CredentialWebViewModelModelBinder
     Friend Shared Function GetDate(bindingContext As ModelBindingContext, key As String) As Date?
         Dim result As Date?
         Dim value = bindingContext.ValueProvider.GetValue(key)
-        Dim formats() As String = {"MM/dd/yyyy", "MM/dd/yyyy hh:mm:ss", "M/d/yyyy h:mm:ss"}
+        Dim formats() As String = {"MM/dd/yyyy", "MM/dd/yyyy HH:mm:ss", "M/d/yyyy H:mm:ss"}
         If value IsNot Nothing Then
             Try
                 result = Date.ParseExact(value.ConvertTo(GetType(String)), formats, New System.Globalization.CultureInfo("en-US"), Globalization.DateTimeStyles.None)
