@@ -276,7 +276,9 @@ Public Class DoorGroupAccessControlViewModel
                 SelectedSite.DoorGroupAccessLevels.Refresh(False)
                 If _attemptsToFixConcurrency < 3 Then
                     _attemptsToFixConcurrency += 1
-                    ApplyProperties()
+                    Return ApplyProperties()
+                Else
+                    errorList.Add(NameOf(SelectedTimeZoneID), New ValidationException(ex.Message))
                 End If
             End Try
         End If
