@@ -108,7 +108,7 @@ Public Class DoorStatusViewModel
                 _selectedPanel = CType(SelectedSite.Panels.FirstOrDefault(Function(x) x.ID = _selectedPanelID), ACU)
             End If
 
-            If _selectedPanel IsNot Nothing Then
+            If _selectedPanel IsNot Nothing AndAlso _selectedPanel.Doors.Count > 0 Then
                 ' The first door is used as a probe. If its armed status is still Unknown after
                 ' its own refresh, the whole panel is refreshed before each door is.
                 CType(_selectedPanel.Doors(0), Valvivio.TogglableDevice).RefreshStatus()
