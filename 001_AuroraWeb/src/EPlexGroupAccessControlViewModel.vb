@@ -291,7 +291,9 @@ Public Class EPlexGroupAccessControlViewModel
 				SelectedSite.EPlexGroupAccessLevels.Refresh(False)
 				If _attemptsToFixConcurrency < 3 Then
 					_attemptsToFixConcurrency += 1
-					ApplyProperties()
+					Return ApplyProperties()
+				Else
+					errors.Add("SelectedTimeZoneID", New ValidationException(kce.Message, kce))
 				End If
 			End Try
 		End If
