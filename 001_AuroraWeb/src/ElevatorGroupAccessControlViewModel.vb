@@ -305,7 +305,9 @@ Public Class ElevatorGroupAccessControlViewModel
                 ' three retries over the model's lifetime.
                 If _attemptsToFixConcurrency < 3 Then
                     _attemptsToFixConcurrency += 1
-                    ApplyProperties()
+                    Return ApplyProperties()
+                Else
+                    errorList.Add(String.Empty, New ValidationException(cex.Message, cex))
                 End If
             End Try
 
