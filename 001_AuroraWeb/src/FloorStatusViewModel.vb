@@ -73,7 +73,11 @@ Public Class FloorStatusViewModel
             ' resets _banks to an empty list.
             If _selectedSite Is Nothing And (Not _selectedSiteID = Guid.Empty) Then
                 _selectedSite = DirectCast(HttpContext.Current.User, Valvivio.ValvivioPrincipal).Sites.FirstOrDefault(Function(x) x.ID = _selectedSiteID)
-                _banks = _selectedSite.Banks.ToList()
+                If _selectedSite IsNot Nothing Then
+                    _banks = _selectedSite.Banks.ToList()
+                Else
+                    _banks = New List(Of Valvivio.Bank)
+                End If
             Else
                 _banks = New List(Of Valvivio.Bank)
             End If
@@ -98,10 +102,10 @@ Public Class FloorStatusViewModel
 
     Public Property SelectedBank As Valvivio.Bank
         Get
-            ' The bank is looked up again when neither bank nor ID is set, or when the cached
+            ' The bank is looked up again when no bank is cached but an ID is set, or when the cached
             ' bank's ID differs from _selectedBankID.
             If SelectedSite IsNot Nothing AndAlso
-                ((_selectedBank Is Nothing AndAlso _selectedBankID = Guid.Empty) OrElse
+                ((_selectedBank Is Nothing AndAlso Not _selectedBankID = Guid.Empty) OrElse
                 (_selectedBank IsNot Nothing AndAlso Not _selectedBankID = _selectedBank.ID)) Then
                 _selectedBank = SelectedSite.Banks.FirstOrDefault(Function(x) x.ID = _selectedBankID)
 
