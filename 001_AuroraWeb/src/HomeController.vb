@@ -67,19 +67,21 @@ Public Class HomeController
             Else
                 ' The default PNG is re-encoded as JPEG so that both branches return the same
                 ' content type.
-                Dim i As Image = System.Drawing.Image.FromFile(Server.MapPath("~/Images/NormalImage.png"))
-                Dim ms = New MemoryStream
-                Call i.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
-                Return File(ms.ToArray, "image/jpeg")
+                Using i As Image = System.Drawing.Image.FromFile(Server.MapPath("~/Images/NormalImage.png"))
+                    Dim ms = New MemoryStream
+                    Call i.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+                    Return File(ms.ToArray, "image/jpeg")
+                End Using
             End If
         Catch ex As Exception
             ' Any failure falls back to the default image. If that file cannot be loaded either,
             ' the exception leaves this action.
             LogError(ex.ToString)
-            Dim i As Image = System.Drawing.Image.FromFile(Server.MapPath("~/Images/NormalImage.png"))
-            Dim ms = New MemoryStream
-            Call i.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
-            Return File(ms.ToArray, "image/jpeg")
+            Using i As Image = System.Drawing.Image.FromFile(Server.MapPath("~/Images/NormalImage.png"))
+                Dim ms = New MemoryStream
+                Call i.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+                Return File(ms.ToArray, "image/jpeg")
+            End Using
         End Try
 
     End Function
