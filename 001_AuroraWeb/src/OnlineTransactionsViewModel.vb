@@ -55,7 +55,7 @@ Public Class OnlineTransactionsViewModel
 
                 ' The window runs from the stored start to ten seconds past now. For example, a
                 ' start of 09:00:00 and a request at 09:05:00 ask for 09:00:00 to 09:05:10.
-                Return TransactionList.RetrieveSiteTransactions(SelectedSiteID, filterStartTime, Now.AddSeconds(10))
+                Return TransactionList.RetrieveSiteTransactions(_selectedSite.ID, filterStartTime, Now.AddSeconds(10))
             Else
                 ' Returns Nothing, not an empty list, when no site is selected.
                 Return Nothing
