@@ -177,8 +177,8 @@ Public Class PersonOptionalFieldViewModel
             If _person Is Nothing And Not _personID.Equals(Guid.Empty) Then _person = DirectCast(HttpContext.Current.User, ValvivioPrincipal).People.FirstOrDefault(Function(x) x.ID.Equals(_personID))
             If _site Is Nothing And Not _siteID.Equals(Guid.Empty) Then _site = DirectCast(HttpContext.Current.User, ValvivioPrincipal).Sites.FirstOrDefault(Function(x) x.ID.Equals(_siteID))
             If _site IsNot Nothing AndAlso _person IsNot Nothing Then
-                ' A site setting is found only when the person is enrolled at the site. Otherwise
-                ' the common fields are used below.
+                ' A site setting is found only when the person is enrolled at the site. Common
+                ' fields are used below only when no site is set.
                 siteSetting = _person.EnrolledSites.FirstOrDefault(Function(x) x.Site = Site)
             End If
 
@@ -194,9 +194,9 @@ Public Class PersonOptionalFieldViewModel
             End If
 
             If _person IsNot Nothing AndAlso _personOptionalField Is Nothing Then 'if that's the case, try to get it
-                If siteSetting Is Nothing Then
+                If _site Is Nothing Then
                     _personOptionalField = _person.CommonFields.FirstOrDefault(Function(x) x.OptionalField.ID.Equals(_optionalFieldID))
-                Else
+                ElseIf siteSetting IsNot Nothing Then
                     _personOptionalField = siteSetting.SiteFields.FirstOrDefault(Function(x) x.OptionalField.ID.Equals(_optionalFieldID))
                 End If
 
@@ -204,7 +204,7 @@ Public Class PersonOptionalFieldViewModel
                 ' empty.
                 If _WasChanged AndAlso Not String.IsNullOrEmpty(Value) Then 'and if it's not there and change of value intended, then create an record
                     If siteSetting Is Nothing Then
-                        If _personOptionalField Is Nothing Then
+                        If _personOptionalField Is Nothing AndAlso _site Is Nothing Then
                             _personOptionalField = _person.CommonFields.Create(_optionalField)
                         End If
                     ElseIf _personOptionalField Is Nothing Then
