@@ -173,7 +173,7 @@ Public Class PersonSearchCriteriaViewModel
     ''' This box edits only the date part. The time of day comes from ExpiryStartTime and is
     ''' combined in below.
     ''' </summary>
-    <System.ComponentModel.DataAnnotations.DisplayFormat(DataFormatString:="MM/dd/yyyy", ApplyFormatInEditMode:=True)>
+    <System.ComponentModel.DataAnnotations.DisplayFormat(DataFormatString:="{0:MM/dd/yyyy}", ApplyFormatInEditMode:=True)>
     <DataType(DataType.DateTime)>
     Public Property ExpiryStartDate As DateTime?
         Get
@@ -203,7 +203,7 @@ Public Class PersonSearchCriteriaViewModel
 
 
     Private _expiryEndDate As System.Nullable(Of DateTime)
-    <System.ComponentModel.DataAnnotations.DisplayFormat(DataFormatString:="MM/dd/yyyy", ApplyFormatInEditMode:=True)>
+    <System.ComponentModel.DataAnnotations.DisplayFormat(DataFormatString:="{0:MM/dd/yyyy}", ApplyFormatInEditMode:=True)>
     <DataType(DataType.DateTime)>
     Public Property ExpiryEndDate As DateTime?
         Get
@@ -228,7 +228,7 @@ Public Class PersonSearchCriteriaViewModel
 #Region "ExpiryStartTime"
 
     Private _expiryStartTime As System.Nullable(Of TimeSpan)
-    <System.ComponentModel.DataAnnotations.DisplayFormat(DataFormatString:="HH:mm", ApplyFormatInEditMode:=True)>
+    <System.ComponentModel.DataAnnotations.DisplayFormat(DataFormatString:="{0:hh\:mm}", ApplyFormatInEditMode:=True)>
     <DataType(DataType.Time)>
     Public Property ExpiryStartTime As TimeSpan?
         Get
@@ -257,7 +257,7 @@ Public Class PersonSearchCriteriaViewModel
 #Region "ExpiryEndTime"
 
     Private _expiryEndTime As System.Nullable(Of TimeSpan)
-    <System.ComponentModel.DataAnnotations.DisplayFormat(DataFormatString:="HH:mm", ApplyFormatInEditMode:=True)>
+    <System.ComponentModel.DataAnnotations.DisplayFormat(DataFormatString:="{0:hh\:mm}", ApplyFormatInEditMode:=True)>
     <DataType(DataType.Time)>
     Public Property ExpiryEndTime As TimeSpan?
         Get
