@@ -674,9 +674,9 @@ Public Class PersonWebViewModel
 
                 End If
 
-                ' Removals run before additions, and both depend only on holding either photo
-                ' role.
-                If HttpContext.Current.User.IsInRole("Add-PersonPhotos") OrElse HttpContext.Current.User.IsInRole("Delete-PersonPhotos") Then
+                ' Removals run before additions. Removing needs Delete-PersonPhotos and adding
+                ' Add-PersonPhotos.
+                If (HttpContext.Current.User.IsInRole("Add-PersonPhotos") OrElse HttpContext.Current.User.IsInRole("Delete-PersonPhotos")) AndAlso Not (HttpContext.Current.User.IsInRole("EditVisitorsOnly") AndAlso Not _person.Type.IsVisitor) Then
 
                     'update photos if permission is granted.
                     _photoIDs.Clear()
@@ -689,14 +689,14 @@ Public Class PersonWebViewModel
                         'Look through the list of photos that we have and delete any photos that match the removedPhotoID.
                         Dim photoToRemove As Valvivio.ValvivioImage = _person.Photos.FirstOrDefault(Function(x) Object.Equals(x.ID, removePhoto))
                         ' An ID with no matching photo is ignored.
-                        If photoToRemove IsNot Nothing Then _person.Photos.Remove(photoToRemove)
+                        If photoToRemove IsNot Nothing AndAlso HttpContext.Current.User.IsInRole("Delete-PersonPhotos") Then _person.Photos.Remove(photoToRemove)
                     Next
 
                     'add any new photos specified.
                     For Each addedPhoto As String In _addedPhotoIDs.ToList
                         ' Any failure to detect the format or read the file ends in the outer
                         ' Catch and is reported under "Photos".
-                        If _addedPhotoIDs.Contains(addedPhoto) Then 'we just want to see if any of these can be saved right now.
+                        If HttpContext.Current.User.IsInRole("Add-PersonPhotos") AndAlso _addedPhotoIDs.Contains(addedPhoto) Then 'we just want to see if any of these can be saved right now.
                             Dim pPhoto As Valvivio.ValvivioImage = Nothing
                             'create a new valvivioimage.
                             Dim tempImageFolder As String = IO.Path.GetFullPath(HttpContext.Current.Server.MapPath("~/TempImages/"))
@@ -724,7 +724,7 @@ Public Class PersonWebViewModel
                                         End Using
                                     End Using
                                 Catch ex As ValidationException
-                                    retValue.Add("Photos", ex)
+                                    If Not retValue.ContainsKey("Photos") Then retValue.Add("Photos", ex)
                                 End Try
 
                                 'set the default photo if needed.
@@ -740,7 +740,7 @@ Public Class PersonWebViewModel
                                 End If
                             Catch ex As Exception
                                 'could not find an appropriate image format from the file extension name.
-                                retValue.Add("Photos", New ValidationException(ex.Message))
+                                If Not retValue.ContainsKey("Photos") Then retValue.Add("Photos", New ValidationException(ex.Message))
                             End Try
                         End If
                     Next
@@ -771,14 +771,16 @@ Public Class PersonWebViewModel
                     Next
 
                     'iterate through the enrolled sites for this person and their optional fields by site
-                    For i As Integer = 0 To Me.EnrolledSites.Count - 1
-                        Dim results As Dictionary(Of String, ValidationException) = Me.EnrolledSites(i).ApplyProperties()
-                        If results.Count > 0 Then
-                            For Each vResult As KeyValuePair(Of String, ValidationException) In results
-                                retValue.Add($"EnrolledSites[{i.ToString()}].{vResult.Key}", vResult.Value)
-                            Next
-                        End If
-                    Next
+                    If Not (HttpContext.Current.User.IsInRole("Edit-People") OrElse (_person.IsNew AndAlso HttpContext.Current.User.IsInRole("Add-People"))) Then
+                        For i As Integer = 0 To Me.EnrolledSites.Count - 1
+                            Dim results As Dictionary(Of String, ValidationException) = Me.EnrolledSites(i).ApplyProperties()
+                            If results.Count > 0 Then
+                                For Each vResult As KeyValuePair(Of String, ValidationException) In results
+                                    retValue.Add($"EnrolledSites[{i.ToString()}].{vResult.Key}", vResult.Value)
+                                Next
+                            End If
+                        Next
+                    End If
 
                     'Because there are child business objects here, we are just going to "Take a shot" at validating everything. This way any child business object exceptions can potentially be caught and registered as model errors.
                     'If there are no other errors that involve nested business objects, this will be our final chance to validate our entries.
