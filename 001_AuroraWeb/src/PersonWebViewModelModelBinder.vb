@@ -36,16 +36,16 @@ Public Class PersonWebViewModelModelBinder
 
         Dim cModelState As Dictionary(Of String, System.ComponentModel.DataAnnotations.ValidationException)
 
-        ' VB And/Or here do not short-circuit, so cPerson.Person.IsNew and cPerson.Type are read
-        ' whatever roles the user has. A user in EditVisitorsOnly is refused for any type that is
+        ' cPerson.Person.IsNew is read only for Add-People when a person is set, and cPerson.Type
+        ' only for EditVisitorsOnly. A user in EditVisitorsOnly is refused for any type that is
         ' not a visitor, even with other roles.
-        If ((Web.HttpContext.Current.User.IsInRole("Edit-People")) Or (Web.HttpContext.Current.User.IsInRole("Add-People") And cPerson.Person.IsNew) Or Web.HttpContext.Current.User.IsInRole("Add-PersonPhotos") Or Web.HttpContext.Current.User.IsInRole("Delete-PersonPhotos") Or Web.HttpContext.Current.User.IsInRole("Edit-OptionalFieldValues")) AndAlso Not (Web.HttpContext.Current.User.IsInRole("EditVisitorsOnly") And Not cPerson.Type.IsVisitor) Then
+        If ((Web.HttpContext.Current.User.IsInRole("Edit-People")) OrElse (Web.HttpContext.Current.User.IsInRole("Add-People") AndAlso cPerson.Person IsNot Nothing AndAlso cPerson.Person.IsNew) OrElse Web.HttpContext.Current.User.IsInRole("Add-PersonPhotos") OrElse Web.HttpContext.Current.User.IsInRole("Delete-PersonPhotos") OrElse Web.HttpContext.Current.User.IsInRole("Edit-OptionalFieldValues")) AndAlso Not (Web.HttpContext.Current.User.IsInRole("EditVisitorsOnly") AndAlso Not cPerson.Type.IsVisitor) Then
 
             Dim cDefaultPhotoID = Me.GetValue(Of String)(bindingContext, "DefaultPhotoID")
 
             ' General info and site enrollment need Edit-People, or Add-People while the person is
             ' still new.
-            If Threading.Thread.CurrentPrincipal.IsInRole("Edit-People") OrElse (Web.HttpContext.Current.User.IsInRole("Add-People") And cPerson.Person.IsNew = True) Then
+            If Threading.Thread.CurrentPrincipal.IsInRole("Edit-People") OrElse (Web.HttpContext.Current.User.IsInRole("Add-People") AndAlso cPerson.Person IsNot Nothing AndAlso cPerson.Person.IsNew = True) Then
 
                 Dim cCustomUniqueID = Me.GetValue(Of String)(bindingContext, "CustomUniqueIdentifier")
                 Dim cGivenName = Me.GetValue(Of String)(bindingContext, "GivenName")
@@ -286,7 +286,7 @@ Public Class PersonWebViewModelModelBinder
 
                     If cModelState.Keys(0).Contains("SiteFields") Then
                         'find the index of the Expander that must be expanded
-                        Dim r As New Text.RegularExpressions.Regex("\d")
+                        Dim r As New Text.RegularExpressions.Regex("\d+")
                         Dim index As Integer
 
                         Integer.TryParse(r.Match(cModelState.Keys(0)).Value.ToString, index)
