@@ -106,9 +106,8 @@ Public Class TimeZoneViewModelModelBinder
                 If result.TimeZone.Type = Valvivio.Enums.ScheduleTypes.EPlex Then
                     Dim errors = result.ApplyEPlexTimePeriods(timeZoneTimePeriodStarts, timeZoneTimePeriodEnds)
                     If errors.Count > 0 Then
-                        allTimeValidationErrors = New Dictionary(Of String, ValidationException)
                         For Each msg As String In errors
-                            allTimeValidationErrors.Add("", New ValidationException(msg))
+                            bindingContext.ModelState.AddModelError("", msg)
                         Next
                     End If
                 Else
