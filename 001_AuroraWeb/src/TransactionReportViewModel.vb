@@ -392,12 +392,12 @@ Public Class TransactionReportViewModel
                 _transReport.IncludedCommonOptionalFields.Remove(trf)
             Next
 
-            ' In VB the array is declared by its upper bound, so (2) holds three formats. hh and h
-            ' are 12-hour clock specifiers.
+            ' In VB the array is declared by its upper bound, so (2) holds three formats. HH and H
+            ' are 24-hour clock specifiers.
             Dim supportedDateFormats(2) As String
             supportedDateFormats(0) = "MM/dd/yyyy"
-            supportedDateFormats(1) = "MM/dd/yyyy hh:mm:ss"
-            supportedDateFormats(2) = "M/d/yyyy h:mm:ss"
+            supportedDateFormats(1) = "MM/dd/yyyy HH:mm:ss"
+            supportedDateFormats(2) = "M/d/yyyy H:mm:ss"
 
             ' The parse only checks that the text matches one of the en-US formats. The report
             ' receives FromDate, which is bound separately. A ValidationException from the report
