@@ -22,7 +22,7 @@ Public Class TransactionReportViewModelModelBinder
 		If (bindingContext.Model IsNot Nothing) AndAlso TypeOf bindingContext.Model Is TransactionReportViewModel Then
 			model = CType(bindingContext.Model, TransactionReportViewModel)
 		Else
-			model = Nothing
+			model = New TransactionReportViewModel()
 		End If
 
 		' Without the CanRunReports role, no posted value is copied onto the model.
@@ -152,8 +152,7 @@ Public Class TransactionReportViewModelModelBinder
             model.ToDateTime = If(toTime.HasValue, toTime, New TimeSpan(23, 59, 59))
             model.LastNumberOfDaysText = lastNumberOfDaysText
 			model.DateSettings = dateSettings
-			' IntrusionAreaIDs, ScheduleIDs, PeopleIDs and CommonOptionalFieldIDs are not cleared
-			' here. Posted ids for those lists are appended to whatever the model already holds.
+			' Every id list is cleared here, so posted ids replace whatever the model already holds.
 			model.PanelIDs.Clear()
 			model.DoorIDs.Clear()
 			model.AuxiliaryOutputIDs.Clear()
@@ -163,6 +162,10 @@ Public Class TransactionReportViewModelModelBinder
 			model.FloorIDs.Clear()
 			model.IntrusionPartitionIDs.Clear()
 			model.IntrusionZoneIDs.Clear()
+			model.IntrusionAreaIDs.Clear()
+			model.ScheduleIDs.Clear()
+			model.PeopleIDs.Clear()
+			model.CommonOptionalFieldIDs.Clear()
 			If selectedPanelIDs IsNot Nothing AndAlso selectedPanelIDs.Count > 0 Then
 				model.PanelIDs.AddRange(selectedPanelIDs)
 			End If
@@ -239,8 +242,7 @@ Public Class TransactionReportViewModelModelBinder
 
 	''' <summary>
 	''' Parses month-first with en-US culture and only these three formats. Any other text gives
-	''' Nothing. The hh and h specifiers are 12-hour with no AM/PM designator, so an hour above 12
-	''' fails to parse.
+	''' Nothing. The HH and H specifiers read the hour on a 24-hour clock.
 	''' </summary>
 	Friend Shared Function GetDate(ByVal bindingContext As ModelBindingContext,
 								   ByVal key As String) As Date?
@@ -248,7 +250,7 @@ Public Class TransactionReportViewModelModelBinder
 		Dim result As Date? = Nothing
 		Dim kvp = bindingContext.ValueProvider.GetValue(key)
 
-		Dim formats As String() = {"MM/dd/yyyy", "MM/dd/yyyy hh:mm:ss", "M/d/yyyy h:mm:ss"}
+		Dim formats As String() = {"MM/dd/yyyy", "MM/dd/yyyy HH:mm:ss", "M/d/yyyy H:mm:ss"}
 		If kvp Is Nothing Then Return result
 
 		Try
