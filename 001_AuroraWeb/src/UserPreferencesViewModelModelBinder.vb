@@ -37,7 +37,7 @@ Public Class UserPreferencesViewModelModelBinder
             model.ReturnURL = returnURL
 
             'Change language if requested
-            Select Case language.ToUpper()
+            Select Case If(language, String.Empty).ToUpper()
                 ' Only FR, PT and ES are recognised, compared case-insensitively. Any other value
                 ' selects English.
                 Case "FR"
@@ -95,7 +95,7 @@ Public Class UserPreferencesViewModelModelBinder
         Dim result As Date? = Nothing
         Dim kvp = bindingContext.ValueProvider.GetValue(key)
 
-        Dim formats As String() = {"MM/dd/yyyy", "MM/dd/yyyy hh:mm:ss", "M/d/yyyy h:mm:ss"}
+        Dim formats As String() = {"MM/dd/yyyy", "MM/dd/yyyy HH:mm:ss", "M/d/yyyy H:mm:ss"}
         If kvp Is Nothing Then Return result
 
         Try
