@@ -59,12 +59,24 @@ Public Class VisitViewModelModelBinder
             If (atValue IsNot Nothing) AndAlso (Not String.IsNullOrEmpty(atValue.AttemptedValue)) Then
                 ' Arrival and departure post only hour and minute, so seconds are always 0. For
                 ' example, 9 and 15 give 09:15:00.
-                arrivalTime = New TimeSpan(0, CInt(atValue.RawValue(0)), CInt(atValue.RawValue(1)), 0)
+                Try
+                    arrivalTime = New TimeSpan(0, CInt(atValue.RawValue(0)), CInt(atValue.RawValue(1)), 0)
+                Catch ex As Exception
+                    arrivalTime = Nothing
+                    bindingContext.ModelState.SetModelValue("ArrivalTime", atValue)
+                    bindingContext.ModelState.AddModelError("ArrivalTime", "The arrival time is not valid.")
+                End Try
             Else
                 arrivalTime = Nothing
             End If
             If (dtValue IsNot Nothing) AndAlso (Not String.IsNullOrEmpty(dtValue.AttemptedValue)) Then
-                departureTime = New TimeSpan(0, CInt(dtValue.RawValue(0)), CInt(dtValue.RawValue(1)), 0)
+                Try
+                    departureTime = New TimeSpan(0, CInt(dtValue.RawValue(0)), CInt(dtValue.RawValue(1)), 0)
+                Catch ex As Exception
+                    departureTime = Nothing
+                    bindingContext.ModelState.SetModelValue("DepartureTime", dtValue)
+                    bindingContext.ModelState.AddModelError("DepartureTime", "The departure time is not valid.")
+                End Try
             Else
                 departureTime = Nothing
             End If
@@ -136,13 +148,17 @@ Public Class VisitViewModelModelBinder
         Dim result As Date? = Nothing
         Dim kvp = bindingContext.ValueProvider.GetValue(key)
 
-        Dim formats As String() = {"MM/dd/yyyy", "MM/dd/yyyy hh:mm:ss", "M/d/yyyy h:mm:ss"}
+        Dim formats As String() = {"MM/dd/yyyy", "MM/dd/yyyy HH:mm:ss", "M/d/yyyy H:mm:ss"}
         If kvp Is Nothing Then Return result
 
         Try
             result = DateTime.ParseExact(CType(kvp.ConvertTo(GetType(String)), String), formats, New Globalization.CultureInfo("en-US"), Globalization.DateTimeStyles.None)
         Catch ex As Exception
             result = Nothing
+            If Not String.IsNullOrEmpty(kvp.AttemptedValue) Then
+                bindingContext.ModelState.SetModelValue(key, kvp)
+                bindingContext.ModelState.AddModelError(key, "The value '" & kvp.AttemptedValue & "' is not a valid date.")
+            End If
         End Try
 
         Return result
