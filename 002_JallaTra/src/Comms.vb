@@ -46,6 +46,8 @@ Friend Class Comms
     End Property
 
     Private _connectionStatusTimer As Timers.Timer
+    Private ReadOnly _timersLock As New Object
+    Private _timersStopped As Boolean = False
     Private ReadOnly Property ConnectionStatusTimer As Timers.Timer
         Get
             If _connectionStatusTimer Is Nothing Then
@@ -285,7 +287,7 @@ Friend Class Comms
                 ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
             End If
         Finally
-            ClockSyncTimer.Enabled = True
+            RestartUnlessStopped(ClockSyncTimer)
         End Try
     End Sub
 
@@ -314,7 +316,7 @@ Friend Class Comms
                 ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
             End If
         Finally
-            AutoDisablePanelsTimer.Enabled = True
+            RestartUnlessStopped(AutoDisablePanelsTimer)
         End Try
     End Sub
 
@@ -327,8 +329,18 @@ Friend Class Comms
                 ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
             End If
         Finally
-            ConnectionStatusTimer.Enabled = True
+            RestartUnlessStopped(ConnectionStatusTimer)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' The timers turn themselves off while a tick runs. Once StopTimers has run, a tick that
+    ''' ends afterwards leaves its timer off.
+    ''' </summary>
+    Private Sub RestartUnlessStopped(timer As Timers.Timer)
+        SyncLock _timersLock
+            If Not _timersStopped Then timer.Enabled = True
+        End SyncLock
     End Sub
 
     Public Sub DeleteFailedServerPackages()
@@ -336,6 +348,9 @@ Friend Class Comms
     End Sub
 
     Public Sub StopTimers()
+        SyncLock _timersLock
+            _timersStopped = True
+        End SyncLock
         ConnectionStatusTimer.Stop()
         ClockSyncTimer.Stop()
         AutoDisablePanelsTimer.Stop()
@@ -405,21 +420,19 @@ Friend Class Comms
         Return True
     End Function
 
-    Private _sendingKONEMsg As Boolean = False
+    Private ReadOnly _sendKONELock As New Object
 
     ''' <summary>
     ''' Runs every 100 ms with AutoReset on, so a tick can start while the last one is still
-    ''' sending; _sendingKONEMsg makes that tick return at once. Only one message is sent per tick,
-    ''' so at most about ten go out each second. Each message goes to every link that has a
+    ''' sending; a lock taken with Monitor.TryEnter makes that tick return at once. Only one
+    ''' message is sent per tick, so at most about ten go out each second. Each message goes to every link that has a
     ''' heartbeat and reports connected, so primary and backup get the same stream.
     ''' </summary>
     Private Sub SendKONEMessage()
-        If Not _sendingKONEMsg AndAlso Not KONEMsgs Is Nothing Then
+        If Not KONEMsgs Is Nothing AndAlso Monitor.TryEnter(_sendKONELock) Then
             Try
-                _sendingKONEMsg = True
-
-                If KONEMsgs.Count > 0 Then
-                    Dim msg As Byte() = KONEMsgs.Dequeue
+                If Queue.Synchronized(KONEMsgs).Count > 0 Then
+                    Dim msg As Byte() = Queue.Synchronized(KONEMsgs).Dequeue
                     If Not msg Is Nothing Then
                         If KONEPrimaryConnection.HasHeartBeat Then
                             If KONE.IsConnected(KONEPrimaryConnection) Then
@@ -454,7 +467,7 @@ Friend Class Comms
                     ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
                 End If
             Finally
-                _sendingKONEMsg = False
+                Monitor.Exit(_sendKONELock)
             End Try
         End If
     End Sub
@@ -662,8 +675,8 @@ Friend Class Comms
     ''' </summary>
     Private Sub SendTKEMessage()
         Try
-            While TKEMsgs.Count > 0
-                Dim msg As Byte() = TKEMsgs.Dequeue
+            While Queue.Synchronized(TKEMsgs).Count > 0
+                Dim msg As Byte() = Queue.Synchronized(TKEMsgs).Dequeue
                 If Not msg Is Nothing Then
                     ' A new client per datagram sends from an ephemeral local port, not from the
                     ' listening ports 8039 or 8040.
@@ -676,7 +689,7 @@ Friend Class Comms
         Catch ex As Exception
             Call ErrorManagement.LogError($"TKE Message Send: {ex.ToString}")
         Finally
-            _tkeMessageTimer.Start()
+            RestartUnlessStopped(_tkeMessageTimer)
         End Try
     End Sub
 
@@ -691,7 +704,7 @@ Friend Class Comms
         Catch ex As Exception
             Call ErrorManagement.LogError($"TKE Heart Beat Send: {ex.ToString}")
         Finally
-            _tkeHBTimer.Start()
+            RestartUnlessStopped(_tkeHBTimer)
         End Try
     End Sub
 
