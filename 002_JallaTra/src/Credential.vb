@@ -51,7 +51,7 @@ Friend Class Credential
 
         Dim m_Credentials As New DataTable
         Try
-            Using Comm As DbCommand = DAL.Common.GetNewCommand(SelCom, DAL.Common.GetNewConnection())
+            Using Conn As DbConnection = DAL.Common.GetNewConnection(), Comm As DbCommand = DAL.Common.GetNewCommand(SelCom, Conn)
                 Comm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, panel.Site_ID))
                 ' Always added even when the SQL has no @Credential_ID, so both query shapes can
                 ' share one parameter list.
@@ -327,7 +327,7 @@ Friend Class Credential
 
                 If tmpgrp <> 0 Then
                     If (tmpgrp \ 256) Mod 256 > 0 Then
-                        siteflag1 = siteflag1 Or 2 ^ (thisctr - 1)
+                        siteflag1 = siteflag1 Or 2 ^ thisctr
                     End If
                     thisctr = thisctr + 1
                 End If
@@ -590,7 +590,7 @@ Friend Class Credential
 
                 If tmpgrp <> 0 Then
                     If (tmpgrp \ 256) Mod 256 > 0 Then
-                        siteflag1 = siteflag1 Or 2 ^ (thisctr - 1)
+                        siteflag1 = siteflag1 Or 2 ^ thisctr
                     End If
                     thisctr = thisctr + 1
                 End If
@@ -720,9 +720,10 @@ Friend Class Credential
                         End If
                     Next
                     PKgLen = PKgLen + 1
-                    ' Stop when another 84-byte record would pass the cap. Example: at 1197 bytes,
-                    ' 1197 + 84 = 1281 > 1260, so the packet closes.
-                    If datalen + SendArraySize > MaxAllowedCardArraySize Then Exit For
+                    ' Stop when the next record, its doubled 16s included, would pass the cap.
+                    ' Example: at 1197 bytes, 1197 + 84 = 1281 > 1260, so the packet closes.
+                    Dim nextrec As String = If(cnt1 + 1 < Credentials.Count, Left(Credentials.Item(cnt1 + 1), SendArraySize), "")
+                    If datalen + SendArraySize + nextrec.Length - nextrec.Replace(ChrW(16), "").Length > MaxAllowedCardArraySize Then Exit For
                 Next
 
                 ' The end marker is added only when the loop ran out of cards rather than hitting
