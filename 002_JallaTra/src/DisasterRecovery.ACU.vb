@@ -105,7 +105,7 @@ Partial Friend Class DisasterRecovery
         If PollACU = True Then
             Value = Mid(vResult, 1, 14).Replace(vbCr, "")
             Value = Value.Replace(Chr(0), "")
-            If Value <> Chr(32) Or Value <> "" Then
+            If Value.Trim() <> "" Then
                 Using SQLConnection = DAL.Common.GetNewConnection()
                     Using SQLCommand = DAL.Common.GetNewCommand("UPDATE Panel Set Name = @Name WHERE ID = @Panel_ID ", SQLConnection)
                         SQLCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
@@ -233,7 +233,7 @@ Partial Friend Class DisasterRecovery
                         ' byte i. Door 1 starts at 1 because there is no comma before byte 1. For
                         ' example, high byte 1 and low byte 44 give Hex "1" & "2C" = "12C", which
                         ' is 300.
-                        HexValue = Hex(CType(Mid(Value, (i * 4) + 28, 4).Replace(",", ""), String)) & Hex(CType(Mid(Value, If(i = 1, i, ((i * 4) - 4)), 4).Replace(",", ""), String))
+                        HexValue = Hex(CType(Mid(Value, (i * 4) + 28, 4).Replace(",", ""), String)) & ZPad(Hex(CType(Mid(Value, If(i = 1, i, ((i * 4) - 4)), 4).Replace(",", ""), String)), 2)
                         DoorHeldOpenTime(DoorCounter - 1) = HexToDecimal(HexValue)
                         DoorCounter += 1
 
@@ -390,7 +390,7 @@ Partial Friend Class DisasterRecovery
                 For i As Integer = 1 To NumDoors
 
                     SQL = "UPDATE Door " & _
-                          "Set Name = @Name, " & _
+                          "Set Name = COALESCE(NULLIF(@Name, ''), Name), " & _
                           "RelayUnlockTime = '" & Mid(RelayUnlockTime, DoorCounter, 3).Replace(",", "") & "', " & _
                           "DoorHeldOpenTime = '" & DoorHeldOpenTime(i - 1) & "', " & _
                           "OperationMode = '" & OperationMode(i - 1) & "', " & _
@@ -415,7 +415,7 @@ Partial Friend Class DisasterRecovery
                           "WHERE Panel_ID = '" & Panel_ID.ToString & "' AND Number = '" & i & "' "
 
                     Using SQLCommand = DAL.Common.GetNewCommand(SQL, DAL.Common.GetNewConnection())
-                        SQLCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, 50, DoorNames(i - 1).TrimEnd()))
+                        SQLCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, 50, If(DoorNames(i - 1), "").TrimEnd()))
                         SQLCommand.Connection.Open()
                         SQLCommand.ExecuteNonQuery()
                         SQLCommand.Connection.Close()
@@ -852,7 +852,7 @@ Partial Friend Class DisasterRecovery
                             For i As Integer = 1 To Len(vResult) Step 15
                                 Value = Mid(vResult, i, 15).Replace(vbCr, "")
                                 Value = Value.Replace(Chr(0), "")
-                                If Value <> Chr(32) Or Value <> "" Then
+                                If Value.Trim() <> "" Then
                                     Using SQLConnection = DAL.Common.GetNewConnection()
                                         Using SQLCommand = DAL.Common.GetNewCommand("UPDATE Input Set Name = @Name WHERE Panel_ID = @Panel_ID AND Number = @Number ", SQLConnection)
                                             SQLCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
