@@ -211,6 +211,7 @@ Partial Class DisasterRecovery
 
                             ' Bit 7 of byte 20 makes the first group in the record the temporary
                             ' group.
+                            errCode = 0
                             If (CInt(AscB(Mid(getRow, 20, 1))) And 128UL) > 0 Then
                                 If ReaderGroupNumbers.Count > 0 Then
                                     errCode = ReaderGroupNumbers(0)
