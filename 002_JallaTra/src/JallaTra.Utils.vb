@@ -94,7 +94,7 @@ Err:
         End If
 
         ' Remainder by 16, e.g. 171 - 10 * 16 = 11.
-        Dim Second As String = CStr(CDbl(den) - (CLng(den) \ 16 * 16))
+        Dim Second As String = CStr(CDbl(den) - ((CLng(den) \ 16) * 16))
 
         If CDbl(Second) > 9 Then
             Second = lcalc(Second)
