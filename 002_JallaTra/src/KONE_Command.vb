@@ -396,10 +396,9 @@ Inherits TKECommandBase
             For i = 0 To Marshal.SizeOf(parent) - 1
                 headerBuffer(i) = data(i)
             Next
-            ' Copying runs to the end of data, not to the end of dataBuffer. Input longer than
-            ' header plus payload overruns dataBuffer, the exception is caught, and the result is
-            ' False.
-            For i = headerBuffer.Length To data.Length - 1
+            ' Copying runs to the end of dataBuffer. Any bytes after header plus payload are
+            ' ignored.
+            For i = headerBuffer.Length To headerBuffer.Length + dataBuffer.Length - 1
                 dataBuffer(i - headerBuffer.Length) = data(i)
             Next
             ' The header is parsed and mapped before the payload. If the payload step throws, the
@@ -646,6 +645,7 @@ Inherits TKECommandBase
         _userID = dispatch.userID
         _destinationLanding = dispatch.destinationLanding
         _destinationSide = dispatch.destinationSide
+        _allocation = dispatch.allocation
     End Sub
 
     <StructLayout(LayoutKind.Sequential, Pack:=1)>
@@ -945,6 +945,7 @@ Inherits TKECommandBase
         _landingNumber = swipe.landingNumber
         _objectNumber = swipe.objectNumber
         _sideFlags = swipe.sideFlags
+        _swipeValidity = swipe.swipeValidity
         _userID = swipe.userID
         ' This replaces the whole array with the one read from the message. It has 32 entries
         ' because of the ByValArray size.
