@@ -263,6 +263,7 @@ Public Class MainLoop
                                     ' poll, 5 seconds later, does not start a second Process
                                     ' thread for the same address. Process removes the entry
                                     ' when it ends.
+                                    SyncLock CommsObj.ConnectedIPs
                                     If CommsObj.ConnectedIPs.FirstOrDefault(Function(x) x.IP = Sip) Is Nothing Then
                                         Dim ConInfo As New IPInfo
                                         ConInfo.IP = Sip
@@ -270,6 +271,7 @@ Public Class MainLoop
                                         Dim t As New Thread(Sub() Process(Sip))
                                         t.Start()
                                     End If
+                                    End SyncLock
                                 End While
                             End If
                         End Using
@@ -353,15 +355,19 @@ Public Class MainLoop
         SharedValues.Socket = Nothing
 
         Try
-            CommsObj.ConnectedIPs.RemoveAll(Function(x) x.IP = IP)
+            SyncLock CommsObj.ConnectedIPs
+                CommsObj.ConnectedIPs.RemoveAll(Function(x) x.IP = IP)
+            End SyncLock
         Catch ex As Exception
             ' Rnd() is in [0, 1), so this waits between 500 and 601 ms before trying again by
             ' index.
             Thread.Sleep(CInt(101 * Rnd() + 500))
-            Dim i As Integer = CommsObj.ConnectedIPs.FindIndex(Function(x) x.IP = IP)
-            If i >= 0 Then
-                CommsObj.ConnectedIPs.RemoveAt(i)
-            End If
+            SyncLock CommsObj.ConnectedIPs
+                Dim i As Integer = CommsObj.ConnectedIPs.FindIndex(Function(x) x.IP = IP)
+                If i >= 0 Then
+                    CommsObj.ConnectedIPs.RemoveAt(i)
+                End If
+            End SyncLock
         End Try
 
     End Sub
