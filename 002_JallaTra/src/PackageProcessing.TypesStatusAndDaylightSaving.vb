@@ -16,11 +16,11 @@ Partial Friend Class PackageProcessing
             Case Enums.PackageType.DOOR_LOCK
                 Return "Door Lock"
             Case Enums.PackageType.DOOR_UNLOCK
-                Select Case MemoryLocation
-                    ' This is a text range, not a numeric one. Strings are compared character by
-                    ' character, so "154" also sorts between "1536" and "1616" and is labelled
+                Dim address As Integer
+                Select Case If(Integer.TryParse(MemoryLocation, NumberStyles.None, CultureInfo.InvariantCulture, address), address, -1)
+                    ' This is a numeric range. Only addresses 1536 through 1616 are labelled
                     ' Floor Timed Unlock.
-                    Case "1536" To "1616"
+                    Case 1536 To 1616
                         Return "Floor Timed Unlock"
                     Case Else : Return "Door Unlock"
                 End Select
