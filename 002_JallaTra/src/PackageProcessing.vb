@@ -110,6 +110,7 @@ Partial Friend Class PackageProcessing
 
                 Dim Answer As String = Nothing
                 PackageID = Package("ID")
+                Answer_pending = False
                 Dim Action As Long = Package("RequestedAction")
                 ToPanel_ID = Package("Panel_ID")
                 ' A package whose panel is not in Panels is skipped without a status change. It
@@ -148,10 +149,10 @@ Partial Friend Class PackageProcessing
                     ' A null MemoryBank or MemoryAmount reads as 0.
                     Dim MemoryBank As Long = If(IsDBNull(Package("MemoryBank")), 0, Package("MemoryBank"))
                     Dim MemoryAmount As Long = If(IsDBNull(Package("MemoryAmount")), 0, Package("MemoryAmount"))
-                    ' This is declared inside the loop without an initializer, so Visual Basic
-                    ' keeps its value from the previous package. Every branch must assign it
-                    ' before DonePackage reads it.
-                    Dim cmd_success As Boolean
+                    ' This is declared inside the loop and reset to False for each package, so
+                    ' a branch that never assigns it leaves the package unsuccessful when
+                    ' DonePackage reads it.
+                    Dim cmd_success As Boolean = False
                     Dim PackageLength As Integer
                     Dim PackageAddress As Long
                     Dim PackageBank As Integer
@@ -233,7 +234,8 @@ Partial Friend Class PackageProcessing
                                         ' FormatException for anything else. If the credential is
                                         ' already marked deleted, the package counts as done.
                                         If (Not String.IsNullOrWhiteSpace(MemoryLocation)) Then
-                                            Using cmd As DbCommand = DAL.Common.GetNewCommand("SELECT Deleted FROM Credential WHERE ID = @ID", DAL.Common.GetNewConnection())
+                                            Using conn As DbConnection = DAL.Common.GetNewConnection()
+                                            Using cmd As DbCommand = DAL.Common.GetNewCommand("SELECT Deleted FROM Credential WHERE ID = @ID", conn)
                                                 cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, New Guid(MemoryLocation)))
                                                 cmd.Connection.Open()
                                                 Using rdr As DbDataReader = cmd.ExecuteReader()
@@ -246,14 +248,15 @@ Partial Friend Class PackageProcessing
                                                 End Using
                                                 cmd.Connection.Close()
                                             End Using
+                                            End Using
                                         End If
                                         If (cmd_success) Then
                                             GoTo DonePackage
                                         Else
                                             ' Answer_pending is declared outside the package loop
-                                            ' and never reset. Once set, it also sends later
-                                            ' failed card or group packages in the same batch to
-                                            ' status 20 instead of 1.
+                                            ' and reset for each package. Once set, it sends this
+                                            ' package to status 20 instead of 1 if it reaches
+                                            ' DonePackage.
                                             Answer_pending = True
                                             ' MemoryBank is reused as a try counter for this case.
                                             ' Each pass stores MemoryBank + 1 and leaves the
@@ -385,7 +388,7 @@ Partial Friend Class PackageProcessing
                                                 cmd_success = PackagesComm.CheckAck()
                                                 If Not cmd_success Then PackagesComm.CancelPackage()
                                                 intRetry = intRetry + 1
-                                                If intRetry = 4 Then abort_upload = True : Exit Do
+                                                If intRetry = 4 AndAlso Not cmd_success Then abort_upload = True : Exit Do
                                             Loop
                                             ' The next block address is &H2000 + intCurrAddress *
                                             ' 40. For example, intCurrAddress 3 gives 8192 + 120 =
@@ -412,7 +415,7 @@ Partial Friend Class PackageProcessing
                                                 cmd_success = PackagesComm.CheckAck()
                                                 If Not cmd_success Then PackagesComm.CancelPackage()
                                                 intRetry = intRetry + 1
-                                                If intRetry = 4 Then abort_upload = True : Exit Do
+                                                If intRetry = 4 AndAlso Not cmd_success Then abort_upload = True : Exit Do
                                             Loop
                                             intCurrAddress = intCurrAddress + 1
                                         Loop
@@ -750,9 +753,9 @@ Partial Friend Class PackageProcessing
                                                 Else
                                                     PackagesComm.CancelPackage()
                                                 End If
-                                                Package_string = Nothing
+                                                If cmd_success Then Package_string = Nothing
                                                 intRetry = intRetry + 1
-                                                If intRetry = 4 Then abort_upload = True : Exit Do
+                                                If intRetry = 4 AndAlso Not cmd_success Then abort_upload = True : Exit Do
                                             Loop
                                         End If
                                         ' The table starts at &H2000 (8192). Sixteen full blocks
@@ -796,7 +799,7 @@ Partial Friend Class PackageProcessing
                                                 cmd_success = False
                                                 If intRetry = 4 Then abort_upload = True : Exit Do
                                             End If
-                                            Package_string = Nothing
+                                            If cmd_success Then Package_string = Nothing
                                         Loop
                                     End If
 
@@ -811,10 +814,10 @@ Partial Friend Class PackageProcessing
                                     ' leave that area untouched.
                                     If (Action = 56 Or Action = 57 Or Action = 74 Or Action = 75) AndAlso MemoryLocation < &H7600 Then
                                         ' This counts the whole 672-byte zero blocks between
-                                        ' MemoryLocation and &H7600 (30208). The / operator yields
-                                        ' a Double, and storing it in an Integer rounds to the
-                                        ' nearest whole number rather than truncating.
-                                        Dim memleft As Integer = ((&H7600 - MemoryLocation) / (7 * 96))
+                                        ' MemoryLocation and &H7600 (30208). The \ operator
+                                        ' truncates, so a partial block is left for the last
+                                        ' upload below.
+                                        Dim memleft As Integer = ((&H7600 - MemoryLocation) \ (7 * 96))
                                         For x = 1 To memleft
                                             Package_string = New String(ChrW(0), 7 * 96)
                                             currentcount = currentcount + 16
@@ -833,7 +836,7 @@ Partial Friend Class PackageProcessing
                                                     PackagesComm.CancelPackage()
                                                     cmd_success = False
                                                 End If
-                                                Package_string = Nothing
+                                                If cmd_success Then Package_string = Nothing
                                             Loop
                                         Next
                                         ' Whatever remains below &H7600 after the whole blocks is
@@ -856,7 +859,7 @@ Partial Friend Class PackageProcessing
                                                     PackagesComm.CancelPackage()
                                                     cmd_success = False
                                                 End If
-                                                Package_string = Nothing
+                                                If cmd_success Then Package_string = Nothing
                                             Loop
 
                                         End If
@@ -896,13 +899,11 @@ Partial Friend Class PackageProcessing
                                                 Dim proc_date As Date = TimeZoneInfo.ConvertTime(Now, new_zone)
                                                 Dim current_time As New TimeSpan()
                                                 current_time = proc_date.Subtract(Now)
-                                                ' The current time is taken in the panel's zone by
-                                                ' adding the offset's Hours and Minutes parts to the
-                                                ' local clock. Each part is added separately, so the
-                                                ' sum is compared without wrapping at 24 hours or 60
-                                                ' minutes.
-                                                cur_hour = Now.Hour + current_time.Hours
-                                                cur_minute = Now.Minute + current_time.Minutes
+                                                ' The current time is taken from the panel zone's
+                                                ' wall clock, so it stays within 0 to 23 hours and
+                                                ' 0 to 59 minutes.
+                                                cur_hour = proc_date.Hour
+                                                cur_minute = proc_date.Minute
                                             End If
                                         Else
                                             cur_hour = Now.Hour
@@ -1191,7 +1192,7 @@ Partial Friend Class PackageProcessing
                                             cmd_success = PackagesComm.Senddata(Package_string)
                                             cmd_success = PackagesComm.CheckAck()
                                             If Not cmd_success Then PackagesComm.CancelPackage()
-                                            Package_string = Nothing
+                                            If cmd_success Then Package_string = Nothing
                                             intRetry = intRetry + 1
                                         Loop
                                     End If
@@ -1221,7 +1222,7 @@ Partial Friend Class PackageProcessing
                                         cmd_success = PackagesComm.Senddata(rightside1)
                                         cmd_success = PackagesComm.CheckAck()
                                         If Not cmd_success Then PackagesComm.CancelPackage()
-                                        rightside1 = Nothing
+                                        If cmd_success Then rightside1 = Nothing
                                         intRetry1 = intRetry1 + 1
                                     Loop
 
@@ -1290,7 +1291,7 @@ Partial Friend Class PackageProcessing
                                         cmd_success = PackagesComm.Senddata(Package_string)
                                         cmd_success = PackagesComm.CheckAck()
                                         If Not cmd_success Then PackagesComm.CancelPackage()
-                                        Package_string = Nothing
+                                        If cmd_success Then Package_string = Nothing
                                         intRetry2 = intRetry2 + 1
                                     Loop
 
@@ -1397,7 +1398,7 @@ Partial Friend Class PackageProcessing
                                                                 ' packing, with character 2 as the high byte.
                                                                 ' Characters &H1E and &H00 give "0" & "1E", which is
                                                                 ' 30 minutes from now in UTC.
-                                                                Dim hex_unlock As String = Hex(Utils.AscB(Mid(original_package, 2, 1))) & Hex(Utils.AscB(Mid(original_package, 1, 1)))
+                                                                Dim hex_unlock As String = Hex(Utils.AscB(Mid(original_package, 2, 1))) & Hex(Utils.AscB(Mid(original_package, 1, 1))).PadLeft(2, "0")
 
                                                                 Dim int_unlock As Integer = Convert.ToInt32(Utils.HexToDecimal(hex_unlock))
                                                                 Dim current_utc As Date = DateTime.UtcNow
@@ -1444,7 +1445,7 @@ Partial Friend Class PackageProcessing
                                                         ' by (MemoryLocation - &H6F0) / 2 + 1. For example,
                                                         ' &H6F4 is door 3.
                                                         Dim link As Integer = ((MemoryLocation - &H6F0) / 2) + 1
-                                                        Dim hex_unlock As String = Hex(Utils.AscB(Mid(original_package, 2, 1))) & Hex(Utils.AscB(Mid(original_package, 1, 1)))
+                                                        Dim hex_unlock As String = Hex(Utils.AscB(Mid(original_package, 2, 1))) & Hex(Utils.AscB(Mid(original_package, 1, 1))).PadLeft(2, "0")
 
                                                         Dim int_unlock As Integer = Convert.ToInt32(Utils.HexToDecimal(hex_unlock))
                                                         Dim current_utc As Date = DateTime.UtcNow
@@ -1916,7 +1917,7 @@ Partial Friend Class PackageProcessing
                                 Dim request As String = String.Empty
                                 Dim temp_array As String = String.Empty
                                 Dim GetEFMResultsinMalfunctions As Boolean = False
-                                Dim PanelTime As Date
+                                Dim PanelTime As Date = Date.MinValue
                                 Dim ModelType As Integer
                                 Dim isJumper18Set As Boolean
                                 If (Status.PollPanelTypeStatus(ToPanel.Serial, request, &H80F0, 6, 0, response)) Then
@@ -2299,7 +2300,7 @@ Partial Friend Class PackageProcessing
                                         ' here.
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PCBBoardRevision", DAL.DbDataType.NVarChar, 10, FPGAVersion))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@FPGACodeRevision", DAL.DbDataType.NVarChar, 10, SerialNumber))
-                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PanelTime", DAL.DbDataType.DateTime, 8, Format(PanelTime, "yyyy-MM-dd HH:mm:ss")))
+                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PanelTime", DAL.DbDataType.DateTime, 8, If(PanelTime = Date.MinValue, DBNull.Value, CObj(Format(PanelTime, "yyyy-MM-dd HH:mm:ss")))))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master", DAL.DbDataType.NVarChar, 10, Master))
                                         cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@IsHoliday", DAL.DbDataType.Bit, 1, in_holiday))
 
@@ -2371,6 +2372,7 @@ Partial Friend Class PackageProcessing
                                     Case 2
                                         ToPanel.Parent.AddToKONEMsgQueue(KONE.Global_Mask(ToPanel.Site_ID, Enums.MaskType.COP, Enums.State.Disconnected))
                                 End Select
+                                cmd_success = True
 
                             Case Enums.PackageType.TKE_Register_Call
                                 If (ToPanel.Type = Enums.PanelType.CA150EVKX AndAlso ToPanel.SubType = 1) Then
