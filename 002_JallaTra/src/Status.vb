@@ -925,7 +925,8 @@ Friend Class Status
                 DAL.Common.FillDataTable(cmd, dt)
             End Using
 
-            Using cmd As Common.DbCommand = DAL.Common.GetNewCommand("UPDATE TimeZoneStatus SET Status = @Status WHERE Panel_ID = @Panel_ID AND TimeZone_ID = @TimeZone_ID ", DAL.Common.GetNewConnection)
+            Using con As Common.DbConnection = DAL.Common.GetNewConnection
+            Using cmd As Common.DbCommand = DAL.Common.GetNewCommand("UPDATE TimeZoneStatus SET Status = @Status WHERE Panel_ID = @Panel_ID AND TimeZone_ID = @TimeZone_ID ", con)
                 cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
                 cmd.Parameters.Add(DAL.Common.CreateParameter("@TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, False, ParameterDirection.Input))
                 cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DAL.DbDataType.Int, 4, 0))
@@ -942,6 +943,7 @@ Friend Class Status
 
                 cmd.Connection.Close()
 
+            End Using
             End Using
 
         Catch ex As Exception
@@ -1268,7 +1270,7 @@ Friend Class Status
                     cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatus", DAL.DbDataType.Int, 4, AmaredStatus))
                     ' ArmedStatusUpdateOn is stamped only when ArmedStatus is given.
                     cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8, DateTime.UtcNow))
-                    SQLStr &= " ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn, "
+                    SQLStr &= " ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn,"
                 End If
                 If ArmedStatusReason <> -1 Then
                     cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusReason", DAL.DbDataType.Int, 4, ArmedStatusReason))
