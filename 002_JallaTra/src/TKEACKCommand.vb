@@ -29,6 +29,7 @@ Public Class TKEACKCommand
     End Structure
     Protected Overrides Function MapToStruct() As Byte()
         Dim oACKStruct As New ACKStruct
+        oACKStruct.response = _response
 
         Return Serialize(oACKStruct, Marshal.SizeOf(oACKStruct))
     End Function
