@@ -84,13 +84,14 @@ Public MustInherit Class TKECommandBase
     Public Sub DeSerialize(ByRef MyByteArray As Byte(), ByVal structLen As Integer, ByVal structType As Type, ByRef DestObj As Object)
         ' MyByteArray must hold at least structLen bytes or Marshal.Copy throws. Exceptions are
         ' passed to the caller, unlike Serialize.
+        Dim handlerPTR1 As IntPtr = Marshal.AllocHGlobal(structLen)
         Try
-            Dim handlerPTR1 As IntPtr = Marshal.AllocHGlobal(structLen)
             Marshal.Copy(MyByteArray, 0, handlerPTR1, structLen)
             DestObj = Marshal.PtrToStructure(handlerPTR1, structType)
-            Marshal.FreeHGlobal(handlerPTR1)
         Catch e As Exception
             Throw e
+        Finally
+            Marshal.FreeHGlobal(handlerPTR1)
         End Try
     End Sub
 
