@@ -180,6 +180,7 @@ Friend Class Tranactions
                 Email = String.Empty
                 CustomID = String.Empty
                 strLocation = Nothing
+                strAction = Nothing
                 person_ID = Nothing
 
                 strTransData = Left$(DataPkg, P.TransactionLength)
@@ -192,13 +193,13 @@ Friend Class Tranactions
                     Case 1, 21, 22
                         ' Device types 21 and 22 are stored as reader type 1 from here on, both in
                         ' the Alarm row and in the status branches below.
-                        trans.DeviceType = 1 'Turn all Reader activity into device type 1 as its the only one that matters.
-
                         If trans.DeviceType = 21 Then
                             strAction = "ON"
                         ElseIf trans.DeviceType = 22 Then
                             strAction = "OFF"
                         End If
+
+                        trans.DeviceType = 1 'Turn all Reader activity into device type 1 as its the only one that matters.
 
                         ' Device number 0 skips the reader lookup. AccessType_ID stays empty, so
                         ' logging settings come from the panel and no device status is updated.
@@ -1510,7 +1511,8 @@ Friend Class Tranactions
 
         Dim intCallbackTime As Integer = 60
 
-        Using DbCmd As DbCommand = Common.GetNewCommand("SELECT CallbackTime FROM [Panel] WHERE ID = @Panel_ID", Common.GetNewConnection())
+        Using DBC As DbConnection = Common.GetNewConnection(),
+            DbCmd As DbCommand = Common.GetNewCommand("SELECT CallbackTime FROM [Panel] WHERE ID = @Panel_ID", DBC)
             DbCmd.Parameters.Add(Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
             DbCmd.Connection.Open()
             Using DR As DbDataReader = DbCmd.ExecuteReader()
@@ -1558,8 +1560,9 @@ Friend Class Tranactions
                                 If intLimitedUses > 0 Then
                                     'Update credentialsettingsBySite
                                     Using DBC1 As DbConnection = Common.GetNewConnection(),
-                                        DBCmd1 As DbCommand = Common.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", DBC1)
+                                        DBCmd1 As DbCommand = Common.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID AND CredentialSettingsBySite.Site_ID = @Site_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", DBC1)
                                         DBCmd1.Parameters.Add(Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, Credential_ID))
+                                        DBCmd1.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, P.Site_ID))
                                         DBCmd1.Parameters.Add(Common.CreateParameterWithValue("@LimitedUses", DbDataType.Int, 4, intLimitedUses - 1))
                                         DBCmd1.Parameters.Add(Common.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                                         DBC1.Open()
