@@ -349,17 +349,17 @@ Class TransactionData
   End Function
 
   ''' <summary>
-  ''' Treats TimeStamp as wall-clock time in the system time zone whose id is regionalTimeZone.
+  ''' Treats a TimeStamp that is not Local-kind as wall-clock time in the system time zone whose id is regionalTimeZone.
   ''' </summary>
   Public Function TimeStampToUTC(regionalTimeZone As String) As DateTime
 
     ' For the local zone, ToUniversalTime below treats an Unspecified or Local timestamp as local
     ' time.
-    If Not String.Equals(regionalTimeZone, TimeZoneInfo.Local.Id, StringComparison.OrdinalIgnoreCase) Then
+    If TimeStamp.Kind <> DateTimeKind.Local AndAlso Not String.Equals(regionalTimeZone, TimeZoneInfo.Local.Id, StringComparison.OrdinalIgnoreCase) Then
       Dim timezone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(regionalTimeZone)
       If timezone IsNot Nothing Then
         ' The kind is reset because ConvertTimeToUtc throws when a Local-kind value is paired with
-        ' a non-local zone, which is the case for the Date.Now stamp of byte packets.
+        ' a non-local zone. Local-kind stamps, such as the Date.Now stamp of byte packets, skip this branch.
         Return TimeZoneInfo.ConvertTimeToUtc(DateTime.SpecifyKind(TimeStamp, DateTimeKind.Unspecified), timezone)
       End If
     End If
