@@ -262,7 +262,7 @@ Public Class CredentialSettingsBySiteWebViewModel
     End Property
 
     <DataType(DataType.Date)>
-    <DisplayFormat(DataFormatString:="MM/dd/yyyy", ApplyFormatInEditMode:=True)>
+    <DisplayFormat(DataFormatString:="{0:MM/dd/yyyy}", ApplyFormatInEditMode:=True)>
     Public Property ValidFromDate() As Date?
         Get
             Return Me._validFromDate
@@ -273,7 +273,7 @@ Public Class CredentialSettingsBySiteWebViewModel
     End Property
 
     <DataType(DataType.Date)>
-    <DisplayFormat(DataFormatString:="MM/dd/yyyy", ApplyFormatInEditMode:=True)>
+    <DisplayFormat(DataFormatString:="{0:MM/dd/yyyy}", ApplyFormatInEditMode:=True)>
     Public Property ValidToDate() As Date?
         Get
             Return Me._validToDate
@@ -284,7 +284,7 @@ Public Class CredentialSettingsBySiteWebViewModel
     End Property
 
     <DataType(DataType.Time)>
-    <DisplayFormat(DataFormatString:="HH:mm", ApplyFormatInEditMode:=True)>
+    <DisplayFormat(DataFormatString:="{0:hh\:mm}", ApplyFormatInEditMode:=True)>
     Public Property ValidFromTime() As TimeSpan?
         Get
             Return Me._validFromTime
@@ -295,7 +295,7 @@ Public Class CredentialSettingsBySiteWebViewModel
     End Property
 
     <DataType(DataType.Time)>
-    <DisplayFormat(DataFormatString:="HH:mm", ApplyFormatInEditMode:=True)>
+    <DisplayFormat(DataFormatString:="{0:hh\:mm}", ApplyFormatInEditMode:=True)>
     Public Property ValidToTime() As TimeSpan?
         Get
             Return Me._validToTime

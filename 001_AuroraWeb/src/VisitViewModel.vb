@@ -135,7 +135,7 @@ Public Class VisitViewModel
         End Set
     End Property
     <DataType(DataType.Date)>
-    <DisplayFormat(DataFormatString:="MM/dd/yyyy", ApplyFormatInEditMode:=True)>
+    <DisplayFormat(DataFormatString:="{0:MM/dd/yyyy}", ApplyFormatInEditMode:=True)>
     Public Property ArrivalDate() As Date?
         Get
             Dim d As Date? = Nothing
@@ -165,7 +165,7 @@ Public Class VisitViewModel
         End Set
     End Property
     <DataType(DataType.Date)>
-    <DisplayFormat(DataFormatString:="MM/dd/yyyy", ApplyFormatInEditMode:=True)>
+    <DisplayFormat(DataFormatString:="{0:MM/dd/yyyy}", ApplyFormatInEditMode:=True)>
     Public Property DepartureDate() As Date?
         Get
             Dim d As Date? = Nothing
