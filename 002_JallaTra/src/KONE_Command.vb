@@ -611,7 +611,7 @@ Inherits TKECommandBase
             For i = 0 To Marshal.SizeOf(parent) - 1
                 headerBuffer(i) = data(i)
             Next
-            For i = headerBuffer.Length To data.Length - 1
+            For i = headerBuffer.Length To headerBuffer.Length + dataBuffer.Length - 1
                 dataBuffer(i - headerBuffer.Length) = data(i)
             Next
             DeSerialize(headerBuffer, headerBuffer.Length, parent.GetType, parent)
@@ -911,7 +911,7 @@ Inherits TKECommandBase
             For i = 0 To Marshal.SizeOf(parent) - 1
                 headerBuffer(i) = data(i)
             Next
-            For i = headerBuffer.Length To data.Length - 1
+            For i = headerBuffer.Length To headerBuffer.Length + dataBuffer.Length - 1
                 dataBuffer(i - headerBuffer.Length) = data(i)
             Next
             DeSerialize(headerBuffer, headerBuffer.Length, parent.GetType, parent)
