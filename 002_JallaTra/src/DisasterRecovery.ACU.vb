@@ -912,7 +912,7 @@ Partial Friend Class DisasterRecovery
                             For i As Integer = 1 To Len(vResult) Step 15
                                 Value = Mid(vResult, i, 15).Replace(vbCr, "")
                                 Value = Value.Replace(Chr(0), "")
-                                If Value <> Chr(32) Or Value <> "" Then
+                                If Value.Trim() <> "" Then
                                     Using SQLConnection = DAL.Common.GetNewConnection()
                                         Using SQLCommand = DAL.Common.GetNewCommand("UPDATE AuxiliaryOutput Set Name = @Name WHERE Panel_ID = @Panel_ID AND Number = @Number ", SQLConnection)
                                             SQLCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
