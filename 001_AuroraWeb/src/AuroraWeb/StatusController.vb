@@ -111,8 +111,12 @@ Namespace AuroraWeb
                 If panel IsNot Nothing AndAlso TypeOf panel Is ACU Then
                     Dim acu = DirectCast(panel, ACU)
                     Dim door = acu.Doors.FirstOrDefault(Function(x) Object.Equals(x.ID, doorID))
-                    door.Unlock()
-                    relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                    If door IsNot Nothing Then
+                        door.Unlock()
+                        relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                    Else
+                        customErrorMessage = RetrieveResource("MissingDoorStatusActionDetails")
+                    End If
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
@@ -139,12 +143,16 @@ Namespace AuroraWeb
                 If panel IsNot Nothing AndAlso TypeOf panel Is ACU Then
                     Dim acu = DirectCast(panel, ACU)
                     Dim door = acu.Doors.FirstOrDefault(Function(x) Object.Equals(x.ID, doorID))
-                    door.Pulse()
-                    GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
-                    Dim pulseUnlockTime As Integer = door.RelayUnlockTime * 1000 + 500
-                    Threading.Thread.Sleep(pulseUnlockTime)
-                    actionTime.AddMilliseconds(pulseUnlockTime)
-                    relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                    If door IsNot Nothing Then
+                        door.Pulse()
+                        GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                        Dim pulseUnlockTime As Integer = door.RelayUnlockTime * 1000 + 500
+                        Threading.Thread.Sleep(pulseUnlockTime)
+                        actionTime.AddMilliseconds(pulseUnlockTime)
+                        relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                    Else
+                        customErrorMessage = RetrieveResource("MissingDoorStatusActionDetails")
+                    End If
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
@@ -289,8 +297,12 @@ Namespace AuroraWeb
                 If panel IsNot Nothing AndAlso TypeOf panel Is ACU Then
                     Dim acu = DirectCast(panel, ACU)
                     Dim door = acu.Doors.FirstOrDefault(Function(x) Object.Equals(x.ID, doorID))
-                    door.RevertToTimeZoneAssigned()
-                    relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                    If door IsNot Nothing Then
+                        door.RevertToTimeZoneAssigned()
+                        relocked = GetTransactionForDeviceAfterAction(actionTime, siteID, door.ID)
+                    Else
+                        customErrorMessage = RetrieveResource("MissingDoorStatusActionDetails")
+                    End If
                 End If
             End If
             If Not relocked AndAlso String.IsNullOrEmpty(customErrorMessage) Then
@@ -830,10 +842,12 @@ Namespace AuroraWeb
                         ecu.SecureAll(False)
                     Next
                     Dim failedCount As Integer = 0
+                    bankUnsecured = True
                     For Each floor As Floor In bank.Floors
-                        bankUnsecured = GetTransactionForDeviceAfterAction(actionTime, siteID, floor.ID, transactions)
+                        Dim floorUnsecured = GetTransactionForDeviceAfterAction(actionTime, siteID, floor.ID, transactions)
 
-                        If Not bankUnsecured Then
+                        If Not floorUnsecured Then
+                            bankUnsecured = False
                             failedCount += 1
                             If failedCount > 2 Then
                                 'After two retries just give up
