@@ -287,7 +287,7 @@ Public Class AccountController
     <HttpGet()> _
     <ValvivioAuthorize(Roles:="IsWebEnabled")> _
     Public Function ExitUserPreferences(ByVal returnUrl As String) As ActionResult
-        If Not String.IsNullOrEmpty(returnUrl) Then
+        If Url.IsLocalUrl(returnUrl) Then
             Return Redirect(returnUrl)
         Else
             Return RedirectToAction("Index", "Home")
@@ -305,6 +305,7 @@ Public Class AccountController
                 Dim userSitesTestList As List(Of Site) = (From s As Site In userPrincipal.EnrolledSites Where workingSiteIDs.Contains(s.ID) Select s).ToList()
                 userPrincipal.Sites.Reset(userSitesTestList)
             End If
+            If Not Url.IsLocalUrl(returnUrl) Then Return RedirectToAction("Index", "Home")
             Return Redirect(returnUrl)
         Else
             Return RedirectToAction("LogOn", "Account", New With {.returnUrl = returnUrl})
@@ -320,6 +321,7 @@ Public Class AccountController
             If themeName.ToLower = "LightBlueColoursDictionary".ToLower Then themeName = "LightBlueColoursDictionary"
             If themeName.ToLower = "DefaultColoursDictionary".ToLower Then themeName = "DefaultColoursDictionary"
             If themeName = "LightBlueColoursDictionary" OrElse themeName = "DefaultColoursDictionary" Then userPrincipal.Preferences.Theme = themeName
+            If Not Url.IsLocalUrl(returnUrl) Then Return RedirectToAction("Index", "Home")
             Return Redirect(returnUrl)
         Else
             Return RedirectToAction("LogOn", "Account", New With {.returnUrl = returnUrl})
