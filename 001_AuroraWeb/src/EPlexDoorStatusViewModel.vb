@@ -82,7 +82,7 @@ Public Class EPlexDoorStatusViewModel
                 _selectedDoorGroup = SelectedSite.DoorGroups.FirstOrDefault(Function(x) x.ID = _selectedDoorGroupID)
             End If
 
-            If _selectedDoorGroup IsNot Nothing Then
+            If _selectedDoorGroup IsNot Nothing AndAlso _selectedDoorGroup.AssignedDoors.Count > 0 Then
                 ' Every read of this getter refreshes the doors. The first door is checked first,
                 ' and if its armed status is still Unknown the whole group is reloaded before each
                 ' door's status is refreshed.

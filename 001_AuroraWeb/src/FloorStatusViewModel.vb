@@ -124,9 +124,9 @@ Public Class FloorStatusViewModel
 
     Public Sub RefreshFloorStatuses()
         ' This reads the cached field, so no lookup by ID happens here.
-        If _selectedBank IsNot Nothing Then
-            ' Floors must hold at least one item. If the first floor's status is still Unknown,
-            ' the first ECU is queried before every floor refreshes.
+        If _selectedBank IsNot Nothing AndAlso _selectedBank.Floors.Count > 0 Then
+            ' If the first floor's status is still Unknown, the first ECU is queried before
+            ' every floor refreshes.
             _selectedBank.Floors.Item(0).RefreshStatus()
             If _selectedBank.ECUs.Count > 0 AndAlso _selectedBank.Floors.Item(0).ArmedStatus = Valvivio.Enums.DeviceStatus.Unknown Then
 
