@@ -255,13 +255,14 @@ Class TransactionData
   ''' buffer. structLen must not exceed the array length.
   ''' </summary>
   Private Sub DeSerialize(ByRef MyByteArray() As Byte, ByVal structLen As Integer, ByVal structType As Type, ByRef DestObj As Object)
+    Dim typeptr As System.IntPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(structLen)
     Try
-      Dim typeptr As System.IntPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(structLen)
       System.Runtime.InteropServices.Marshal.Copy(MyByteArray, 0, typeptr, structLen)
       DestObj = System.Runtime.InteropServices.Marshal.PtrToStructure(typeptr, structType)
-      System.Runtime.InteropServices.Marshal.FreeHGlobal(typeptr)
     Catch ex As Exception
       Throw ex
+    Finally
+      System.Runtime.InteropServices.Marshal.FreeHGlobal(typeptr)
     End Try
 
   End Sub
