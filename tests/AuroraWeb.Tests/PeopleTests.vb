@@ -450,14 +450,17 @@ Public Class PeopleTests
         Assert.Contains("Subject: Visit Arrived", mail)
     End Sub
 
-    ' A departure before the arrival is refused and the visit is not saved.
+    ' A departure before the arrival, or one that is not a date, is refused and the visit is not
+    ' saved.
     <Fact>
-    Public Sub Visits_DepartureBeforeArrivalRefused()
+    Public Sub Visits_DepartureBeforeArrivalOrUnreadableRefused()
         Dim site As New PeopleSite()
         Dim hostID As Guid = site.AddPerson(site.UserName)
         Dim add As String = "/People/AddVisit?personID=" & hostID.ToString()
         Dim page As String = site.Form(site.Browser.Get(add), "/People/AddVisit").Set("ArrivalDate", "06/02/2026").Set("DepartureDate", "06/01/2026").Add("PerformSave", "true").Post().Text
         Assert.Contains("The start date must be before the end date.", page)
+        page = site.Form(site.Browser.Get(add), "/People/AddVisit").Set("ArrivalDate", "06/01/2026").Set("DepartureDate", "31/12/2026").Add("PerformSave", "true").Post().Text
+        Assert.Contains("is not a valid date.", page)
         Assert.Equal(0, site.Count("Visit", "Owner_ID = @ID", "@ID", hostID))
     End Sub
 

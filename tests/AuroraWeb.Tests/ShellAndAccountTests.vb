@@ -76,6 +76,8 @@ Public Class ShellAndAccountTests
             Assert.Throws(Of ValidationException)(Function() site.SignInAs("signin", "wrong", "New-password-1"))
             Assert.True(site.SignInAs("signin", "admin", "New-password-1"))
             Assert.Contains("<span>signin |", site.Get("/Home/Index").Text)
+            ' A signed-in user sent to LogOn goes straight on to the page asked for.
+            Assert.Equal("/Home/About", site.Get("/Account/LogOn?returnUrl=/Home/About").Location)
 
             Dim authCookie As String = site.Cookie(authCookieName)
             Assert.Equal("/", site.Get("/Account/LogOff").Location)

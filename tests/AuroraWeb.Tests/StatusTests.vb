@@ -235,6 +235,18 @@ Public Class StatusTests
         End Using
     End Sub
 
+    ' A door group counts as done once every lock its gateway reaches has confirmed.
+    <Theory>
+    <InlineData("LockAllDoorGroupEPlexDoors")>
+    <InlineData("UnlockAllDoorGroupEPlexDoors")>
+    Public Sub DoorGroupCommandIsDoneOnceEveryReachedLockConfirms(action As String)
+        Using status As New StatusSite(), site = WebHost.Start()
+            site.SignInAs(status.Data.UserName)
+            status.Answer()
+            Assert.DoesNotContain(Pending, status.Control(site, action).Location)
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("DoorStatus", -1, "Unknown")>
     <InlineData("DoorStatus", 1, "Locked")>
@@ -257,6 +269,8 @@ Public Class StatusTests
             site.SignInAs(status.Data.UserName)
             Assert.Contains(Pending, status.Control(site, "LockDoor").Location)
             Assert.Equal({"0 769 1 0", "5 769 8"}, status.Packages(status.Data.PanelID))
+            ' A door removed from the panel since the page loaded gets a message, not an error page.
+            Assert.Contains("missing", status.Control(site, "LockDoor", "", Guid.NewGuid()).Location)
         End Using
     End Sub
 

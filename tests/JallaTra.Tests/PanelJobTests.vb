@@ -126,6 +126,14 @@ Public Class PanelJobTests
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM ServerPackage WHERE Panel_ID = @p0 AND RequestedAction = 9 AND MemoryLocation = '32865'", panel))
     End Sub
 
+    ' A door-locked or door-unlocked event stores the lock state with no reason beside it.
+    <Fact>
+    Public Sub DeviceStatus_StoresALockStateGivenWithoutAReason()
+        AddDoor(AddPanel("1200006"))
+        Status.UpdateDeviceStatus(door, 0, -1, 2)
+        Assert.Equal(2, Scalar("SELECT ArmedStatus FROM DeviceStatus WHERE Device_ID = @p0", door))
+    End Sub
+
     ' A queued door unlock and card download run against the panel: the bytes land in its
     ' memory and card list, the door gets its timed unlock, and both packages are done (10).
     <Fact>
@@ -143,6 +151,11 @@ Public Class PanelJobTests
         standIn.Send("dump", "1200004 queued:")
         Assert.Contains("1200004 bank 0 0x06F0: 0500", standIn.Log)
         Assert.Contains($"1200004 card 00000000{CardHex}0010E1", standIn.Log)
+
+        ' 261 minutes: high byte 1, low byte 5 read as "105" hex, not "15".
+        Queue(panel, 1, ChrW(5) & ChrW(1), "1776", 0)
+        PackageProcessing.ProcessPackage(comms, LoadPanels(comms, site), "127.0.0.1", site)
+        Assert.InRange(CDate(Scalar("SELECT TimedUnlock FROM DeviceStatus WHERE Device_ID = @p0", door)), Date.UtcNow.AddMinutes(260), Date.UtcNow.AddMinutes(262))
     End Sub
 
     ' A batch card saved through the web's business layer (Valvivio) is packed as the panel holds it

@@ -62,4 +62,10 @@ Public Class ServiceTests
         Assert.Equal(label, getPackageType.Invoke(Nothing, {action, memoryLocation}))
     End Sub
 
+    ' A panel's model and version bytes are read as two lower-case hex digits each.
+    <Fact>
+    Public Sub Calcden2hex_GivesTwoDigitsPerByte()
+        Assert.Equal({"05", "0a", "ab", "ff"}, {"5", "10", "171", "255"}.Select(Function(value) Utils.calcden2hex(value)))
+    End Sub
+
 End Class
