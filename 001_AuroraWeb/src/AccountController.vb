@@ -49,10 +49,10 @@ Public Class AccountController
                 If HttpContext.Request.UrlReferrer IsNot Nothing Then returnedPath = HttpContext.Request.UrlReferrer.PathAndQuery
             End If
 
-            If String.IsNullOrEmpty(returnedPath) Then
+            If String.IsNullOrEmpty(returnedPath) OrElse Not Url.IsLocalUrl(returnedPath) Then
                 Return RedirectToAction("Index", "Home")
             Else
-                Return RedirectToAction(returnUrl)
+                Return Redirect(returnedPath)
             End If
         Else
             Return RedirectToAction("LogOn", "Account", New With {.returnUrl = returnedPath})
@@ -74,10 +74,10 @@ Public Class AccountController
                 If HttpContext.Request.UrlReferrer IsNot Nothing Then returnedPath = HttpContext.Request.UrlReferrer.PathAndQuery
             End If
 
-            If String.IsNullOrEmpty(returnedPath) Then
+            If String.IsNullOrEmpty(returnedPath) OrElse Not Url.IsLocalUrl(returnedPath) Then
                 Return RedirectToAction("Index", "Home")
             Else
-                Return RedirectToAction(returnUrl)
+                Return Redirect(returnedPath)
             End If
         Else
             Return View(New LogOnModel())
@@ -165,7 +165,7 @@ Public Class AccountController
                             ApplicationSettings.CardFormats.Refresh(False)
                         End If
 
-                        If Not String.IsNullOrEmpty(returnUrl) Then
+                        If Not String.IsNullOrEmpty(returnUrl) AndAlso Url.IsLocalUrl(returnUrl) Then
                             Return Redirect(returnUrl)
                         Else
                             Return RedirectToAction("Index", "Home")
@@ -199,6 +199,7 @@ Public Class AccountController
         Else
             Session("MobileView") = Not Request.Browser.IsMobileDevice
         End If
+        If Not Url.IsLocalUrl(returnUrl) Then Return RedirectToAction("Index", "Home")
         Return Redirect(returnUrl)
     End Function
 
@@ -224,6 +225,7 @@ Public Class AccountController
             cultureCookie.Value = cultureInfo.Name
             Response.Cookies.Set(cultureCookie)
         End If
+        If Not Url.IsLocalUrl(returnUrl) Then Return RedirectToAction("Index", "Home")
         Return Redirect(returnUrl)
     End Function
 
@@ -285,7 +287,7 @@ Public Class AccountController
     <HttpGet()> _
     <ValvivioAuthorize(Roles:="IsWebEnabled")> _
     Public Function ExitUserPreferences(ByVal returnUrl As String) As ActionResult
-        If Not String.IsNullOrEmpty(returnUrl) Then
+        If Url.IsLocalUrl(returnUrl) Then
             Return Redirect(returnUrl)
         Else
             Return RedirectToAction("Index", "Home")
@@ -303,6 +305,7 @@ Public Class AccountController
                 Dim userSitesTestList As List(Of Site) = (From s As Site In userPrincipal.EnrolledSites Where workingSiteIDs.Contains(s.ID) Select s).ToList()
                 userPrincipal.Sites.Reset(userSitesTestList)
             End If
+            If Not Url.IsLocalUrl(returnUrl) Then Return RedirectToAction("Index", "Home")
             Return Redirect(returnUrl)
         Else
             Return RedirectToAction("LogOn", "Account", New With {.returnUrl = returnUrl})
@@ -318,6 +321,7 @@ Public Class AccountController
             If themeName.ToLower = "LightBlueColoursDictionary".ToLower Then themeName = "LightBlueColoursDictionary"
             If themeName.ToLower = "DefaultColoursDictionary".ToLower Then themeName = "DefaultColoursDictionary"
             If themeName = "LightBlueColoursDictionary" OrElse themeName = "DefaultColoursDictionary" Then userPrincipal.Preferences.Theme = themeName
+            If Not Url.IsLocalUrl(returnUrl) Then Return RedirectToAction("Index", "Home")
             Return Redirect(returnUrl)
         Else
             Return RedirectToAction("LogOn", "Account", New With {.returnUrl = returnUrl})

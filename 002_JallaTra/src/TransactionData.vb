@@ -255,13 +255,14 @@ Class TransactionData
   ''' buffer. structLen must not exceed the array length.
   ''' </summary>
   Private Sub DeSerialize(ByRef MyByteArray() As Byte, ByVal structLen As Integer, ByVal structType As Type, ByRef DestObj As Object)
+    Dim typeptr As System.IntPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(structLen)
     Try
-      Dim typeptr As System.IntPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(structLen)
       System.Runtime.InteropServices.Marshal.Copy(MyByteArray, 0, typeptr, structLen)
       DestObj = System.Runtime.InteropServices.Marshal.PtrToStructure(typeptr, structType)
-      System.Runtime.InteropServices.Marshal.FreeHGlobal(typeptr)
     Catch ex As Exception
       Throw ex
+    Finally
+      System.Runtime.InteropServices.Marshal.FreeHGlobal(typeptr)
     End Try
 
   End Sub
@@ -349,17 +350,17 @@ Class TransactionData
   End Function
 
   ''' <summary>
-  ''' Treats TimeStamp as wall-clock time in the system time zone whose id is regionalTimeZone.
+  ''' Treats a TimeStamp that is not Local-kind as wall-clock time in the system time zone whose id is regionalTimeZone.
   ''' </summary>
   Public Function TimeStampToUTC(regionalTimeZone As String) As DateTime
 
     ' For the local zone, ToUniversalTime below treats an Unspecified or Local timestamp as local
     ' time.
-    If Not String.Equals(regionalTimeZone, TimeZoneInfo.Local.Id, StringComparison.OrdinalIgnoreCase) Then
+    If TimeStamp.Kind <> DateTimeKind.Local AndAlso Not String.Equals(regionalTimeZone, TimeZoneInfo.Local.Id, StringComparison.OrdinalIgnoreCase) Then
       Dim timezone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(regionalTimeZone)
       If timezone IsNot Nothing Then
         ' The kind is reset because ConvertTimeToUtc throws when a Local-kind value is paired with
-        ' a non-local zone, which is the case for the Date.Now stamp of byte packets.
+        ' a non-local zone. Local-kind stamps, such as the Date.Now stamp of byte packets, skip this branch.
         Return TimeZoneInfo.ConvertTimeToUtc(DateTime.SpecifyKind(TimeStamp, DateTimeKind.Unspecified), timezone)
       End If
     End If
