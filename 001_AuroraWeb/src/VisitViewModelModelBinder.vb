@@ -50,36 +50,8 @@ Public Class VisitViewModelModelBinder
                 Next
             End If
 
-            Dim arrivalTime As TimeSpan?
-            Dim departureTime As TimeSpan?
-
-            Dim atValue = bindingContext.ValueProvider.GetValue("ArrivalTime")
-            Dim dtValue = bindingContext.ValueProvider.GetValue("DepartureTime")
-
-            If (atValue IsNot Nothing) AndAlso (Not String.IsNullOrEmpty(atValue.AttemptedValue)) Then
-                ' Arrival and departure post only hour and minute, so seconds are always 0. For
-                ' example, 9 and 15 give 09:15:00.
-                Try
-                    arrivalTime = New TimeSpan(0, CInt(atValue.RawValue(0)), CInt(atValue.RawValue(1)), 0)
-                Catch ex As Exception
-                    arrivalTime = Nothing
-                    bindingContext.ModelState.SetModelValue("ArrivalTime", atValue)
-                    bindingContext.ModelState.AddModelError("ArrivalTime", "The arrival time is not valid.")
-                End Try
-            Else
-                arrivalTime = Nothing
-            End If
-            If (dtValue IsNot Nothing) AndAlso (Not String.IsNullOrEmpty(dtValue.AttemptedValue)) Then
-                Try
-                    departureTime = New TimeSpan(0, CInt(dtValue.RawValue(0)), CInt(dtValue.RawValue(1)), 0)
-                Catch ex As Exception
-                    departureTime = Nothing
-                    bindingContext.ModelState.SetModelValue("DepartureTime", dtValue)
-                    bindingContext.ModelState.AddModelError("DepartureTime", "The departure time is not valid.")
-                End Try
-            Else
-                departureTime = Nothing
-            End If
+            Dim arrivalTime As TimeSpan? = GetTime(bindingContext, "ArrivalTime", "The arrival time is not valid.")
+            Dim departureTime As TimeSpan? = GetTime(bindingContext, "DepartureTime", "The departure time is not valid.")
 
             ' PersonID and VisitID are set only when the Person or Visit is not already loaded. A
             ' posted id never replaces a loaded one.
@@ -140,6 +112,23 @@ Public Class VisitViewModelModelBinder
 
         Return result
 
+    End Function
+
+    ''' <summary>
+    ''' Arrival and departure post only hour and minute, so seconds are always 0. For example, 9
+    ''' and 15 give 09:15:00. A missing or empty value gives Nothing; one that is not a time also
+    ''' records the message under the key.
+    ''' </summary>
+    Private Shared Function GetTime(bindingContext As ModelBindingContext, key As String, message As String) As TimeSpan?
+        Dim value = bindingContext.ValueProvider.GetValue(key)
+        If value Is Nothing OrElse String.IsNullOrEmpty(value.AttemptedValue) Then Return Nothing
+        Try
+            Return New TimeSpan(0, CInt(value.RawValue(0)), CInt(value.RawValue(1)), 0)
+        Catch ex As Exception
+            bindingContext.ModelState.SetModelValue(key, value)
+            bindingContext.ModelState.AddModelError(key, message)
+            Return Nothing
+        End Try
     End Function
 
     Friend Shared Function GetDate(ByVal bindingContext As ModelBindingContext,
