@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
+using System.Diagnostics;
 using System.IO;
 using System.Windows.Forms;
 using System.Xml;
@@ -36,6 +37,23 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.Throws<ConfigFileException>(() => tools.VerifyNetworkConnection("no-such-host.invalid"));
 		}
 
+		// Two SQL Server instances on this host run two processes named sqlservr
+		[Fact]
+		public void SqlServerRunsWithSeveralInstances()
+		{
+			string server = Path.Combine(Path.GetTempPath(), "sqlservr");
+			File.Copy("/bin/sleep", server, true);
+			Process[] instances = { Process.Start(server, "30"), Process.Start(server, "30") };
+			try
+			{
+				Assert.True(tools.IsSqlServerRunning(Environment.MachineName, EVVETIATools.SQLServerType.SQLServer2005));
+			}
+			finally
+			{
+				Array.ForEach(instances, instance => instance.Kill());
+			}
+		}
+
 		[Fact]
 		public void VersionsComeFromTheExecutable()
 		{
@@ -53,6 +71,7 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.True(tools.WriteAppSettingsInConfigFile(configFile, "PurgeFrequency", "3"));
 			Assert.True(tools.WriteAppSettingsInConfigFile(configFile, "BackupTime", "02:00"));
 			Assert.Equal(new[] { "PurgeFrequency=3", "BackupTime=02:00" }, ReadAppSettings(path));
+			Assert.Equal("3", tools.GetKeyValueFromConfigFile(path, "PurgeFrequency"));
 
 			Assert.True(tools.DeleteAppSettingsInConfigFile(configFile, "PurgeFrequency"));
 			Assert.Equal(new[] { "BackupTime=02:00" }, ReadAppSettings(path));
@@ -118,6 +137,7 @@ namespace EVVETIA.GEN.Tools.Tests
 			Assert.False(EVVETIATools.ValidateComplexDataSet(dataSet));
 			Assert.True(EVVETIATools.ValidateDataSet(dataSet));
 			Assert.Equal(new DateTime(2000, 1, 1), EVVETIATools.IsDateTimeDBNull(DBNull.Value));
+			Assert.Equal(40000, EVVETIATools.IsIntDBNull(40000));
 			Assert.Equal("Doe, John A.", EVVETIATools.MakeFullName("Doe", "A.", "John"));
 			Assert.Equal("Doe, John", EVVETIATools.MakeFullName("Doe", string.Empty, "John"));
 		}

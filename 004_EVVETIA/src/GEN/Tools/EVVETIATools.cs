@@ -311,7 +311,7 @@ namespace EVVETIA.GEN.Tools
 				}
 				//sqlservr - SQl server or MSDE
 				Process[] processlist = Process.GetProcessesByName(sqlServerType, SqlServerName);
-                if (processlist.Length == 1)
+                if (processlist.Length >= 1)
 				{
 					bDBStatus = true;
 				}
@@ -357,7 +357,7 @@ namespace EVVETIA.GEN.Tools
 				}
 				//sqlagent - SQl Agent or (MSDE)
 				Process[] processlist = Process.GetProcessesByName(sqlServerType, SqlServerName);
-                if (processlist.Length == 1)
+                if (processlist.Length >= 1)
 				{
 					bAgentStatus = true;
 				}
@@ -647,16 +647,15 @@ namespace EVVETIA.GEN.Tools
 
 			try
 			{
-				if (!IsAppSettingsKeyExists(key) || string.IsNullOrEmpty(key))
+				if (string.IsNullOrEmpty(key))
 				{
 					return result;
 				}
 				configFile = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, configFile);
-				System.Configuration.AppSettingsReader settingsReader;
-				settingsReader = new AppSettingsReader();
-				object obj = null;
-				obj = settingsReader.GetValue(key, typeof(System.String));
-				if (obj != null) result = obj.ToString();
+				ExeConfigurationFileMap fileMap = new ExeConfigurationFileMap();
+				fileMap.ExeConfigFilename = configFile;
+				KeyValueConfigurationElement setting = ConfigurationManager.OpenMappedExeConfiguration(fileMap, ConfigurationUserLevel.None).AppSettings.Settings[key];
+				if (setting != null) result = setting.Value;
 			}
 			catch
 			{
@@ -1000,7 +999,7 @@ namespace EVVETIA.GEN.Tools
 		{
 			if (obj != DBNull.Value)
 			{
-				return Convert.ToInt16(obj); 
+				return Convert.ToInt32(obj); 
 			}
 			else
 			{
