@@ -738,7 +738,7 @@ Public Class Commands
                     Else
                         StatusFunc = 962     'Get Alarms
                     End If
-                    If Status.PollPanelTypeStatus(Row("SerialNumber"), tmpGetSerial, StatusFunc, 2, 0, "0") Then
+                    If Status.PollPanelTypeStatus(Row("SerialNumber"), tmpGetSerial, StatusFunc, 2, 0, sPreviousReply) Then
                         tmpReaderJumpers2 = LongToBinary(AscB(Mid(sPreviousReply, 1, 1)), True, False)
                         ' Only replies longer than six characters are trimmed; shorter ones are
                         ' returned as LongToBinary produced them.

@@ -66,6 +66,8 @@ Public Class RecoveryAndEncryptionTests
         Assert.Equal(CDate("1900-01-01 17:00"), Scalar("SELECT FridayStop FROM Schedule WHERE TimeZone_ID = @p0", zone))
         Assert.Equal(2, Scalar("SELECT COUNT(*) FROM SiteHolidays WHERE Site_ID = @p0", site))
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM Credential WHERE HexNumber = '00000000000A1B2C' AND Deleted = 0"))
+        ' Reader jumpers 000000 (byte 0x3F at 962, bits inverted) give the short number format.
+        Assert.Equal(".010-06956", Scalar("SELECT Number FROM Credential WHERE HexNumber = '00000000000A1B2C' AND Deleted = 0"))
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @p0 AND DescriptionFormat = 'Disaster Recovery Process Finished'", site))
         Assert.Equal(0, Scalar("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @p0 AND Type = 11", site))
     End Sub
