@@ -63,8 +63,8 @@ Partial Class DisasterRecovery
                 intHolidayyear = Date.Now.Year
             Else
                 intRecurrencemode = 0
-                ' The year is the raw byte added to 2000, so byte 24 gives 2024.
-                intHolidayyear = 2000 + AscB(Mid(strReply, intLoop + 2, 1))
+                ' The year is hex-coded like the day and month, so byte &H24 gives 2024.
+                intHolidayyear = 2000 + DecimalDoubleToHex(AscB(Mid(strReply, intLoop + 2, 1)))
             End If
 
             ' The stored type is one higher than the database value, so byte 1 is saved as
@@ -170,7 +170,7 @@ Partial Class DisasterRecovery
                 intHolidayyear = Date.Now.Year
             Else
                 intRecurrencemode = 0
-                ' Unlike DRHolidays, the year byte passes through DecimalDoubleToHex before 2000
+                ' As in DRHolidays, the year byte passes through DecimalDoubleToHex before 2000
                 ' is added.
                 intHolidayyear = 2000 + DecimalDoubleToHex(AscB(Mid(strReply, intLoop + 3, 1)))
             End If

@@ -65,6 +65,8 @@ Public Class RecoveryAndEncryptionTests
         Assert.Equal("3|15", String.Join("|", Rows("SELECT AntiPassbackMode, AntiPassbackTimedMinutes FROM AntiPassback WHERE ID = @p0", antiPassback)))
         Assert.Equal(CDate("1900-01-01 17:00"), Scalar("SELECT FridayStop FROM Schedule WHERE TimeZone_ID = @p0", zone))
         Assert.Equal(2, Scalar("SELECT COUNT(*) FROM SiteHolidays WHERE Site_ID = @p0", site))
+        ' The dated holiday's year byte 0x27 is hex-coded, as its day and month are: 2027.
+        Assert.Equal(New Date(2027, 1, 1), Scalar("SELECT HolidayDate FROM Holiday INNER JOIN SiteHolidays ON SiteHolidays.Holiday_ID = Holiday.ID WHERE Site_ID = @p0 AND RecurrenceMode = 0", site))
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM Credential WHERE HexNumber = '00000000000A1B2C' AND Deleted = 0"))
         ' Reader jumpers 000000 (byte 0x3F at 962, bits inverted) give the short number format.
         Assert.Equal(".010-06956", Scalar("SELECT Number FROM Credential WHERE HexNumber = '00000000000A1B2C' AND Deleted = 0"))
