@@ -156,12 +156,23 @@ Friend Class KONE
 
             ' With the 1000 ms ReceiveTimeout set in IsConnected, an idle link makes this throw a
             ' SocketException after about a second, and the catch below absorbs it. A return of 0
-            ' empties the buffer, so the loop does not run.
+            ' adds nothing to what an earlier read left.
             Dim rcvBytes As Integer = KONEConn.Sock.Receive(Buffer)
             Array.Resize(Buffer, rcvBytes)
+            ' A frame that the last read cut short goes on with the bytes of this one.
+            Buffer = KONEConn.PartialFrame.Concat(Buffer).ToArray()
+            KONEConn.PartialFrame = {}
             ' Each pass handles the frame at the front of Buffer and then drops Length bytes.
             ' Several frames from one read are therefore handled in the order they arrived.
             While Buffer.Length > 0
+
+                ' A frame whose header or body has not fully arrived is kept, as it was
+                ' received, for the next read.
+                If Buffer.Length < 9 Then
+                    KONEConn.PartialFrame = Buffer
+                    Exit While
+                End If
+                Dim ReceivedHeader As Byte() = Buffer.Take(9).ToArray()
 
                 Dim MsgOrder As Enums.MessageOrder = CType(Buffer(0), Enums.MessageOrder)
 
@@ -178,12 +189,17 @@ Friend Class KONE
                 ' No frame is shorter than its 9-byte header. Stopping here also keeps a zero
                 ' length from looping forever, since Skip(0) would leave Buffer unchanged.
                 If Length < 9 Then Exit While
+                If Buffer.Length < Length Then
+                    Array.Copy(ReceivedHeader, Buffer, 9)
+                    KONEConn.PartialFrame = Buffer
+                    Exit While
+                End If
 
                 Dim ApplicationID As Enums.ApplicationID = CType(BitConverter.ToUInt16(Buffer, 5), Enums.ApplicationID)
                 Dim MessageType As Enums.MessageType = CType(BitConverter.ToUInt16(Buffer, 7), Enums.MessageType)
                 ' Incoming timestamps are 100 ns ticks counted from this date, the same unit
-                ' SinceJanuary1601Stamp sends. This DateTime has Unspecified kind.
-                Dim SinceJanuary1601Stamp As New DateTime(1601, 1, 1)
+                ' SinceJanuary1601Stamp sends, which are UTC, so this DateTime has Utc kind.
+                Dim SinceJanuary1601Stamp As New DateTime(1601, 1, 1, 0, 0, 0, DateTimeKind.Utc)
 
                 Select Case MessageType
                     Case Enums.MessageType.MSG_UNDEFINED
@@ -1342,8 +1358,8 @@ Friend Class KONE
                                                         "INNER JOIN PersonCredentials PC WITH (NOLOCK) ON PC.Credential_ID = Credential.ID " &
                                                         "INNER JOIN Person WITH (NOLOCK) ON Person.ID = PC.Person_ID " &
                                                         "WHERE Credential.ID = @Credential_ID ", dbconn)
-                ' ToUniversalTime treats a date of Unspecified kind, such as those built in
-                ' Receive, as local time. The formatted string drops fractions of a second.
+                ' Dates built in Receive are UTC already, and ToUniversalTime leaves them as they
+                ' are. The formatted string drops fractions of a second.
                 dbComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Format(DT.ToUniversalTime, "yyyy-MM-dd HH:mm:ss")))
                 dbComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DAL.DbDataType.NVarChar, 1, alarmstatus))
                 dbComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))

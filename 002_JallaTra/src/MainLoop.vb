@@ -26,8 +26,14 @@ Friend Class KONEConnection
         End Get
         Set
             Me._sock = Value
+            ' Bytes kept from the old socket begin no frame on the new one.
+            Me.PartialFrame = {}
         End Set
     End Property
+    ''' <summary>
+    ''' The start of a frame that TCP has not fully delivered yet; KONE.Receive reads on from it.
+    ''' </summary>
+    Public Property PartialFrame As Byte() = {}
     Public Property HasHeartBeat As Boolean
         Get
             Return Me._hasHeartBeat
