@@ -412,7 +412,7 @@ Public Class MainLoop
             PackageProcessing.ProcessPackage(CommsObj, lstPanels, ipItem.IP, ipItem.Site_ID, ipItem)
             Tranactions.GetTrans(lstPanels)
 
-            ' Senddata replaces the decrypt vector with each package it sends.
+            ' The vectors are the thread's for this pass only, so the decrypt vector is stored back.
             ipItem.DecryptVector = SharedValues.ThreadDecryptVector
             If Not ipItem.Socket.Connected Then
                 ipItem.Socket.Close()

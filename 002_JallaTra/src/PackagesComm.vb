@@ -201,16 +201,16 @@ Friend Class PackagesComm
         Count = 0
 
         If SharedValues.Encryption Then
-            'Prepare data for encryption
-            ReDim SharedValues.ThreadDecryptVector(pkglen - 1)
+            'Prepare data for encryption, in a buffer of its own so the decrypt vector is kept
+            Dim SendBuffer(pkglen - 1) As Byte
             For j = 0 To pkglen - 1
-                SharedValues.ThreadDecryptVector(j) = Utils.AscB(Mid$(package, (j + 1), 1))
+                SendBuffer(j) = Utils.AscB(Mid$(package, (j + 1), 1))
             Next
             'Encrypt data
-            SharedValues.VB_Encrypt(SharedValues.encHandle, SharedValues.ThreadEncryptVector(0), SharedValues.ThreadDecryptVector(0), SharedValues.ThreadDecryptVector(0), pkglen)
+            SharedValues.VB_Encrypt(SharedValues.encHandle, SharedValues.ThreadEncryptVector(0), SendBuffer(0), SendBuffer(0), pkglen)
             'Transmit encrypted data
             While Count < pkglen
-                Commprint(CStr(SharedValues.ThreadDecryptVector(Count)))
+                Commprint(CStr(SendBuffer(Count)))
                 Count = Count + 1
             End While
         Else

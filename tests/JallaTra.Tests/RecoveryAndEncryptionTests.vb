@@ -86,6 +86,8 @@ Public Class RecoveryAndEncryptionTests
 
         Assert.True(panels.Single().GotStatusResponse, panelLog.ToString())
         Assert.Contains("1800001 status 0x78 -> alarms F transactions F", panelLog.ToString())
+        ' Sending leaves the decrypt vector as the handshake drew it (the stand-in cipher keeps its own state).
+        Assert.Equal(SharedValues.ThreadEncryptVector, SharedValues.ThreadDecryptVector)
         Assert.NotEqual(DBNull.Value, Scalar("SELECT LastPolled FROM DeviceStatus WHERE Device_ID = @p0", panel))
     End Sub
 
