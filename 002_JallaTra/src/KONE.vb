@@ -1559,8 +1559,8 @@ Friend Class KONE
 
     ''' <summary>
     ''' Returns the largest floor count of any non-deleted bank at the site that has at least one
-    ''' non-deleted type 13 panel. An aggregate without GROUP BY always returns one row, so 40 is
-    ''' returned only for an empty Site_ID.
+    ''' non-deleted type 13 panel. An aggregate without GROUP BY always returns one row, which holds
+    ''' NULL when there is no such bank; 40 is returned then, and for an empty Site_ID.
     ''' </summary>
     Private Shared Function GetSiteBankMaxFloorsUsed(ByRef Site_ID As Guid) As UInt16
 
@@ -1581,8 +1581,10 @@ Friend Class KONE
                     Using result As DbDataReader = dbcmd.ExecuteReader()
                         If result.HasRows Then
                             result.Read()
-                            Dim TotalBanks As UInt16 = CType(result("MaxBanks"), UInt16)
-                            Return TotalBanks
+                            If Not IsDBNull(result("MaxBanks")) Then
+                                Dim TotalBanks As UInt16 = CType(result("MaxBanks"), UInt16)
+                                Return TotalBanks
+                            End If
                         End If
                     End Using
                     dbconn.Close()
