@@ -360,7 +360,7 @@ Inherits TKECommandBase
     ''' Constructor to prepare a NEW command
     ''' </summary>
     Public Sub New()
-        MyBase.New(Enums.TKECommands.DispatchEvent)
+        MyBase.New(Enums.TKECommands.ESStatus)
 
 
     End Sub
@@ -369,7 +369,7 @@ Inherits TKECommandBase
     ''' Constructor with data as parameter to return the correct data structure
     ''' </summary>
     Public Sub New(data As Byte())
-        MyBase.New(Enums.TKECommands.DispatchEvent)
+        MyBase.New(Enums.TKECommands.ESStatus)
 
         XDeSerialize(data)
     End Sub
