@@ -1304,15 +1304,17 @@ Public Class Commands
                 End If
 
                 ReaderPresentData = New DataTable
-                Using cmGetPresentData As DbCommand = DAL.Common.GetNewCommand("SELECT Present3Groups.Type, [Group].Number FROM Present3 INNER JOIN Reader ON Present3.ID = Reader.Present3_ID INNER JOIN Present3Groups On Present3.ID = Present3Groups.Present3_ID INNER JOIN [Group] ON [Group].ID = Present3Groups.Group_ID WHERE Reader.Panel_ID = @Panel_ID ")
+                Using cmGetPresentData As DbCommand = DAL.Common.GetNewCommand("SELECT Present3Groups.Type, [Group].Number FROM Present3 INNER JOIN Reader ON Present3.ID = Reader.Present3_ID INNER JOIN Present3Groups On Present3.ID = Present3Groups.Present3_ID INNER JOIN [Group] ON [Group].ID = Present3Groups.Group_ID WHERE Reader.ID = @Reader_ID AND Reader.Panel_ID = @Panel_ID ")
                     cmGetPresentData.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    cmGetPresentData.Parameters.Add(DAL.Common.CreateParameterWithValue("@Reader_ID", DAL.DbDataType.UniqueIdentifier, 16, Row("ID")))
                     Call DAL.Common.FillDataTable(cmGetPresentData, ReaderPresentData)
                 End Using
 
-                Dim PrgmValue As Integer
-                Dim PrgmValue1 As Integer
-                Dim PrgmValue2 As Integer
-                Dim PrgmValue3 As Integer
+                ' Each reader starts from zero: a Dim in a loop without a value keeps the last pass's.
+                Dim PrgmValue As Integer = 0
+                Dim PrgmValue1 As Integer = 0
+                Dim PrgmValue2 As Integer = 0
+                Dim PrgmValue3 As Integer = 0
                 ' Per group type, the lowest number goes in the first slot and a later, larger one
                 ' in the second. Groups 5 then 3 give 3 and 5.
                 For Each Row2 As DataRow In ReaderPresentData.Rows

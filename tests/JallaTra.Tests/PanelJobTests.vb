@@ -325,6 +325,24 @@ Public Class PanelJobTests
         Return panel
     End Function
 
+    ' A reader upload gives each reader the groups of its own Present3, in its four time-zone bytes at 848.
+    <Fact>
+    Public Sub UploadReaders_GiveEachReaderItsOwnGroups()
+        Dim panel As Guid = AddPanel("1000071")
+        For number As Integer = 1 To 2
+            Dim present3 As Guid = Guid.NewGuid()
+            Execute("INSERT INTO Present3 (ID, Mode) VALUES (@p0, 1) INSERT INTO Reader (Panel_ID, Number, Present3_ID) VALUES (@p1, @p2, @p0)", present3, panel, number)
+            For Each group In {number * 2 - 1, number * 2}
+                Execute("INSERT INTO [Group] (ID, Number, Name) VALUES (@p1, @p2, 'Group') INSERT INTO Present3Groups (Present3_ID, Group_ID, Type) VALUES (@p0, @p1, 0)", present3, Guid.NewGuid(), group)
+            Next
+        Next
+
+        Commands.SetUploadReaders(site, panel, Enums.PanelType.CA4000)
+
+        Dim zones As String = Scalar("SELECT Package FROM ServerPackage WHERE Panel_ID = @p0 AND MemoryLocation = '848'", panel)
+        Assert.Equal({1, 2, 0, 0, 3, 4, 0, 0}, zones.Take(8).Select(Function(c) AscW(c)))
+    End Sub
+
     ''' <summary>
     ''' Door 1 of the panel with its entry reader 1.
     ''' </summary>
