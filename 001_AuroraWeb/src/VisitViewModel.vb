@@ -406,7 +406,7 @@ Public Class VisitViewModel
                         Catch ex As SecurityException 'exception thrown if there is a security access issue
                             'by adding a validation error in this class the controller
                             'will use this error to reload the attendees
-                            retVal.Add("Attendees", New ValidationException(ex.Message))
+                            retVal("Attendees") = New ValidationException(ex.Message)
                         End Try
                     End If
                 Next
@@ -415,7 +415,7 @@ Public Class VisitViewModel
                 ' under Attendees.
                 ErrorManagement.LogError(ex.ToString)
                 'by adding a validation error in this class the controller will use this error to reload the attendees
-                retVal.Add("Attendees", New ValidationException(HtmlHelpers.AuroraWebExtensions.RetrieveResource("ProblemEditingAttendees")))
+                retVal("Attendees") = New ValidationException(HtmlHelpers.AuroraWebExtensions.RetrieveResource("ProblemEditingAttendees"))
             End Try
 
 
@@ -445,13 +445,12 @@ Public Class VisitViewModel
         _comment = _visit.Comment
         _status = _visit.Status
         _arrivalDate = _visit.Arrival
-        ' This TimeSpan takes days, hours, minutes and seconds, but the date getters read only
-        ' Hours and Minutes from it. Example: an arrival at 09:30:45 comes back from ArrivalDate
-        ' as 09:30.
-        Me._arrivalTime = New TimeSpan(_visit.Arrival.Day, _visit.Arrival.Hour, _visit.Arrival.Minute, _visit.Arrival.Second)
+        ' This TimeSpan holds the time of day only, and the date getters read only Hours and
+        ' Minutes from it. Example: an arrival at 09:30:45 comes back from ArrivalDate as 09:30.
+        Me._arrivalTime = New TimeSpan(_visit.Arrival.Hour, _visit.Arrival.Minute, _visit.Arrival.Second)
         If _visit.Departure IsNot Nothing Then
             _departureDate = _visit.Departure
-            Me._departureTime = New TimeSpan(_visit.Departure.Value.Day, _visit.Departure.Value.Hour, _visit.Departure.Value.Minute, _visit.Departure.Value.Second)
+            Me._departureTime = New TimeSpan(_visit.Departure.Value.Hour, _visit.Departure.Value.Minute, _visit.Departure.Value.Second)
         Else
             _departureDate = Nothing
             _departureTime = Nothing
