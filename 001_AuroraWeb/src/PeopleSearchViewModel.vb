@@ -156,7 +156,8 @@ Public Class PeopleSearchViewModel
         End Get
         Set(ByVal value As IEnumerable(Of Person))
             _people = value
-            ' _searchResultsCount is not reset here, so a count already computed is kept.
+            ' The count and the page are worked out again for the new people.
+            _searchResultsCount = -1
             _filteredPeople = Nothing
         End Set
     End Property
