@@ -803,8 +803,8 @@ Public Class TimeZoneSettingsBySiteViewModel
     ''' </summary>
     Public Sub ApplyDeletedHolidayTimePeriods(holidayIndex As Integer, proposedTimes As String())
         If holidayIndex < _timeZone.HolidayTimePeriods.Count Then
-            If holidayIndex > _deletedHolidayTimePeriods.Count Then
-                For i As Integer = 0 To holidayIndex
+            If holidayIndex >= _deletedHolidayTimePeriods.Count Then
+                For i As Integer = _deletedHolidayTimePeriods.Count To holidayIndex
                     _deletedHolidayTimePeriods.Add(New List(Of TimeSpan))
                 Next
             End If
