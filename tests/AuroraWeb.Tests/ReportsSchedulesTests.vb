@@ -186,7 +186,13 @@ Public Class SchedulesTests
             Assert.Equal(New TimeSpan(7, 0, 0), CDate(ReportsSchedulesSite.Query("SELECT TuesdayStart FROM Schedule WHERE TimeZone_ID = @p0", scheduleID).Rows(0)(0)).TimeOfDay)
             Assert.Equal("Night cleaners", ReportsSchedulesSite.Query("SELECT Name FROM [TimeZone] WHERE ID = @p0", scheduleID).Rows(0)(0))
 
-            Assert.Equal(302, site.Get($"/Schedules/Delete?siteID={data.SiteID}&scheduleID={scheduleID}").Status)
+            ' A plain GET, as a link or image on another page sends it, deletes nothing; the page's
+            ' delete button posts with its anti-forgery token.
+            Dim deleteUrl As String = $"/Schedules/Delete?siteID={data.SiteID}&scheduleID={scheduleID}"
+            site.Get(deleteUrl)
+            Assert.Equal(False, ReportsSchedulesSite.Query("SELECT Deleted FROM [TimeZone] WHERE ID = @p0", scheduleID).Rows(0)(0))
+            Dim token As String = Text.RegularExpressions.Regex.Match(site.Get("/Schedules/Index/" & data.SiteID.ToString()).Text, "name=""__RequestVerificationToken"" type=""hidden"" value=""([^""]+)""").Groups(1).Value
+            Assert.Equal(302, site.Post(deleteUrl, "__RequestVerificationToken", token).Status)
             Assert.Equal(True, ReportsSchedulesSite.Query("SELECT Deleted FROM [TimeZone] WHERE ID = @p0", scheduleID).Rows(0)(0))
             Assert.DoesNotContain("Night cleaners", site.Get("/Schedules/Index/" & data.SiteID.ToString()).Text)
         End Using

@@ -168,6 +168,8 @@ Namespace AuroraWeb
 #Region " Delete "
 
         <ValvivioAuthorize(Roles:="Delete-TimeZones")>
+        <HttpPost>
+        <ValidateAntiForgeryToken>
         Function Delete(ByVal siteID As Guid, ByVal scheduleID As Guid) As ActionResult
             If TypeOf User Is ValvivioPrincipal AndAlso User.Identity.IsAuthenticated Then
                 Dim schedule As TimeZoneSettingsBySite = Nothing

@@ -24,7 +24,10 @@ End Using
                 <td>
                     @Html.ActionLink("View", "ViewSchedule", "Schedules", New With {.id = schedule.TimeZone.ID, .siteID = Model.SelectedSiteID}, Nothing)
                     @If User.IsInRole("Delete-TimeZones") Then
-                        @Html.ActionLink("Delete", "Delete", "Schedules", New With {.siteID = Model.SelectedSiteID, .scheduleID = schedule.TimeZone.ID}, Nothing)
+                        Using Html.BeginForm("Delete", "Schedules", New With {.siteID = Model.SelectedSiteID, .scheduleID = schedule.TimeZone.ID}, FormMethod.Post)
+                            @Html.AntiForgeryToken()
+                            @<input type="submit" value="Delete" />
+                        End Using
                     End If
                 </td>
             </tr>
