@@ -249,7 +249,10 @@ Public Class PeopleTests
         site.Form(edited, "/People/Details").Set(siteIndex & ".IsEnrolledInSite", "false").Post()
         Assert.Equal(0, site.Count("PersonSettingsBySite", "Person_ID = @ID", "@ID", id))
 
-        Assert.EndsWith("/People/Search", site.Browser.Get("/People/DeletePerson/" & id.ToString()).Location)
+        ' A plain GET, as a link or image on another page sends it, deletes nothing; the delete button posts.
+        site.Browser.Get("/People/DeletePerson/" & id.ToString())
+        Assert.Equal(0, site.Count("Person", "ID = @ID AND Deleted = 1", "@ID", id))
+        Assert.EndsWith("/People/Search", site.Form(site.Browser.Get("/People/Details/" & id.ToString()), "/People/DeletePerson").Post().Location)
         Assert.Equal(1, site.Count("Person", "ID = @ID AND Deleted = 1", "@ID", id))
     End Sub
 
@@ -337,7 +340,7 @@ Public Class PeopleTests
         site.Form(details, "/People/CredentialDetails").Set("Description", "Front desk card").Post()
         Assert.Equal("Front desk card", site.Scalar("SELECT Description FROM Credential WHERE ID = @ID", "@ID", credentialID))
 
-        Assert.Equal("/People/Details/" & id.ToString(), site.Browser.Get($"/People/DeleteCredential?personID={id}&credentialID={credentialID}").Location)
+        Assert.Equal("/People/Details/" & id.ToString(), site.Form(site.Browser.Get("/People/Details/" & id.ToString()), "/People/DeleteCredential").Post().Location)
         Assert.Equal(1, site.Count("Credential", "ID = @ID AND Deleted = 1", "@ID", credentialID))
         Assert.Equal(1, site.Count("ServerPackage", "Panel_ID = @Panel AND Package = 'D' AND MemoryLocation = @ID", "@Panel", site.PanelIDs(0), "@ID", credentialID))
     End Sub
@@ -471,7 +474,7 @@ Public Class PeopleTests
     Public Sub VisitorsOnlyUser_DeletesVisitorsOnly(typeID As String, deleted As Boolean)
         Dim site As New PeopleSite("View-People", "Delete-People", "EditVisitorsOnly")
         Dim id As Guid = site.AddPerson(site.UserName, Guid.Parse(typeID))
-        Dim location As String = site.Browser.Get("/People/DeletePerson/" & id.ToString()).Location
+        Dim location As String = site.Form(site.Browser.Get("/People/Details/" & id.ToString()), "/People/DeletePerson").Post().Location
         Assert.Equal(deleted, Not location.Contains("You do not have permission to use this feature."))
         Assert.Equal(If(deleted, 1, 0), site.Count("Person", "ID = @ID AND Deleted = 1", "@ID", id))
     End Sub

@@ -234,7 +234,8 @@ Public Class PeopleController
     ''' <returns>ActionResult of redirect to views.People.People.Search</returns>
     ''' <remarks></remarks>
     <ValvivioAuthorize(Roles:="Delete-People")> _
-    <HttpGet()> _
+    <HttpPost()> _
+    <ValidateAntiForgeryToken()> _
     Function DeletePerson(id As System.Guid) As ActionResult
         If Me.User.Identity.IsAuthenticated AndAlso TypeOf User Is ValvivioPrincipal Then
             Try
@@ -1504,7 +1505,8 @@ Public Class PeopleController
     ''' If the person no longer exists, ActionResult Redirect to Details view with an error message.</returns>
     ''' <remarks></remarks>
     <ValvivioAuthorize(Roles:="Delete-Credentials")> _
-    <HttpGet()> _
+    <HttpPost()> _
+    <ValidateAntiForgeryToken()> _
     Function DeleteCredential(personID As System.Guid, credentialID As System.Guid) As ActionResult
 
         If TypeOf User Is ValvivioPrincipal AndAlso Me.User.Identity.IsAuthenticated Then

@@ -12,7 +12,10 @@ End If
     @Html.ActionLink("Photos", "ManagePersonPhotos", "People", New With {.id = Model.ID}, Nothing) |
     @Html.ActionLink("Reload", "Refresh", "People", New With {.id = Model.ID}, Nothing)
     @If User.IsInRole("Delete-People") Then
-        @:| @Html.ActionLink("Delete", "DeletePerson", "People", New With {.id = Model.ID}, Nothing)
+        Using Html.BeginForm("DeletePerson", "People", New With {.id = Model.ID}, FormMethod.Post)
+            @Html.AntiForgeryToken()
+            @<input type="submit" value="Delete" />
+        End Using
     End If
 </p>
 @Using Html.BeginForm("Details", "People", New With {.id = Model.ID}, FormMethod.Post, New With {.enctype = "multipart/form-data"})
@@ -30,7 +33,10 @@ End Using
                 <td>@credential.Description</td>
                 <td>@(If(credential.IsActive, "yes", "no"))</td>
                 <td>@If User.IsInRole("Delete-Credentials") Then
-                        @Html.ActionLink("Delete", "DeleteCredential", "People", New With {.personID = Model.ID, .credentialID = credential.ID}, Nothing)
+                        Using Html.BeginForm("DeleteCredential", "People", New With {.personID = Model.ID, .credentialID = credential.ID}, FormMethod.Post)
+                            @Html.AntiForgeryToken()
+                            @<input type="submit" value="Delete" />
+                        End Using
                     End If
                     @If credential.Type = Valvivio.Enums.CredentialType.MobileBLE Then
                         @Html.ActionLink("View key", "ViewMobileCredentialKey", "People", New With {.personID = Model.ID, .credentialID = credential.ID}, Nothing)

@@ -15,7 +15,10 @@
                 <td>@(If(person.Type Is Nothing, "", person.Type.Name))</td>
                 <td>@(If(person.IsActive, "yes", "no"))</td>
                 <td>@If User.IsInRole("Delete-People") Then
-                        @Html.ActionLink("Delete", "DeletePerson", "People", New With {.id = person.ID}, Nothing)
+                        Using Html.BeginForm("DeletePerson", "People", New With {.id = person.ID}, FormMethod.Post)
+                            @Html.AntiForgeryToken()
+                            @<input type="submit" value="Delete" />
+                        End Using
                     End If</td>
             </tr>
         Next
