@@ -26,8 +26,14 @@ Friend Class KONEConnection
         End Get
         Set
             Me._sock = Value
+            ' Bytes kept from the old socket begin no frame on the new one.
+            Me.PartialFrame = {}
         End Set
     End Property
+    ''' <summary>
+    ''' The start of a frame that TCP has not fully delivered yet; KONE.Receive reads on from it.
+    ''' </summary>
+    Public Property PartialFrame As Byte() = {}
     Public Property HasHeartBeat As Boolean
         Get
             Return Me._hasHeartBeat
@@ -406,7 +412,7 @@ Public Class MainLoop
             PackageProcessing.ProcessPackage(CommsObj, lstPanels, ipItem.IP, ipItem.Site_ID, ipItem)
             Tranactions.GetTrans(lstPanels)
 
-            ' Senddata replaces the decrypt vector with each package it sends.
+            ' The vectors are the thread's for this pass only, so the decrypt vector is stored back.
             ipItem.DecryptVector = SharedValues.ThreadDecryptVector
             If Not ipItem.Socket.Connected Then
                 ipItem.Socket.Close()

@@ -65,7 +65,11 @@ Public Class RecoveryAndEncryptionTests
         Assert.Equal("3|15", String.Join("|", Rows("SELECT AntiPassbackMode, AntiPassbackTimedMinutes FROM AntiPassback WHERE ID = @p0", antiPassback)))
         Assert.Equal(CDate("1900-01-01 17:00"), Scalar("SELECT FridayStop FROM Schedule WHERE TimeZone_ID = @p0", zone))
         Assert.Equal(2, Scalar("SELECT COUNT(*) FROM SiteHolidays WHERE Site_ID = @p0", site))
+        ' The dated holiday's year byte 0x27 is hex-coded, as its day and month are: 2027.
+        Assert.Equal(New Date(2027, 1, 1), Scalar("SELECT HolidayDate FROM Holiday INNER JOIN SiteHolidays ON SiteHolidays.Holiday_ID = Holiday.ID WHERE Site_ID = @p0 AND RecurrenceMode = 0", site))
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM Credential WHERE HexNumber = '00000000000A1B2C' AND Deleted = 0"))
+        ' Reader jumpers 000000 (byte 0x3F at 962, bits inverted) give the short number format.
+        Assert.Equal(".010-06956", Scalar("SELECT Number FROM Credential WHERE HexNumber = '00000000000A1B2C' AND Deleted = 0"))
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @p0 AND DescriptionFormat = 'Disaster Recovery Process Finished'", site))
         Assert.Equal(0, Scalar("SELECT COUNT(*) FROM SystemTransaction WHERE Site_ID = @p0 AND Type = 11", site))
     End Sub
@@ -82,6 +86,8 @@ Public Class RecoveryAndEncryptionTests
 
         Assert.True(panels.Single().GotStatusResponse, panelLog.ToString())
         Assert.Contains("1800001 status 0x78 -> alarms F transactions F", panelLog.ToString())
+        ' Sending leaves the decrypt vector as the handshake drew it (the stand-in cipher keeps its own state).
+        Assert.Equal(SharedValues.ThreadEncryptVector, SharedValues.ThreadDecryptVector)
         Assert.NotEqual(DBNull.Value, Scalar("SELECT LastPolled FROM DeviceStatus WHERE Device_ID = @p0", panel))
     End Sub
 
