@@ -66,9 +66,7 @@ Public Class PeopleSite
 
     ' The form of a page whose action starts with the given address, filled as a browser would.
     Public Function Form(page As Response, action As String) As PostedForm
-        Dim html As String = page.Text
-        Dim body As Match = Regex.Matches(html, "<form action=""([^""]*)""[^>]*>(.*?)</form>", RegexOptions.Singleline).Cast(Of Match)().First(Function(m) HttpUtility.HtmlDecode(m.Groups(1).Value).StartsWith(action))
-        Return New PostedForm(Browser, HttpUtility.HtmlDecode(body.Groups(1).Value), body.Groups(2).Value)
+        Return Browser.Form(page, action)
     End Function
 End Class
 

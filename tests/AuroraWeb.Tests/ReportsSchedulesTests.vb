@@ -191,8 +191,7 @@ Public Class SchedulesTests
             Dim deleteUrl As String = $"/Schedules/Delete?siteID={data.SiteID}&scheduleID={scheduleID}"
             site.Get(deleteUrl)
             Assert.Equal(False, ReportsSchedulesSite.Query("SELECT Deleted FROM [TimeZone] WHERE ID = @p0", scheduleID).Rows(0)(0))
-            Dim token As String = Text.RegularExpressions.Regex.Match(site.Get("/Schedules/Index/" & data.SiteID.ToString()).Text, "name=""__RequestVerificationToken"" type=""hidden"" value=""([^""]+)""").Groups(1).Value
-            Assert.Equal(302, site.Post(deleteUrl, "__RequestVerificationToken", token).Status)
+            Assert.Equal(302, site.Form(site.Get("/Schedules/Index/" & data.SiteID.ToString()), deleteUrl).Post().Status)
             Assert.Equal(True, ReportsSchedulesSite.Query("SELECT Deleted FROM [TimeZone] WHERE ID = @p0", scheduleID).Rows(0)(0))
             Assert.DoesNotContain("Night cleaners", site.Get("/Schedules/Index/" & data.SiteID.ToString()).Text)
         End Using

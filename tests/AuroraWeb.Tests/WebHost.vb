@@ -106,6 +106,14 @@ Public Class WebHost
         Return answer
     End Function
 
+    ''' <summary>
+    ''' The form of a page whose action starts with the given address, filled as a browser would.
+    ''' </summary>
+    Public Function Form(page As Response, action As String) As PostedForm
+        Dim body As RegularExpressions.Match = RegularExpressions.Regex.Matches(page.Text, "<form action=""([^""]*)""[^>]*>(.*?)</form>", RegularExpressions.RegexOptions.Singleline).Cast(Of RegularExpressions.Match)().First(Function(m) HttpUtility.HtmlDecode(m.Groups(1).Value).StartsWith(action))
+        Return New PostedForm(Me, HttpUtility.HtmlDecode(body.Groups(1).Value), body.Groups(2).Value)
+    End Function
+
     Public Function Cookie(name As String) As String
         Return If(_cookies.ContainsKey(name), _cookies(name), Nothing)
     End Function
